@@ -1,0 +1,3 @@
+namespace psm_u_data
+{
+}
