@@ -1,6 +1,5 @@
 Imports obmevel.psm_knl.psm_Kernel
 Imports obmevel.psm_knl.psm_Global
-Imports obmevel.psm_knl.psm_Stiles
 Imports System.Collections.Generic
 Imports System.IO.Compression
 Imports System.Windows.Forms

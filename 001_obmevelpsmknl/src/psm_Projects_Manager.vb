@@ -1,4 +1,4 @@
-Module psm_Manager
+Public Module psm_Manager
 
     Public Class psm_Projects_Manager
 

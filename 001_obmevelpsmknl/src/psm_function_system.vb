@@ -30,9 +30,9 @@ Public Class psm_function_system
             If psm_acad_Global.Fmain_ Is Nothing Then Exit Sub
             If max > 0 Then
                 Try
-                    If psm_Global.CurrTypeObjLoad = "" Then psm_Global.CurrTypeObjLoad = "..."
+                    If psm_Vars.CurrTypeObjLoad = "" Then psm_Vars.CurrTypeObjLoad = "..."
                     _ProgControl.Maximum = 100
-                    psm_acad_Global.Fmain_.procTxt.Text = "обработка объектов [" & psm_Global.CurrTypeObjLoad & "] " & val.ToString & " из " & max
+                    psm_acad_Global.Fmain_.procTxt.Text = "обработка объектов [" & psm_Vars.CurrTypeObjLoad & "] " & val.ToString & " из " & max
                     ' Integer division gives a whole percent: val 37 of 150 gives 24. When val >
                     ' max the text still updates but the bar does not; errors are swallowed so
                     ' progress never stops the loading.
@@ -553,10 +553,11 @@ Public Class psm_function_system
     Public Shared Function GetAppPath() As String
         Dim AppPath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
         Dim i As Long = AppPath.Length - 1
-        While AppPath.Substring(i, 1) <> "\"
+        While AppPath.Substring(i, 1) <> IO.Path.DirectorySeparatorChar
             i = i - 1
         End While
-        AppPath = AppPath.Substring(0, i).ToUpper
+        AppPath = AppPath.Substring(0, i)
+        If IO.Path.DirectorySeparatorChar = "\"c Then AppPath = AppPath.ToUpper
         Return AppPath
     End Function
 
@@ -633,14 +634,16 @@ Public Class psm_function_system
     ''' <summary>
     ''' Определить рабочий каталог ПС
     ''' </summary>
-    Public Shared Function _sys_GetAppPathWork(ByVal ReplText As Boolean) As String
+    Public Shared Function _sys_GetAppPathWork(Optional ByVal ReplText As Boolean = True) As String
         Dim AppPath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
         Dim i As Long = AppPath.Length - 1
-        While AppPath.Substring(i, 1) <> "\"
+        While AppPath.Substring(i, 1) <> IO.Path.DirectorySeparatorChar
             i = i - 1
         End While
-        ' Upper-cased so that the case-sensitive Replace calls below match.
-        AppPath = AppPath.Substring(0, i).ToUpper
+        ' Upper-cased so that the case-sensitive Replace calls below match; where the separator is
+        ' "/" (a case-sensitive file system, no "\MLOCAL\AC" to remove) the case is kept.
+        AppPath = AppPath.Substring(0, i)
+        If IO.Path.DirectorySeparatorChar = "\"c Then AppPath = AppPath.ToUpper
         ' With ReplText False the assembly's own folder is returned; get_psm_ac_Name uses that to
         ' find the CAD dlls beside it.
         If ReplText Then
@@ -956,7 +959,7 @@ System.IO.File.ReadAllText(NewSett.FileSttName, System.Text.Encoding.GetEncoding
                 ' After a compressed plan loads, a sibling ".XML" copy is deleted so only the
                 ' compressed one remains.
                 If NewT IsNot Nothing Then
-                    Dim fnxml As String = fileName.ToUpper.Replace(".PSL", ".XML")
+                    Dim fnxml As String = Replace(fileName, ".PSL", ".XML", Compare:=CompareMethod.Text)
                     If System.IO.File.Exists(fnxml) Then
                         System.IO.File.Delete(fnxml)
                     End If
@@ -964,9 +967,9 @@ System.IO.File.ReadAllText(NewSett.FileSttName, System.Text.Encoding.GetEncoding
             Else
                 NewT = NewT.FromXmlString(xml)
                 xml = xml.GZipCompress(IO.Compression.CompressionMode.Compress, System.Text.Encoding.GetEncoding(1251))
-                Dim fnPSL As String = fileName.ToUpper.Replace(".XML", ".PSL")
-                ' A plain XML plan is stored again beside itself as ".PSL" under an upper-cased
-                ' path; the XML file is not removed here. Any failure returns Nothing.
+                Dim fnPSL As String = Replace(fileName, ".XML", ".PSL", Compare:=CompareMethod.Text)
+                ' A plain XML plan is stored again beside itself as ".PSL"; the XML file is not
+                ' removed here. Any failure returns Nothing.
                 NewT.SaveXML(fnPSL, True)
             End If
         Catch ex As Exception
@@ -1269,7 +1272,7 @@ retry:
     ''' Проверить и установить данные
     ''' </summary>
     ''' <param name="withAddChar">добавлено ввод 11/11 как 11,11</param>
-    Public Shared Function StdVal_SetHval(ByVal sVal As String, ByRef setVal As Double, ByVal withAddChar As Boolean, Optional OutMsg As Boolean = True) As Boolean
+    Public Shared Function StdVal_SetHval(ByVal sVal As String, ByRef setVal As Double, Optional ByVal withAddChar As Boolean = True, Optional OutMsg As Boolean = True) As Boolean
         sVal = Replace(sVal, ".", ",")
         If withAddChar Then
             sVal = Replace(sVal, "/", ",")
@@ -1316,7 +1319,7 @@ retry:
     End Function
 
 
-    Public Shared Function StdVal_ToString(ByVal Val As Double, ByVal FormatVal As String) As String
+    Public Shared Function StdVal_ToString(ByVal Val As Double, Optional ByVal FormatVal As String = "") As String
         Return Format(Val, FormatVal)
     End Function
 
@@ -1763,12 +1766,13 @@ retry:
         Return ""
     End Function
 
-    Public Shared Sub SetPen(ByVal c As Color, ByVal w As Single)
+    Public Shared Function SetPen(ByVal c As Color, ByVal w As Single) As Pen
         ' Changes the one shared global pen, so every holder of psm_Vars.global_BlackPen sees the
         ' new colour and width.
         psm_Vars.global_BlackPen.Color = c
         psm_Vars.global_BlackPen.Width = w
-    End Sub
+        Return psm_Vars.global_BlackPen
+    End Function
     Public Shared Sub _DisposePen(ByRef p As Pen)
         Try
             p.Dispose()

@@ -47,7 +47,7 @@ namespace psm_u_data
             string fn = (filename == "") ? fileName : filename;
 
 
-            using (BinaryWriter bw = new BinaryWriter(File.Open(fn, FileMode.OpenOrCreate)))
+            using (BinaryWriter bw = new BinaryWriter(File.Open(fn, FileMode.Create)))
             {
                 bw.Write(_lic);
                 WriteStr(opf, bw);

@@ -1,5 +1,4 @@
 Imports obmevel.psm_knl.psm_Kernel
-Imports obmevel.psm_atm
 
 Namespace psm_Global
 Public Class LocalRect

@@ -7,7 +7,6 @@ Imports System.Drawing
 Imports System.Windows.Forms
 Imports System.IO
 Imports obmevel.psm_knl.psm_uni_Sec
-Imports obmevel.psm_knl.psm_geom_prims
 
 
 Namespace psm_Global
@@ -406,8 +405,8 @@ Public Class psm_Vars
     Public Shared DrawAllTrg As Boolean = False
     Public Shared psm_lib As Libs = New Libs()
     Public Shared OldDocName As String = ""
-    Public Shared PrTrasses = New Trasses(False)
-    Public Shared SvTrasses = New Trasses(True)
+    Public Shared PrTrasses As Trasses = New Trasses(False)
+    Public Shared SvTrasses As Trasses = New Trasses(True)
     Public Shared psmSettingsUsers As New List(Of Settings)
     Public Shared GetMLinesNorm As New List(Of String)
     Public Shared GetMLinesUP As New List(Of String)
@@ -423,7 +422,7 @@ Public Class psm_Vars
     Public Shared Source_PiketHVal_Red As New arrPikets
 
     Public Shared Treangles As New arrPikets
-    Public Shared RedTreangles = New arrPikets
+    Public Shared RedTreangles As arrPikets = New arrPikets
     Public Shared GEO_Treangles_ = New arrPikets
     Public Shared INJ_Treangles = New arrPikets
     Public Shared RedPiketsAll As New arrPikets

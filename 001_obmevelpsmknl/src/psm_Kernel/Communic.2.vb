@@ -1,6 +1,5 @@
 Imports obmevel.psm_knl.psm_Kernel
 Imports obmevel.psm_knl.psm_pos_classes
-Imports obmevel.psm_knl.psm_Kernel.psm_functions
 Imports obmevel.psm_knl.psm_Global.psm_Vars
 Imports obmevel.psm_knl.psm_uni_Sec
 Imports psmUsr = obmevel.psm_knl.psm_User.functions
@@ -114,8 +113,6 @@ Namespace psm_Kernel
         Private _ContTrubka As ControlTruba
         Private _IsLock As Boolean
         Private _LeftColVisible As Boolean
-        <System.Xml.Serialization.XmlIgnore>
-        Private _zalMode As String
         Private _RightColVisible As Boolean
         <System.Xml.Serialization.XmlIgnore>
         Public IndexColl As Integer

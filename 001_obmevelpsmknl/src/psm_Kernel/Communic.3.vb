@@ -705,8 +705,8 @@ Partial Public Class Communic
 
         If pr_trb IsNot Nothing Then
 
-            Dim p1 As piket = pr_trb.AXE.PlanSegment()
-            Dim p2 As piket = Me.AXE.PlanSegment()
+            Dim p1 As piket = pr_trb.AXE.PlanSegment
+            Dim p2 As piket = Me.AXE.PlanSegment
 
 
             Dim AngY As Double
@@ -756,7 +756,7 @@ Partial Public Class Communic
     ''' A well counts as visible if this pipe shows it or the neighbour shows its facing side,
     ''' because the two share it.
     ''' </summary>
-    Public Function IsColVis(right As Boolean) As Boolean
+    Public Function IsColVis(Optional right As Boolean = True) As Boolean
 
         If right Then
 

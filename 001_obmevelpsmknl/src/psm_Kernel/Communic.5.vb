@@ -5,11 +5,6 @@ Imports obmevel.psm_knl.psm_Global
 Namespace psm_Kernel
 Partial Public Class Communic
     Inherits sys_filter_propertyBase
-    ''' <summary>
-    ''' Excluded from XML serialization, so the back-reference to the route is not written with the
-    ''' segment.
-    ''' </summary>
-    <XmlIgnore> Public MyTrassa As Trassa 'ссылка на трассу
 
 
 

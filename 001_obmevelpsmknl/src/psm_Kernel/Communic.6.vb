@@ -1,23 +1,15 @@
 Imports System.ComponentModel
 Imports obmevel.psm_knl.psm_Kernel
-Imports obmevel.psm_knl.psm_Const
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_Global.psm_Vars
-Imports obmevel.psm_knl.psm_Tables
 Imports obmevel.psm_knl.psm_User
-Imports obmevel.psm_knl.psm_Gabarit
 
 Namespace psm_Kernel
 Partial Public Class Communic
     Inherits sys_filter_propertyBase
 
-    <Xml.Serialization.XmlIgnore()> Public Osnovanie As String
-    <Xml.Serialization.XmlIgnore()> Public autoFutlar
 
-    <Xml.Serialization.XmlIgnore()> Public MyTrassa As Trassa
     <System.ComponentModel.Browsable(False)> Public Property ProfPosTextX As Double
-    <Xml.Serialization.XmlIgnore()> Public DrawColor As Drawing.Color
-    <Xml.Serialization.XmlIgnore()> Public _Selected As Boolean
 
     ''' <summary>
     ''' Builds the profile label: chainage (optional), status prefix, name, spec with casing and

@@ -1,20 +1,10 @@
 Imports System.ComponentModel
 Imports System.Xml.Serialization
-Imports obmevel.psm_conf
 Imports obmevel.psm_knl.sys_prFilter
 Namespace psm_Kernel
 Partial Public Class Communic
     Inherits sys_filter_propertyBase
-    <XmlIgnore()>
-    Public MaxGL As String
-    <Browsable(False)>
-    Public psmDataBeam As String
 #Region "Горизонтальные габариты и привязка коммуникации к трассе"
-    <XmlIgnore()>
-    Public dists As List(Of Integer)
-    ''' <summary>Трасса на которой расположена коммуникация</summary>
-    <XmlIgnore()>
-    Public MyTrassa As Trassa
 
     Public Function prHZone(ByVal X As Double, ByVal MaxMode As Boolean) As piket
         If MyTrassa IsNot Nothing Then

@@ -1,11 +1,9 @@
 Option Explicit On
 Imports obmevel.psm_knl.psm_uni_Sec
-Imports obmevel.psm_knl.psm_Tool_box
 Imports System.Drawing
 Namespace psm_Kernel
 Partial Public Class Communic
 Inherits sys_filter_propertyBase
-    <System.ComponentModel.Browsable(False), System.Xml.Serialization.XmlIgnore()> Public typeOtm1, typeOtm2 As String
 
     ''' <summary>
     ''' Builds a closed plan outline around the axis segment as a ring of five points: left of
@@ -272,11 +270,11 @@ Inherits sys_filter_propertyBase
         End Set
     End Property
 
-    <System.ComponentModel.Browsable(False)> Public Property Sec() As obmevel.psm_knl.psm_uni_Sec.descrS
+    <System.ComponentModel.Browsable(False)> Public Property Sec() As obmevel.psm_knl.psm_Kernel.descrS
         Get
             Return _Sec
         End Get
-        Set(value As obmevel.psm_knl.psm_uni_Sec.descrS)
+        Set(value As obmevel.psm_knl.psm_Kernel.descrS)
             Try
                 _Sec = value
             Catch ex As Exception

@@ -1,7 +1,6 @@
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Math
-Imports obmevel.psm_atm
 Imports System.ComponentModel
 Imports obmevel.psm_knl.sys_prFilter
 Imports System.Xml.Serialization

@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports obmevel.psm_atm.Custom_Types
 Imports obmevel.psm_knl.psm_Global
 
 Namespace psm_Kernel
@@ -834,12 +833,12 @@ Public Class DataColdec
     Public Function GetTrassa() As Trassa
         If _LeftTrb IsNot Nothing Then
             If _LeftTrb.MyTrassa IsNot Nothing Then
-                Return _LeftTrb.MyTrassa()
+                Return _LeftTrb.MyTrassa
             End If
         End If
         If _RightTrb IsNot Nothing Then
             If _RightTrb.MyTrassa IsNot Nothing Then
-                Return _RightTrb.MyTrassa()
+                Return _RightTrb.MyTrassa
             End If
         End If
         Return Nothing
@@ -886,7 +885,7 @@ Public Class DataColdec
         CalcZem()
     End Sub
 
-    Public Sub New(_gorl As Integer, st As String, col As Integer, Dia As Integer, leftTrb As Communic, rightTrb As Communic, _Number As String, info As String)
+    Public Sub New(_gorl As Integer, st As String, col As Integer, Dia As Integer, leftTrb As Communic, rightTrb As Communic, _Number As String, Optional info As String = "")
 
         _color = col
         Status = st

@@ -1,5 +1,4 @@
 Imports obmevel.psm_knl.psm_Global
-Imports obmevel.psm_knl.psm_Visual
 Imports obmevel.psm_knl.psm_Kernel
 
 Namespace psm_Kernel

@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Windows.Forms.Control
 Imports obmevel.psm_knl.psm_Global
-Imports obmevel.psm_knl.Kernel.Common
 Imports obmevel.psm_knl.sys_prFilter
 
 Namespace psm_Kernel

@@ -3,7 +3,6 @@ Imports System.Collections
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Globalization
-Imports obmevel.psm_atm
 Imports obmevel.psm_knl.sys_prFilter
 Imports System.Reflection
 Imports System.Text

@@ -1,30 +1,7 @@
 Imports System.Drawing.Design
-Imports obmevel.psm_knl.psm_Kernel.DataAddSamotPodkl
-Imports obmevel.psm_knl.psm_Kernel.DataAddSamot
-Imports obmevel.psm_knl.psm_Kernel.DataAddVallevo
 Imports obmevel.psm_knl.psm_Kernel.DataColdec
-Imports obmevel.psm_knl.psm_Kernel.DataDcol
-Imports obmevel.psm_knl.psm_Kernel.DataDcolVnPod
-Imports obmevel.psm_knl.psm_Kernel.DataGasKran
-Imports obmevel.psm_knl.psm_Kernel.DataKabel
-Imports obmevel.psm_knl.psm_Kernel.DataKabel.DataSoedKabelVis
-Imports obmevel.psm_knl.psm_Kernel.DataKabel.DataToName
-Imports obmevel.psm_knl.psm_Kernel.DataMuftKab
-Imports obmevel.psm_knl.psm_Kernel.DataOporaVozd
-Imports obmevel.psm_knl.psm_Kernel.DataOtvod
-Imports obmevel.psm_knl.psm_Kernel.DataProGibkVstv
-Imports obmevel.psm_knl.psm_Kernel.DataSamotClTube
-Imports obmevel.psm_knl.psm_Kernel.DataSamotek
-Imports obmevel.psm_knl.psm_Kernel.DataSamotPodkl
-Imports obmevel.psm_knl.psm_Kernel.DataSkudGrunt
-Imports obmevel.psm_knl.psm_Kernel.DataSredstInDocs
-Imports obmevel.psm_knl.psm_Kernel.DataStPod
-Imports obmevel.psm_knl.psm_Kernel.DataStrPodjVstv
-Imports obmevel.psm_knl.psm_Kernel.DataSvechVynos
-Imports obmevel.psm_knl.psm_Kernel.DataVodVip
 Imports obmevel.psm_knl.psm_User.functions
 Imports obmevel.psm_knl.psm_Global.psm_Vars
-Imports TypeTransfers
 
 Namespace psm_Kernel
 

@@ -1,11 +1,5 @@
 Imports System.Math
-Imports obmevel.psm_scr_dc
 Imports System.Windows.Forms
-Imports obmevel.psm_knl.psm_Kernel.Configs
-Imports obmevel.psm_knl.psm_Kernel.Sketcher
-Imports obmevel.psm_knl.psm_Kernel.Net
-Imports obmevel.psm_knl.psm_Kernel.Sketcher.CrossRoad
-Imports obmevel.psm_knl.psm_Kernel.Progress
 
 Namespace psm_Kernel
 Partial Public Class Trassa
@@ -35,7 +29,7 @@ Partial Public Class Trassa
             ' Whole steps only, e.g. LL = 2.0 gives N = 3 rectangles starting at Yin1, Yin1+0.6
             ' and Yin1+1.2.
             Dim N As Integer = CInt(Fix(LL / dsh))
-            Dim P As New Pen(Color.Black, 2)
+            Dim P As New Pen(Drawing.Color.Black, 2)
             For I = 0 To N - 1
                 Dim y As Double = Yin1 + dsh * I
                 If Not psm_acad_Global.Fmain_ Is Nothing Then

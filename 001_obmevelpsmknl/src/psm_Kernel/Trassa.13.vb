@@ -2,12 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Imports System.Math
-Imports obmevel.psm_atm.psm_function_system
-Imports obmevel.psm_dc.psm_dc_conturs
-Imports obmevel.psm_dc.psm_function_system
 Imports obmevel.psm_knl.psm_Global.psm_Vars
-Imports obmevel.psm_knl.psm_knl_function_user
-Imports obmevel.psm_knl.psm_Main
 Imports obmevel.psm_knl.psm_Kernel.Communic
 
 Namespace psm_Kernel

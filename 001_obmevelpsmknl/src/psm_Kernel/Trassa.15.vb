@@ -1,10 +1,5 @@
 Imports obmevel.psm_knl.psm_User
-Imports obmevel.psm_knl.psm_Kernel.psm_acad_Global
-Imports obmevel.psm_knl.psm_Kernel.psm_function_system
 Imports obmevel.psm_knl.psm_acad_Global
-Imports obmevel.psm_knl.psm_Atm.ACad
-Imports obmevel.psm_knl.psm_Kernel.sys_ini
-Imports obmevel.psm_knl.psm_Kernel.obmevel_usersConfig
 Imports obmevel.psm_knl.psm_Global
 
 Namespace psm_Kernel
@@ -232,7 +227,7 @@ Partial Public Class Trassa
                 iRes = iRes + 1
             Next
 
-            Dim ppPen As New Pen(Color.Blue, 2)
+            Dim ppPen As New Pen(Drawing.Color.Blue, 2)
 
             Fmain_._DrawLine(znak(0).x, znak(0).y, znak(1).x, znak(1).y, 5, gr, ppPen)
             Fmain_._DrawLine(znak(2).x, znak(2).y, znak(3).x, znak(3).y, 5, gr, ppPen)

@@ -123,7 +123,7 @@ Partial Public Class Trassa
                     Dim KanalUPHeight = 0.0
                     Dim KanalDOWNHeight = 0.0
 
-                    Dim primaryChannelAXE As psm_AXE.piket = comm.AXE.Copy(False)
+                    Dim primaryChannelAXE As psm_Kernel.piket = comm.AXE.Copy(False)
                     Dim hasNullChannel As Boolean = False
 
                     ' A non-zero K_FREEZE_ moves the channel to the kanalAXE heights, while

@@ -1,4 +1,3 @@
-Imports obmevel.psm_dc.psm_DataCatalog
 Imports obmevel.psm_knl.psm_Global
 Imports System.Drawing
 Imports System.Drawing.Drawing2D

@@ -1,4 +1,3 @@
-Imports obmevel.psm_knl.psm_Kernel.psm_function_system
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_uni_Sec
 

@@ -853,7 +853,5 @@ Partial Public Class Trassa
     End Property
     Dim _pos_pnts As arrPikets
 
-    <System.Xml.Serialization.XmlIgnore()>
-    Public pz As List(Of psm_Global.RegionColor)
 End Class
 End Namespace

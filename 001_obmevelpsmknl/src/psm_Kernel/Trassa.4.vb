@@ -1,5 +1,4 @@
 Option Strict Off
-Imports obmevel.psm_sys
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_uni_Sec
 Imports obmevel.psm_knl.sys_prFilter
@@ -11,11 +10,6 @@ Namespace psm_Kernel
 
         '------------------ переменные для профиля трассы------------------
 
-        ''' <summary>
-        ''' acad_Db, cols, flLastEdit, Pereses and Poverhes are marked XmlIgnore and are not written
-        ''' by XmlSerializer.
-        ''' </summary>
-        <Xml.Serialization.XmlIgnore> Public acad_Db As Object
 
 
         '_________________________________ показывает имя публикации_______________________________________________________________

@@ -24,7 +24,7 @@ Partial Public Class Trassa
         End If
         Return Str_FindSubStr(TypeComm, "Бытовая канализация", True, 0) Or Str_FindSubStr(TypeComm, "Дождевая канализация", True, 0) Or Str_FindSubStr(TypeComm, "Дренаж", True, 0) Or Str_FindSubStr(TypeComm, "Телефонная канализация", True, 0) Or Str_FindSubStr(TypeComm, "Кабельная канализация", True, 0) Or Str_FindSubStr(TypeComm, "Лотковый водосбор", True, 0)
     End Function
-    Public Function isCanVallevo(Optional OnlyNVK As Boolean = False) As Boolean
+    Public Function isCanVallevo_OLD(Optional OnlyNVK As Boolean = False) As Boolean
 
         ' Same substring list as IsSamotek, plus "Водопровод".
         Return Str_FindSubStr(TypeComm, "Бытовая канализация", True, 0) Or Str_FindSubStr(TypeComm, "Дождевая канализация", True, 0) Or Str_FindSubStr(TypeComm, "Дренаж", True, 0) Or Str_FindSubStr(TypeComm, "Телефонная канализация", True, 0) Or Str_FindSubStr(TypeComm, "Кабельная канализация", True, 0) Or Str_FindSubStr(TypeComm, "Лотковый водосбор", True, 0) Or Str_FindSubStr(TypeComm, "Водопровод", True, 0)

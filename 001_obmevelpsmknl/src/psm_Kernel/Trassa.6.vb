@@ -3,8 +3,6 @@ Imports System.ComponentModel.Design
 Imports System.Drawing.Design
 Imports System.Windows.Forms.Design
 Imports System.Windows.Forms
-Imports obmevel.psm_knl.Main
-Imports obmevel.psm_dc.dc_Base
 Imports System.IO
 Imports System.Xml.Serialization
 

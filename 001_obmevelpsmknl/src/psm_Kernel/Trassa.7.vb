@@ -4,7 +4,6 @@ Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_pos_classes
 Imports obmevel.psm_knl.psm_uni_Sec
 Imports System.Drawing
-Imports psm_base_tools
 Imports System.ComponentModel
 
 Namespace psm_Kernel
@@ -132,11 +131,10 @@ Namespace psm_Kernel
                     ' any reader must decode with the same encoding.
                     Dim fl As String = psm_u_data.StringExtension.GZipCompress(XmlToString_Trassa(), IO.Compression.CompressionMode.Compress,
                                                                                System.Text.Encoding.GetEncoding(1251))
-                    ' With compression on, the path is upper-cased and ".XML" becomes ".PSL", so
-                    ' "route.xml" is written as "ROUTE.PSL". A name without ".XML" keeps its
-                    ' upper-cased path, so the compressed text can overwrite the file at that
-                    ' path.
-                    Dim fname As String = xmlFileName.ToUpper().Replace(".XML", ".PSL")
+                    ' With compression on, ".XML" in any case becomes ".PSL", so "route.xml" is
+                    ' written as "route.PSL"; the folders keep their case. A name without ".XML"
+                    ' keeps its path, so the compressed text can overwrite the file at that path.
+                    Dim fname As String = Replace(xmlFileName, ".XML", ".PSL", Compare:=CompareMethod.Text)
                     IO.File.WriteAllText(fname, fl, System.Text.Encoding.GetEncoding(1251))
                 Else
                     IO.File.WriteAllText(xmlFileName, XmlToString_Trassa(), System.Text.Encoding.GetEncoding(1251))

@@ -1,5 +1,3 @@
-Imports obmevel.psm_atm.psm_ATM_Global
-Imports obmevel.psm_atm.psm_ATM_Global.MyApp
 Imports obmevel.psm_knl.psm_User
 
 Imports obmevel.psm_knl.psm_Global
@@ -598,18 +596,18 @@ Partial Public Class Trassa
                 ' If the last 3D picket chain belongs to this route's axis, its vertex elevations
                 ' override the segments by position. The final end also becomes TrassaPiket.y, and
                 ' the chain is cleared so it is applied only once.
-                If Not psm_Global.Lastpik3d Is Nothing Then
-                    If psm_Global.Lastpik3d.ID = Me.AXE.ID Then
-                        psm_Global.Lastpik3d.Reset()
+                If Not psm_Vars.Lastpik3d Is Nothing Then
+                    If psm_Vars.Lastpik3d.ID = Me.AXE.ID Then
+                        psm_Vars.Lastpik3d.Reset()
                         Dim i As Integer = 0
-                        While (psm_Global.Lastpik3d.MoveNext())
+                        While (psm_Vars.Lastpik3d.MoveNext())
                             If Not Trubs(i).AXE.H1 Is Nothing Then
                                 Try
-                                    Trubs(i).AXE.H1.H = psm_Global.Lastpik3d.Current.H1.H
-                                    If Not psm_Global.Lastpik3d.Current.base Is Nothing Then
-                                        Trubs(i).AXE.base.H1.H = psm_Global.Lastpik3d.Current.base.H1.H
-                                        If psm_Global.Lastpik3d.Current.base.base Is Nothing Then
-                                            TrassaPiket.y = psm_Global.Lastpik3d.Current.base.H1.H
+                                    Trubs(i).AXE.H1.H = psm_Vars.Lastpik3d.Current.H1.H
+                                    If Not psm_Vars.Lastpik3d.Current.base Is Nothing Then
+                                        Trubs(i).AXE.base.H1.H = psm_Vars.Lastpik3d.Current.base.H1.H
+                                        If psm_Vars.Lastpik3d.Current.base.base Is Nothing Then
+                                            TrassaPiket.y = psm_Vars.Lastpik3d.Current.base.H1.H
                                         End If
                                     End If
                                 Catch ex As Exception
@@ -617,7 +615,7 @@ Partial Public Class Trassa
                             End If
                             i += 1
                         End While
-                        psm_Global.Lastpik3d = Nothing
+                        psm_Vars.Lastpik3d = Nothing
                     End If
                 End If
             End If

@@ -1,7 +1,5 @@
 Imports System.Drawing.Drawing2D
 Imports System.Runtime.InteropServices
-Imports psm_atm
-Imports psm_dc
 Imports obmevel.psm_knl.psm_Global
 
 Namespace psm_Kernel

@@ -290,12 +290,12 @@ ee:
 
 
                             If I = 0 Then
-                                gr.DrawLine(New Pen(Color.Orange, 2), OffX(pt11, 4), OffX(pt22, 4))
+                                gr.DrawLine(New Pen(Drawing.Color.Orange, 2), OffX(pt11, 4), OffX(pt22, 4))
                                 If psm_acad_Global.Fmain_ IsNot Nothing Then gr.DrawString((SAMO_CNT + 2).ToString & "сп.", psm_acad_Global.Fmain_.Font, Brushes.Black, CType(pt11, PointF))
                             End If
-                            gr.DrawLine(New Pen(Color.Orange, 2), pt11, pt22)
+                            gr.DrawLine(New Pen(Drawing.Color.Orange, 2), pt11, pt22)
                             If I = SAMO_CNT - 1 Then
-                                gr.DrawLine(New Pen(Color.Orange, 2), OffX(pt11, -4), OffX(pt22, -4))
+                                gr.DrawLine(New Pen(Drawing.Color.Orange, 2), OffX(pt11, -4), OffX(pt22, -4))
                             End If
                         Next
                     End If

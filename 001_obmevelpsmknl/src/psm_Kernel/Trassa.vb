@@ -1,30 +1,20 @@
 Imports System.ComponentModel
 Imports System.Drawing.Design
-Imports psm_acad_Comm
 Imports System.Collections.Concurrent
-Imports psm_atm_comm.pos
 Imports System.IO
-Imports obmevel.psm_dc.Resurs_prices
-Imports psm_atm_comm
 Imports System.Linq
 Imports System.IO.Compression
 Imports System.Text
 Imports System.Xml.Serialization
 Imports System.Windows.Forms
-Imports psm_uni_comm.psm_Universal_Sec
-Imports psm_atm_comm.psm_atm_objects
-Imports obmevel.psm_u_data
+Imports psm_u_data
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_Kernel.communics
-Imports obmevel.psm_dc
 Imports obmevel.psm_knl.psm_Kernel.Pikets
 Imports obmevel.psm_knl.psm_User
-Imports psm_atm_comm.psm_atmDataBase
 Imports obmevel.psm_knl.psm_User.functions
 Imports obmevel.psm_knl.psm_Kernel
-Imports obmevel.psm_knl.psm_Global.psm_ler_comm
 Imports obmevel.psm_knl.psm_pos_classes
-Imports obmevel.psm_doc
 Imports obmevel.psm_knl.psm_pos
 
 
@@ -36,14 +26,10 @@ Namespace psm_Kernel
 
 
 #Region "variables"
-        Public _SHAPKA_W As Double
-        Public _SHAPKA_H As Double
 
         <XmlIgnore()>
         Public CanSave As Boolean
 
-        <XmlIgnore()>
-        Public MyGrp As List(Of Trassa)
 
 
         Private _DeveloperOrg As String
@@ -52,23 +38,15 @@ Namespace psm_Kernel
         Private _SelectTree As Boolean
 
 
-        <XmlIgnore()>
-        Public EditDateFile As Date
 
 
         <Browsable(False)>
         <XmlIgnore()>
         Public GreenLines As List(Of piket)
 
-        <XmlIgnore()>
-        Public pz As List(Of RegionColor)
 
 
-        <XmlIgnore()>
-        Public PosContolrH() As Double
 
-        Private Cnt_Trb As Integer
-        Private dst_Trb As String
 
         <Browsable(False)>
         Public MyDWGPlanFileName As String
@@ -77,11 +55,6 @@ Namespace psm_Kernel
         Private GGCC As Integer
         Private _pikmode As String
         Private SelectZAL As Integer
-        Private _HZalojenieControl As Integer
-        Private _perLock As String
-        Private _Zaglushka As String
-        Private _typeConnect As String
-        Public isNotFirstCalc As Boolean
         Public allredLines As List(Of piket)
         Public allgeoLines As List(Of piket)
         Public allingLines As List(Of piket)
@@ -89,36 +62,14 @@ Namespace psm_Kernel
         Public geoforPLN As List(Of piket)
         Public ingforPLN As List(Of piket)
         Public virtualZemHandleObj As String
-        Public RangeBlackGround As piket
-        Public OldTypeComm As String
-        Public SetEdit As Short
-        Public AXE As piket
-        Public _UGor As Double
-        Public TrassaPiket As piket
-        Public _Uklon As Double
-        Public ms As piket
-        Public RelefLines As arrPikets
         Public Ords As piket
-        Public HarPnts As arrPikets
 
-        <XmlIgnore()>
-        Public HarPntsZem As arrPikets
 
-        Public _globalDia As Integer
         Public MakeInvertMode As Integer
 
-        ''' <summary>
-        ''' Excluded from both binary and XML serialization.
-        ''' </summary>
-        <NonSerialized()>
-        <XmlIgnore()>
-        Public _StatImg As StatusImageProfil
 
-        Public SelectIndexPrTruba As Integer
         Public CanSelectPeres As Communic
-        Public CanSelectPeresID As String
         Public GetEditPeres As Communic
-        Public GetEditPeresID As String
         Public GetEditPlanPos As Point3d
         Public GetEditComm As Communic
 
@@ -128,37 +79,23 @@ Namespace psm_Kernel
         Public posTrs As posTrassa
         Public posID As String
 
-        <XmlIgnore()>
-        Public Arch_Settings As String
 
         Private _lastPubTime As Date
         Private _AuName As String
         Private _AutoUpdate As String
-        Private _cols As Communics
         Private _flLastEdit As String
         Private _HStartEx As String
         Private _HEndEx As String
-        Private _invertMake As String
         Private _Shapka As Shap
         Private _OFS As CLSOFFSETS
-        Private _OutShap As String
-        Private _pereses As Communics
-        Private _povs As ObjPoverhs
         Private _defprSec As obmevel.psm_knl.psm_uni_Sec.psm_Universal_Sec
         Private _pubFile As String
         Private _Pname As String
-        Private _ShapName As String
-        Private _trbs As Communics
-        Private _TypeComm As String
-        Private _xmlRL As Pikets
         Private _ZakName As String
-        Public _MaxZemVal As Double
         Private _dobavkaLEN As Double
         Private _startID As String
-        Private _Edit_dobavkaLEN As String
         Private _StartNuUgol As Short
         Private _NameGrp As String
-        Private _Server_Lock As String
         Private _remSol As Boolean
 
         <XmlIgnore()>
@@ -167,28 +104,14 @@ Namespace psm_Kernel
         <XmlIgnore()>
         Public acad_Db As Object
 
-        Private SolName As String
         Private _GRName As String
-        Private _Type_Otm As String
-        Private _purp As String
-        Private gnbPik As piket
         Public VirtualAXE As Integer
-        Private _gnbGlobalDia As Integer
         Private _GNBStartUklon As Double
-        Public _GNBHag As Double
         Private _gnbUkl As Double
         Public _GNB_USTAVKA As Double
-        Private _WorkR As Double
-        Private _gnbtCount As Integer
         Public _GNB_DFut As Double
-        Public _INDEX_PIK As String
-        Public gnbSelectIndex As Integer
-        Public ControlSPnt As arrPikets
         Private _Suff As String
-        Private _LstInd As Integer
 
-        <XmlIgnore()>
-        Public Para_TrnOtvs As Object
 
 
 #End Region

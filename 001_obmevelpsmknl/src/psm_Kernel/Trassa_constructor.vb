@@ -1,5 +1,3 @@
-Imports obmevel.psm_acad.psm_acad_Global
-Imports obmevel.psm_knl.psm_Kernel.psm_vallevo_konstructor
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_Kernel
 Imports System.Drawing.Drawing2D

@@ -16,9 +16,9 @@ Public Class Trasses
         ' A well numbered "!" is never added to the shared list.
         If col.Col_Number = "!" Then Exit Sub
 
-        Dim FindCol = psm_Global.psm_Vars.DataBaseVallevo().Find(Function(x) x.Col_Number = col.Col_Number) ' поиск по имени в базе Колодцев.
+        Dim FindCol = psm_Global.psm_Vars.DataBaseVallevo.Find(Function(x) x.Col_Number = col.Col_Number) ' поиск по имени в базе Колодцев.
         If FindCol Is Nothing Then
-            psm_Global.psm_Vars.DataBaseVallevo().Add(col)
+            psm_Global.psm_Vars.DataBaseVallevo.Add(col)
         Else
             Exit Sub
         End If
@@ -29,10 +29,10 @@ Public Class Trasses
     ''' <remarks>Используется при покрытии в СО</remarks>
     Public Sub GET_DATABASE_VALLEVO_ALL()
 
-        If psm_Global.psm_Vars.DataBaseVallevo() Is Nothing Then psm_Global.psm_Vars.DataBaseVallevo() = New List(Of DataColdec)
+        If psm_Global.psm_Vars.DataBaseVallevo Is Nothing Then psm_Global.psm_Vars.DataBaseVallevo = New List(Of DataColdec)
         ' The shared list is cleared first, so repeated calls rebuild it rather than pile up
         ' wells.
-        psm_Global.psm_Vars.DataBaseVallevo().Clear()
+        psm_Global.psm_Vars.DataBaseVallevo.Clear()
 
         For Each trss As Trassa In Me
 

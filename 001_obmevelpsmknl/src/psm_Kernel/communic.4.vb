@@ -1,4 +1,3 @@
-Imports obmevel.psm_AutoCAD
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_uni_Sec
 Imports System.Windows.Forms
@@ -602,7 +601,7 @@ Namespace psm_Kernel
         End Property
 
         'создание объекта стоящего из трех частей(кабель, труба, канализация)
-        Sub New(ByVal _axe As piket, ByVal flisKabel As Boolean, ByVal flisTruba As Boolean, ByVal flisKanal As Boolean, ByVal flisTeleh As Boolean, ByVal flisRect As Boolean)
+        Sub New(ByVal _axe As piket, Optional ByVal flisKabel As Boolean = False, Optional ByVal flisTruba As Boolean = False, Optional ByVal flisKanal As Boolean = False, Optional ByVal flisTeleh As Boolean = False, Optional ByVal flisRect As Boolean = False)
             AXE = _axe
             _IsKabel = flisKabel
             _IsTruba = flisTruba
@@ -901,7 +900,7 @@ Namespace psm_Kernel
             _IsRect = False
         End Sub
 
-        Function GetPrevTrb(ByVal count As Integer) As Communic
+        Function GetPrevTrb(Optional ByVal count As Integer = 1) As Communic
             Dim colIdx = IndexColl
             Try
                 ' Any failure, such as no MyTrassa or an index out of range, gives Nothing.

@@ -1,34 +1,20 @@
 Imports System.Xml.Serialization
 Imports System.ComponentModel
-Imports obmevel.psm_acad
-Imports obmevel.psm_acad.psm_acad_Global
 Imports obmevel.psm_knl.psm_uni_Sec
 Imports obmevel.psm_knl.sys_prFilter
-Imports obmevel.psm_utils
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_function_system
 Imports obmevel.psm_knl.psm_User.functions
-Imports obmevel.psm_knl.psm_User.Macros
-Imports obmevel.psm_acad.psm_acad_Global_ConvertData
-Imports obmevel.psm_knl.psm_GlobalProfilOnly
 
 
 Namespace psm_Kernel
 
     Partial Public Class Communic
         Inherits sys_filter_propertyBase
-        <XmlIgnore()> _
-        Public SecExist As psm_cfunc.NetWork_Sec
-        <XmlIgnore()> _
-        Public Osnovanie As String
 
 
-        <XmlIgnore()> _
-        Public MyTrassa As Trassa
         'Добавил характеристики сечений
 
-        <XmlIgnore()> _
-        Private _reds As Object
         ''' <summary>
         ''' The first match wins, so the order of checks decides the result when several apply:
         ''' chamber, then casing with GetDF &gt; 0, then concrete sleeve with both sizes above zero,

@@ -374,6 +374,14 @@ Namespace psm_Kernel
                 pH1 = Value
             End Set
         End Property
+        ''' <summary>
+        ''' Height of the first mark, H1.H.
+        ''' </summary>
+        <Browsable(False), Xml.Serialization.XmlIgnore> Public ReadOnly Property H As Double
+            Get
+                Return pH1.H
+            End Get
+        End Property
 
         Private pH2 As descrH
         Public Property H2() As descrH
@@ -490,7 +498,7 @@ Namespace psm_Kernel
         ''' <summary>
         ''' pbase is set but pLastBase is not. From ptempl only the ID is taken.
         ''' </summary>
-        Public Sub New(ByVal Newx As Double, ByVal Newy As Double, Optional ByVal newH1 As descrH = Nothing, Optional ByVal newH2 As descrH = Nothing, Optional ByVal newbase As piket = Nothing, Optional ByVal ptempl As piket = Nothing, Optional ByVal MyName As String = "", Optional _is100 As Boolean = False)
+        Public Sub New(ByVal Newx As Double, Optional ByVal Newy As Double = 0, Optional ByVal newH1 As descrH = Nothing, Optional ByVal newH2 As descrH = Nothing, Optional ByVal newbase As piket = Nothing, Optional ByVal ptempl As piket = Nothing, Optional ByVal MyName As String = "", Optional _is100 As Boolean = False)
             Me.is100 = _is100
             x = Newx
             y = Newy

@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Drawing.Drawing2D
-Imports obmevel.psm_atm.ps_Zametka
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_Global.psm_Vars
 Imports obmevel.psm_knl.sys_prFilter

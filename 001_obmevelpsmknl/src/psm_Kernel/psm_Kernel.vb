@@ -3,8 +3,6 @@ Imports System.Drawing
 Imports obmevel.psm_knl.sys_prFilter
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_acad_Global
-Imports obmevel.psm_knl.psm_Visual
-Imports obmevel.psm_knl.psm_ADC
 
 
 Namespace psm_Kernel

@@ -2,8 +2,6 @@ Imports System.Drawing.Design
 Imports obmevel.psm_knl.sys_prFilter
 Imports obmevel.psm_knl.psm_Global
 
-Imports obmevel.psm_knl.psm_Kernel.psm_Knl__TrassaClass
-Imports obmevel.psm_knl.psm_objects
 Imports System.ComponentModel
 
 Namespace psm_Kernel
@@ -19,7 +17,7 @@ Public Class CustomCollection
     Private _vis As Boolean
 
     Private _BinaryTypeFile As String
-    Public Sub New(c As Integer, BinType As String, visibleDialogDataSouurce As Boolean, Source As String)
+    Public Sub New(c As Integer, BinType As String, Optional visibleDialogDataSouurce As Boolean = False, Optional Source As String = "")
         _BinaryTypeFile = BinType
         _vis = visibleDialogDataSouurce
         _c = c

@@ -4,7 +4,7 @@ Imports System.Drawing.Design
 Imports System.Xml.Serialization
 Imports System.Text
 Imports obmevel.psm_knl.sys_prFilter
-Imports obmevel.psm_u_data.StringExtension
+Imports psm_u_data.StringExtension
 
 Namespace psm_Kernel
 Public Module TRS_FUNC

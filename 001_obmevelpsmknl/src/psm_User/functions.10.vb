@@ -1,9 +1,6 @@
 Imports obmevel.psm_knl.psm_Global.psm_Vars
-Imports obmevel.psm_dc
 Imports obmevel.psm_knl.psm_Kernel
-Imports obmevel.psm_atm
 Imports System
-Imports obmevel.psm_knl.psm_Global.psm_Tools
 
 Namespace psm_User
 Partial Public Class functions
@@ -158,10 +155,10 @@ Partial Public Class functions
 	''' <summary>
 	''' Каталог в БД по имени
 	''' </summary>
-	Public Shared Function Get_DB_Catalog_ByName(ByVal catName As String) As obmevel.psm_dc.psm_dbCatalog
+	Public Shared Function Get_DB_Catalog_ByName(ByVal catName As String) As obmevel.psm_knl.psm_dbCatalog
 		' The first case-insensitive match wins. The result is Nothing when the list is absent or
 		' has no match.
-		Dim ret As obmevel.psm_dc.psm_dbCatalog = Nothing
+		Dim ret As obmevel.psm_knl.psm_dbCatalog = Nothing
 		If Not GlobalDB_.GetListGlobalCatalogs Is Nothing Then
 			With GlobalDB_.GetListGlobalCatalogs
 				For i As Integer = 0 To .Count - 1

@@ -472,7 +472,7 @@ LabSortcc:
             End Try
             msg = ""
             For i As Integer = 0 To Get_remote_secFrom_trassa.Count - 1
-                msg += Get_remote_secFrom_trassa(i).Name & vbCrLf
+                msg += Get_remote_secFrom_trassa.Item(i).Name & vbCrLf
             Next
             If msg = "" Then Exit Function
             ' This strips the trailing line break, so "A" & vbCrLf & "B" & vbCrLf becomes "A" &

@@ -1,8 +1,6 @@
 Imports obmevel.psm_knl.psm_Kernel
 Imports obmevel.psm_knl.psm_Global
 Imports System.Math
-Imports obmevel.psm_atm.PUB
-Imports obmevel.psm_knl.SortEx
 Imports obmevel.psm_knl.psm_User
 
 Namespace psm_User

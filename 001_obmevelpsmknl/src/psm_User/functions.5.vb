@@ -1,8 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports obmevel.psm_atm.psm_Base
-Imports obmevel.psm_atm.psm_Base.MathEx
 Imports obmevel.psm_knl.psm_Kernel
 Imports obmevel.psm_knl.psm_Global
 

@@ -1,14 +1,10 @@
-Imports psm_dc
 Imports System.IO
 Imports System.Text
 Imports obmevel.psm_knl.psm_uni_Sec
-Imports obmevel.psm_knl.psm_tree_construction
 Imports psm_sys
 Imports obmevel.psm_knl.psm_Global
 Imports obmevel.psm_knl.psm_Kernel
 Imports obmevel.psm_knl.Sec_Clsses
-Imports obmevel.psm_knl.psm_ATM
-Imports obmevel.util.mjson
 Imports System.Windows.Forms
 
 Namespace psm_User

@@ -1,11 +1,7 @@
 Imports System.Windows.Forms
-Imports psm_atm.psm_atm_class.psm_Collision
-Imports psm_atm.psm_atm_class
 
-Imports psm_dc.AttrOption
 Imports obmevel.psm_knl.psm_Kernel
 Imports Kernel = obmevel.psm_knl.psm_Kernel
-Imports obmevel.psm_knl.psm_User.functions.Messages_functions
 Imports System.Linq
 
 Namespace psm_User

@@ -1,8 +1,6 @@
 Imports obmevel.psm_knl.psm_Kernel
 Imports obmevel.psm_knl.psm_Kernel.piket
 Imports System.Math
-Imports obmevel.psm_knl.NIZ_namesp
-Imports obmevel.psm_knl.psm_Kernel.Bor_Mod
 
 Namespace psm_pos_classes
 Public Class psm_pos_function

@@ -3,7 +3,6 @@ Imports System.Xml.Serialization
 Imports obmevel.psm_knl.Sec_Clsses
 Imports obmevel.psm_knl.psm_Kernel
 Imports obmevel.psm_knl.psm_Global
-Imports obmevel.psm_knl.psm_Global.mQdocTools
 Imports obmevel.psm_knl.sys_prFilter
 Namespace psm_uni_Sec
 <Serializable(), TypeConverterAttribute(GetType(ExpandableObjectConverter))>
@@ -239,7 +238,7 @@ Public Class SecTruba
         'V0.1.5324
 
     End Sub
-    Public Sub UpdateDist(SetDefDist As Boolean)
+    Public Sub UpdateDist(Optional SetDefDist As Boolean = False)
         Dim ldhRadIzoL As Integer = trbD(1) / 2
         Dim lDSPrev As Integer = 0
         Dim lDSnext As Integer = 0
@@ -415,7 +414,7 @@ Public Class SecTruba
     Private Function _CreateArray(ByVal ParamArray a() As Integer) As Integer()
         Return a
     End Function
-    Public Function trbD(ByVal Izo As Integer, Optional NotFular As Boolean = False) As Integer 'Данная функция возвращает диаметр трубы, если Nothing, то диаметр трубопровода,или футляра,если 0 то изоляции слева, если 1 то изоляции справа.
+    Public Function trbD(Optional ByVal Izo As Integer = 0, Optional NotFular As Boolean = False) As Integer 'Данная функция возвращает диаметр трубы, если Nothing, то диаметр трубопровода,или футляра,если 0 то изоляции слева, если 1 то изоляции справа.
         Try
             ' A casing diameter above zero replaces the insulation diameter for index 1 unless
             ' NotFular is set; with "159:250" and FUT_DIAMETR 400, trbD(1) is 400.

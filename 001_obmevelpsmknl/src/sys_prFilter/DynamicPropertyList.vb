@@ -3,7 +3,6 @@ Imports System.ComponentModel
 Imports obmevel.psm_knl.psm_uni_Sec
 Imports obmevel.psm_knl.psm_Kernel
 Imports obmevel.psm_knl.psm_Global
-Imports obmevel.psm_knl.[Shared]
 Imports obmevel.psm_knl.Sec_Clsses
 Imports obmevel.psm_knl.psm_User
 
