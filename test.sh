@@ -10,9 +10,13 @@ for t in tests/*/; do
   n=$(basename "$t")
   [ -f "bin/$n.dll" ] && dlls+=("bin/$n.dll")
 done
+: > /tmp/psm_test.log
+rc=0
 set +e
-xvfb-run -a mono "$XUNIT" "${dlls[@]}" -noshadow 2>&1 | tee /tmp/psm_test.log
-rc=${PIPESTATUS[0]}
+for d in "${dlls[@]}"; do   # one assembly a run: Mono crashes when one runner process takes several
+  xvfb-run -a mono "$XUNIT" "$d" -noshadow 2>&1 | tee -a /tmp/psm_test.log
+  [ "${PIPESTATUS[0]}" -eq 0 ] || rc=1
+done
 set -e
 awk '/Total:/ {for(i=1;i<=NF;i++){if($i=="Total:")t+=$(i+1); if($i=="Failed:")f+=$(i+1); if($i=="Errors:")e+=$(i+1); if($i=="Skipped:")s+=$(i+1)}}
      END {gsub(",","",t); printf "%d passed, %d failed, %d skipped\n", t-f-e-s, f+e, s}' /tmp/psm_test.log

@@ -1,4 +1,6 @@
 using obmevel.psm_knl;
+using psm_User = obmevel.psm_knl.psm_User;
+using psm_Global = obmevel.psm_knl.psm_Global;
 using System;
 using System.Collections.Generic;
 using System.Linq;

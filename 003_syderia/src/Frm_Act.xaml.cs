@@ -7,7 +7,6 @@ using System.Windows.Media.Imaging;
 using System.Windows.Media.TextFormatting;
 using System.Globalization;
 using System.Windows.Documents;
-using syderia.Gnb;
 using System.Runtime.ExceptionServices;
 using System.Windows.Controls.Primitives;
 

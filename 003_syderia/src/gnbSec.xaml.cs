@@ -1,4 +1,3 @@
-using syderia.Gnb;
 using System;
 using System.Windows;
 using System.Windows.Controls;

@@ -12,9 +12,11 @@ using obmevel.psm_knl.psm_Global;
 using obmevel.psm_knl.psm_User;
 using static obmevel.psm_knl.psm_User.functions;
 using Exception = System.Exception;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 
 
 
+namespace psm_cfunc {
 public partial class psm_connamds_F
 {
 
@@ -790,4 +792,5 @@ public partial class psm_connamds_F
         }
         return result;
     }
+}
 }

@@ -6,10 +6,11 @@ using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.Runtime;
 using obmevel.psm_knl;
 using System.Windows.Forms;
-using psm_sharedmemory;
 using obmevel;
 using psm_cfunc;
+using psm_knl = obmevel.psm_knl;
 
+namespace psm_cfunc {
 public partial class psm_connamds_F
 {
 	
@@ -607,4 +608,5 @@ public void Add_ListTT(Database db,HashSet<TextStyleTableRecord>tss)
         }
         return double.TryParse(stmp.Trim(), out v);
 	}
+}
 }

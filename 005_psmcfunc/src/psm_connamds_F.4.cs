@@ -7,17 +7,13 @@ using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.GraphicsInterface;
 using Autodesk.AutoCAD.Runtime;
 using cartogramma_Earth_AutoCAD;
-using ClassBMP;
 using midavan;
 using obmevel;
 using obmevel.psm_knl;
 using obmevel.psm_knl.psm_Global;
 using obmevel.psm_knl.psm_Kernel;
-using obmevel_atm;
 using milevo;
-using milevo.ThreadingTask;
 using psm_cfunc;
-using psm_dc;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -25,20 +21,18 @@ using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
-using Xbim.Common;
-using Xbim.Common.Exceptions;
 
-using Xbim.IO.Memory;
-using Xbim.Step21.Parser;
 
 using Application = Autodesk.AutoCAD.ApplicationServices.Core.Application;
 using Exception = System.Exception;
 using Polyline = Autodesk.AutoCAD.DatabaseServices.Polyline;
 using Region = Autodesk.AutoCAD.DatabaseServices.Region;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
   
 
  
 
+namespace psm_cfunc {
 public partial class psm_connamds_F
 {
     // тестовая команда для вызова проверки пересечения прямоугольников
@@ -844,4 +838,5 @@ public partial class psm_connamds_F
 
 
     #endregion
+}
 }

@@ -7,6 +7,7 @@ using System.Linq;
 using System.Windows.Forms;
 using obmevel.psm_knl.Sec_Clsses;
 
+namespace psm_cfunc {
 public partial class psm_connamds_F
 {
     #region Угол между центрами двух окружностей
@@ -788,4 +789,5 @@ public partial class psm_connamds_F
         return null;
     }
     #endregion
+}
 }

@@ -4,7 +4,6 @@ using System.Windows.Forms;
 using Autodesk.AutoCAD.Runtime;
 using milevo;
 using System.IO;
-using psm_knl_v_2._0._0._1;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Colors;
@@ -16,6 +15,7 @@ using System.Text;
 
 
 
+namespace psm_cfunc {
 public partial class psm_connamds_F
 {
     [CommandMethod("PSM_ML_COPY")]
@@ -763,4 +763,5 @@ public partial class psm_connamds_F
         }
          milevo.acad_Func.add_Ents(KadastrShema.ents,false);
     }
+}
 }

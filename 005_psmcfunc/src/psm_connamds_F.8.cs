@@ -4,8 +4,6 @@ using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Internal;
 using Autodesk.AutoCAD.Runtime;
-using psm_atm;
-using psm_dc;
 using psm_cfunc;
 using System;
 using System.Collections.Generic;
@@ -14,7 +12,10 @@ using System.IO;
 using obmevel;
 using obmevel.psm_knl;
 using System.Windows.Forms;
+using psm_knl = obmevel.psm_knl;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 
+namespace psm_cfunc {
 public partial class psm_connamds_F
 {
     /// <summary>
@@ -662,4 +663,5 @@ public partial class psm_connamds_F
         add_polyLine3d(p3c, db, "");
     }
 
+}
 }

@@ -8,7 +8,10 @@ using obmevel.psm_knl.psm_Kernel;
 using milevo;
 using System;
 using System.Collections.Generic;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 
+namespace psm_cfunc {
 public partial class psm_connamds_F
 {
 	/// <summary>
@@ -393,4 +396,5 @@ public partial class psm_connamds_F
 		Loacal_lineyka(xmin, 0.25, htl, ymin, ymax + 1, mv);
 		return htl;
 	}
+}
 }

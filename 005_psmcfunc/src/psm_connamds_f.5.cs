@@ -11,9 +11,8 @@ using Autodesk.AutoCAD.EditorInput;
 using obmevel.psm_knl.psm_Global;
 using obmevel.psm_knl.psm_Kernel;
 using System.IO;
-using obmevel.psm_knl.psm_acad_Global;
+using static obmevel.psm_knl.psm_acad_Global;
 using System.Windows.Forms;
-using psm_functions;
 using System.Data.Odbc;
 using System.Data.SqlClient;
 using System.Globalization;
@@ -22,15 +21,13 @@ using System.Xml.Linq;
 using milevo;
 using psm_data_panshet;
 using static milevo.acad_Func;
-using obmevel_test;
-using psm_reinforcement;
 using Autodesk.AutoCAD.GraphicsSystem;
 using Autodesk.AutoCAD.EditorInput.AcadCustom;
-using psm_docking;
-using psm_data_react;
 using System.Management;
 using psm_cfunc;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 
+namespace psm_cfunc {
 public partial class psm_connamds_F
 {
 	[CommandMethod("PSM_TRS_VDS_SHEMA_DIA")]
@@ -817,4 +814,5 @@ public partial class psm_connamds_F
 		double vy = p2.Y - p1.Y;
 		return (Math.Atan2(vy, vx));
 	}
+}
 }

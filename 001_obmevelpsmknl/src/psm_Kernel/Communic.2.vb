@@ -159,7 +159,7 @@ Namespace psm_Kernel
         <System.Xml.Serialization.XmlIgnore>
         Public _Selected As Boolean
         Public futlar As Communic
-        Private _gb As Object
+        Private _gb As Object = New Gabarit
         Private _EditPikets As Boolean
         Public _EH1 As Otmetka
         Public _EH2 As Otmetka

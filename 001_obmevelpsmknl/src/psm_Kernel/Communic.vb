@@ -373,6 +373,26 @@ Namespace psm_Kernel
 
         End Sub
 
+        ''' <summary>
+        ''' Рисуем контрольную трубку: от верха футляра в точке posX1 (со сдвигом LX/RX, как в
+        ''' GetLenH) до земли.
+        ''' </summary>
+        Public Sub Ctrb_Draw(gr As Graphics, trb As Communic)
+            Try
+                _MyObj = trb
+                Dim DH = 0
+                Try
+                    DH = trb.prFut.LX
+                    If trb.AXE.base.H1.H > trb.AXE.H1.H Then DH = -trb.prFut.RX
+                Catch ex As Exception
+                End Try
+                Dim myPk = trb.AXE.x + (_posX1 + DH) / 1000
+                Dim h1 = trb.AXE.pGetCurrentH(myPk, False).H1.H + trb.prFut.GetDF() / 2000
+                Trassa.draw_gnb_control_trubka(trb.MyTrassa, New piket(myPk, h1, Nothing, Nothing, Nothing, Nothing, "", False), gr, _cntDia)
+            Catch ex As Exception
+            End Try
+        End Sub
+
 
         ''' <summary>
         ''' An empty string leaves the collapsed row in the property grid blank.

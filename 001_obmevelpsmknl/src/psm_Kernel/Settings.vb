@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Drawing
-Imports System.Globalization
 Imports System.Xml.Serialization
 Imports obmevel.psm_knl.sys_prFilter
 

@@ -5,7 +5,6 @@ using obmevel.psm_knl;
 using obmevel.psm_knl.psm_Global;
 using obmevel.psm_knl.psm_Kernel;
 using psm_cfunc;
-using psm_dc;
 using System.Drawing.Imaging;
 using System.Threading;
 using System.Management;
@@ -554,7 +553,6 @@ namespace BackgroundProcess
 
         #region Запись данных о треугольнике
 
-        [CommandMethod("Set_XC_Trg")]
         public void acadnet_Treang_SetXdata(ref piket trg, bool flRed, ref Document doc)
         {
             int[] dataType = {  1001,

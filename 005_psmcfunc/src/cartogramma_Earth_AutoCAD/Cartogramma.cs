@@ -7,7 +7,6 @@ using System.Net;
 using System.Dynamic;
 
 using obmevel.psm_knl;
-using obmevel.psm_atm;
 using milevo;
 
 using Autodesk;
@@ -18,6 +17,7 @@ using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.Colors;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 
 namespace cartogramma_Earth_AutoCAD
 {

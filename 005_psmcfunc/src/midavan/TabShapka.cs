@@ -9,6 +9,7 @@ using System.Windows.Forms;
 using Autodesk.AutoCAD.Colors;
 
 using psm_cfunc;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 namespace midavan
 {
     [Serializable]

@@ -15,6 +15,7 @@ using obmevel.psm_knl.psm_Kernel;
 using obmevel.psm_knl.psm_Global;
 using psm_cfunc;
 using Application = Autodesk.AutoCAD.ApplicationServices.Core.Application;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 namespace milevo
 {
 	public static class acad_Func

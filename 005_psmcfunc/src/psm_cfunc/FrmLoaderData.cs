@@ -3,9 +3,8 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
-using obmevel.psm_dc;
 using obmevel.psm_knl;
-using psm_atm;
+using psm_Global = obmevel.psm_knl.psm_Global;
 
 namespace psm_cfunc {
     /// <summary>

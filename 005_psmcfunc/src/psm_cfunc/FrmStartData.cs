@@ -9,6 +9,7 @@ using milevo;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 namespace psm_cfunc
 {
     public class FrmStartData:Form

@@ -4,6 +4,8 @@ using System.Collections.Generic;
 using System.Linq;
 using Autodesk.AutoCAD.Geometry;
 using System.Windows.Forms;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
+using psm_Global = obmevel.psm_knl.psm_Global;
 
 namespace psm_cfunc
 {

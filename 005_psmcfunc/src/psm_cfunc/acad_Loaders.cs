@@ -66,15 +66,15 @@ namespace psm_cfunc
 
                     // Keys are the index in Names, not a running count, so skipped entries leave
                     // gaps: Names "a.opsm", "b.txt", "c.rsur" store keys "0" and "2".
-                    if (psm_sys.isFileType(Names[i], ".opsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
-                    if (psm_sys.isFileType(Names[i], ".rpsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
-                    if (psm_sys.isFileType(Names[i], ".tpsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
-                    if (psm_sys.isFileType(Names[i], ".cpsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
-                    if (psm_sys.isFileType(Names[i], ".ppsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
-                    if (psm_sys.isFileType(Names[i], ".gpsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
-                    if (psm_sys.isFileType(Names[i], ".ipsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
-                    if (psm_sys.isFileType(Names[i], ".tsur")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
-                    if (psm_sys.isFileType(Names[i], ".rsur")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".opsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".rpsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".tpsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".cpsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".ppsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".gpsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".ipsm")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".tsur")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
+                    if (global::psm_sys.isFileType(Names[i], ".rsur")) dwg_loader.acadnet_Xrecord_Set_String(Reg, i.ToString(), Names[i], acCurDb, false);
                 }
             }
         }

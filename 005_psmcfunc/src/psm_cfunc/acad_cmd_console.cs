@@ -11,6 +11,8 @@ using System.IO;
 using System;
 using System.Windows.Forms;
 using System.Runtime.InteropServices;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
+using psm_Global = obmevel.psm_knl.psm_Global;
 
 namespace psm_cfunc
 {

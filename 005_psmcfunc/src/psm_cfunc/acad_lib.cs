@@ -271,10 +271,10 @@ namespace psm_cfunc
 
                 var entCln = (cron1.Clone() as Entity);
                 var la1 = (entCln as Line).StartPoint;
-                entCln.add_Ent();
+                acad_Func.add_Ent(entCln);
                 var cr2 = new Circle(la1, Vector3d.ZAxis, 25);
                 cr2.ColorIndex = pl.ColorIndex;
-                cr2.add_Ent();
+                acad_Func.add_Ent(cr2);
                 q++;
             }
             return first;

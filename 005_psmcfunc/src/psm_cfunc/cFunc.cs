@@ -10,6 +10,7 @@ using System.IO.Compression;
 using Autodesk.AutoCAD.Geometry;
 using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 using System.Dynamic;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 
 
 namespace psm_cfunc

@@ -7,6 +7,7 @@ using obmevel.psm_knl.psm_Global;
 using Autodesk.AutoCAD.Runtime;
 using milevo;
 using static obmevel.psm_knl.psm_User.functions;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 
 namespace psm_cfunc
 {

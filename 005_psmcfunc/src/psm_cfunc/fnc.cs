@@ -9,10 +9,9 @@ using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Colors;
 using obmevel.psm_knl;
-using obmevel.psm_dc;
-using obmevel.psm_atm;
 using Autodesk.AutoCAD.Runtime;
 using AcApp = Autodesk.AutoCAD.ApplicationServices.Core.Application;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 
 
 namespace psm_cfunc

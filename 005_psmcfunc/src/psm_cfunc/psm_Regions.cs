@@ -6,6 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.InteropServices.ComTypes;
+using psm_knl = obmevel.psm_knl;
 
 
 namespace psm_cfunc

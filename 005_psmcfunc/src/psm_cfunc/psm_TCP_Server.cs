@@ -3,6 +3,7 @@ using System.Net.Sockets;
 using System.Windows.Forms;
 using Autodesk.AutoCAD.DatabaseServices;
 using obmevel.psm_knl;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 
 namespace psm_cfunc
 {

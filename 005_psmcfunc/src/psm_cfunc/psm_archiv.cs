@@ -27,6 +27,7 @@ using Autodesk.AutoCAD.Geometry;
 using milevo;
 using obmevel.psm_knl.psm_Kernel;
 using obmevel.psm_knl.psm_Global;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 
 namespace psm_cfunc
 {

@@ -13,13 +13,6 @@ using obmevel.psm_knl.psm_Kernel;
 using obmevel.psm_knl.psm_Global;
 
 
-using Xbim.Ifc;
-using Xbim.Ifc4.Kernel;
-using Xbim.Ifc4.ProcessExtension;
-using Xbim.Ifc4.ProductExtension;
-using Xbim.Ifc4.SharedBldgElements;
-using Xbim.Ifc4.TopologyResource;
-using Xbim.Common.Geometry;
 using System.Windows.Forms;
 
 using System.Management;
@@ -27,6 +20,7 @@ using Autodesk.AutoCAD.Colors;
 using System.Drawing;
 
 using milevo;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 
 
 namespace psm_cfunc

@@ -9,11 +9,11 @@ using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.Geometry;
 
 using milevo;
-using obmevel.psm_atm;
 using obmevel.psm_knl.psm_Kernel;
 using obmevel.psm_knl.psm_Global;
 
 using acad = Autodesk.AutoCAD.ApplicationServices.Application;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 
 namespace psm_cfunc
 {
@@ -23,7 +23,6 @@ namespace psm_cfunc
     /// </summary>
     public class psm_commands
     {
-        [CommandMethod("IXVADEX_COVER")]
         public void create_cover()
         {
             int[] diasc = { 1,2,3 };

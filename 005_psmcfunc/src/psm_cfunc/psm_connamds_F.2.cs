@@ -20,18 +20,10 @@ namespace psm_cfunc
 	using obmevel.psm_knl;
 	using obmevel.psm_knl.psm_Global;
 	using obmevel.psm_knl.psm_Kernel;
-	using obmevel.psm_knl.psm_UI;
-	using obmevel.psm_dc;
 
-	using opt = obmevel.psm_knl.psm_Kernel.psm_Options;
-	using pp = obmevel.psm_knl.psm_Kernel.psm_Projects;
 
-	using curv = obmevel.psm_knl.psm_Kernel.psm_Curve;
-	using obj = obmevel.psm_knl.psm_Kernel.psm_Geometry_Objects;
-	using osn = obmevel.psm_knl.psm_Kernel.psm_Geometry_Objects.obj_Region.path_Sector;
-	using geom = obmevel.psm_knl.psm_Kernel.psm_Geometry;
 	using milevo;
-	using obmevel.psm_knl.psm_Kernel.sys_Trace;
+	using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 //-----------------------------------------------------------------------------------------
 public partial class psm_connamds_F{
 	[CommandMethod("PSM_GET_AREA_1")]

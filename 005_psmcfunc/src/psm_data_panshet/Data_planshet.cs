@@ -1,4 +1,3 @@
-using psm_u;
 using System;
 
 

@@ -7,7 +7,6 @@ using System.Linq;
 using System.Transactions;
 using System.Windows.Documents;
 using System.Windows.Media.Media3D;
-using Xbim.Common.Metadata;
 using static System.Net.Mime.MediaTypeNames;
 
 namespace psm_project
