@@ -600,7 +600,7 @@ public partial class psm_connamds_F
 
                 Region reg2 = cartogramma_Earth_AutoCAD.acadfunc.Polyline_To_Region(crFig.quPL);
 
-                bool Ok = cartogramma_Earth_AutoCAD.acadfunc.BoolSubstrackt(reg1, reg2, ref crFig);
+                bool Ok = cartogramma_Earth_AutoCAD.acadfunc.BoolSubstrackt(reg1, reg2, ref crFig, false);
 
                 // Only squares that BoolSubstrackt reports as kept are stored; other cells of
                 // figuras stay null.

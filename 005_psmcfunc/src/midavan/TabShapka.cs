@@ -10,6 +10,7 @@ using Autodesk.AutoCAD.Colors;
 
 using psm_cfunc;
 using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
+using melrevio;
 namespace midavan
 {
     [Serializable]

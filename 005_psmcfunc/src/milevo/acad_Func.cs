@@ -533,6 +533,34 @@ namespace milevo
 			}
 			return ret;
 		}
+		/// <summary>
+		/// Adds the layer when it is missing and returns its name, so callers can assign it to an
+		/// entity at once; null means there is no open document or database.
+		/// </summary>
+		public static string acadnet_Add_laeyer(string NewName)
+		{
+			Document adoc = Application.DocumentManager.MdiActiveDocument;
+			if (adoc == null) return null;
+			Database adb = adoc.Database;
+			if (adb == null) return null;
+			using (DocumentLock docloc = adoc.LockDocument())
+			{
+				using (Transaction Tr = adb.TransactionManager.StartTransaction())
+				{
+					LayerTable Lt = (LayerTable)Tr.GetObject(adb.LayerTableId, OpenMode.ForWrite);
+					if (!Lt.Has(NewName))
+					{
+						LayerTableRecord Ltr = new LayerTableRecord();
+						Ltr.Name = NewName;
+						if (!Lt.IsWriteEnabled) Lt.UpgradeOpen();
+						Lt.Add(Ltr);
+						Tr.AddNewlyCreatedDBObject(Ltr, true);
+					}
+					Tr.Commit();
+				}
+			}
+			return NewName;
+		}
 		//тестовая отрисовка сечения трассы (ОСТАВИТЬ ТОЛЬКО ДЛЯ ТЕСТОВ, НЕ УДАЛЯТЬ!)
 		[CommandMethod("PSM_TEST_SEC")]
 		public static void COMM_TEST_SEC()
@@ -1999,7 +2027,7 @@ namespace milevo
 		/// ссылка на новый объект MultiLeader
 		/// </param>
 		public static void acadnet_add_MLeader(string s, Point3d pnt1, Point3d pnt2,ref MLeader leader,
-		   Database db,string StName, MText mtxt = null)
+		   Database db = null,string StName = "", MText mtxt = null)
 	    {
 		    leader = new MLeader();
 		    MText mt = null;

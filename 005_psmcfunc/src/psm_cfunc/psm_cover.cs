@@ -5,7 +5,6 @@ using milevo;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.EditorInput;
-using COMM = milevo.COMM;
 using System.Linq;
 
 namespace psm_cfunc

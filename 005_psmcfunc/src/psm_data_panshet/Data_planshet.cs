@@ -1,4 +1,5 @@
 using System;
+using psm_cfunc;
 
 
 namespace psm_data_panshet
