@@ -10,6 +10,7 @@ using System.IO;
 using System.Windows.Forms;
 using Autodesk.AutoCAD.Runtime;
 using obmevel.psm_knl;
+using Sec_Clsses = obmevel.psm_knl.Sec_Clsses;
 namespace ixvadex
 {
     /// <summary>
@@ -69,10 +70,10 @@ namespace ixvadex
         /// <summary>
         /// Stacks the well's parts bottom-up, starting at z and sorted by indexDraw_And_Add. Each
         /// part that has height raises z by its own height in metres, so the list order is the
-        /// order of stacking. names is a local copy: appended lines reach only the clipboard, never
-        /// the caller's string.
+        /// order of stacking. The well's lines are appended to names, and the clipboard gets the
+        /// whole text gathered so far.
         /// </summary>
-        public void Scan_materials(DataColdec dc, double x, double y, double z, string names)
+        public void Scan_materials(DataColdec dc, double x, double y, double z, ref string names)
         {
             int num = dc.cDia;
             double k = 0.001;
@@ -175,14 +176,14 @@ namespace ixvadex
                     string hGreenSW = mm.Marka.Replace(rus_k + "-", "").Split('-')[1];
                     double Height_Gorlovina = 0;
                     if (double.TryParse(hGreenSW, out Height_Gorlovina )) Height_Gorlovina = Height_Gorlovina * 100 - 10;
-                    BlockReference br = psm_ring_neck.Create(Height_Gorlovina, nom + 2 * Delta_Gorlovina, nom, h_pp_offset, k, ugol_raschetny_ploschadki_prohod1,new Autodesk.AutoCAD.Geometry.Point3d(x,y,z) );
+                    BlockReference br = cyteria_ring_neck.Create(Height_Gorlovina, nom + 2 * Delta_Gorlovina, nom, h_pp_offset, k, ugol_raschetny_ploschadki_prohod1,new Autodesk.AutoCAD.Geometry.Point3d(x,y,z) );
                     z += Height_Gorlovina / 1000.0;
                     acad_lib.Add_Ent(br);
                 }
 
                 if (mm.Marka == "ПВК-8")
                 {
-                    BlockReference br = psm_pvk_8.psm_plta_resh(1000, 800, 400, true);
+                    BlockReference br = cyteria_pvk_8.cyteria_plta_resh(1000, 800, 400, true);
                     br.Position = new Autodesk.AutoCAD.Geometry.Point3d(x, y, z);
                     // Parts without a catalogue height raise z by their drawn bounding-box height.
                     z += br.GeometricExtents.MaxPoint.Z - br.GeometricExtents.MinPoint.Z;
@@ -261,7 +262,7 @@ namespace ixvadex
                         // rotation. It is then lifted so its middle sits at the top of the hatch,
                         // less h_k1a. h_pp_offset / 1000 matches h_pp_offset * k only while k =
                         // 0.001.
-                        BlockReference br2 = (psm_cap_cover.psm_cover.sborka("Д", n, 1, 0, k).Clone() as BlockReference);
+                        BlockReference br2 = (cyteria_cap_cover.cyteria_cover.sborka("Д", n, 1, 0, k).Clone() as BlockReference);
                         br2.Position = new Autodesk.AutoCAD.Geometry.Point3d(x + h_pp_offset/ 1000.0, y, 0);
                         br2.TransformBy(Autodesk.AutoCAD.Geometry.Matrix3d.Rotation(ugol_raschetny_ploschadki_prohod1,
                             Autodesk.AutoCAD.Geometry.Vector3d.ZAxis,
@@ -276,7 +277,7 @@ namespace ixvadex
                     }
                 }
             }
-            // Replaces the clipboard text with this well's list of parent and child marks.
+            // Replaces the clipboard text with the parent and child marks of the wells so far.
             System.Windows.Forms.Clipboard.SetText(names);
         }
         [CommandMethod("PSM_TRS_3D_LOCAL")]
@@ -405,11 +406,15 @@ namespace ixvadex
                 }
             }
         }
+        [CommandMethod("PSM_TRS_3D_WELL")]
+        public void trs_3d_model_well()
+        {
+            trs_3d_model_well(0);
+        }
         /// <summary>
         /// mode 0 reads the PrTrasses routes; any other value reads SvTrasses. Telephone wells are
         /// built first, then rain wells, using the same list.
         /// </summary>
-        [CommandMethod("PSM_TRS_3D_WELL")]
         public void trs_3d_model_well(int mode)
         {
             Trasses tr = null;
@@ -457,7 +462,7 @@ namespace ixvadex
                         z_top_3 = z_top_3 + (ent.GeometricExtents.MaxPoint.Z - ent.GeometricExtents.MinPoint.Z);
                         acad_lib.Add_Ent(ent);
                     }
-                    Scan_materials(dc, x, y, z_top, names);
+                    Scan_materials(dc, x, y, z_top, ref names);
                     test_fill_materials(dc);
                 }
             }
@@ -476,7 +481,7 @@ namespace ixvadex
                 double x = 0;
                 double y = 0;
                 acad_lib.get_posit_coordinates(dc, out x, out y);
-                Scan_materials(dc, x, y, z_top, names);
+                Scan_materials(dc, x, y, z_top, ref names);
             }
         }
         /// <summary>
@@ -501,7 +506,7 @@ namespace ixvadex
             int x_incr = 0;
             for (int i = 0; i < overlap_list.Length; i++)
             {
-                BlockReference br2 = (psm_cap_cover.psm_cover.sborka("РЕШ", overlap_list[i], 0, state_list[i], k).Clone() as BlockReference);
+                BlockReference br2 = (cyteria_cap_cover.cyteria_cover.sborka("РЕШ", overlap_list[i], 0, state_list[i], k).Clone() as BlockReference);
                 br2.Position = new Autodesk.AutoCAD.Geometry.Point3d(x_incr, y, 0);
                 ents.Add(br2);
                 x_incr += step_between_caps;
@@ -514,7 +519,7 @@ namespace ixvadex
                     int x_incr_typec = 0;
                     foreach (string typec in typec_list)
                     {
-                        BlockReference br2 = (psm_cap_cover.psm_cover.sborka(typec, overlap_list[j], i, state_list[j], k).Clone() as BlockReference);
+                        BlockReference br2 = (cyteria_cap_cover.cyteria_cover.sborka(typec, overlap_list[j], i, state_list[j], k).Clone() as BlockReference);
                         br2.Position = new Autodesk.AutoCAD.Geometry.Point3d(x_incr_typec, y, 0);
                         ents.Add(br2);
                         x_incr_typec += step_between_caps;
@@ -553,14 +558,13 @@ namespace ixvadex
         [CommandMethod("PSM_OP_1K")]
         public void COMM_OP_1K()
         {
-            OP1_K.Create(1);
+            acad_lib.Add_Ent(OP1_K.Create(1));
         }
         [CommandMethod("PSM_OP_1D")]
         public void COMM_OP_1D()
         {
-            OP1_D.Create(1);
+            acad_lib.Add_Ent(OP1_D.Create(1));
         }
-        [CommandMethod("IXVADEX_LOT")]    
         public static void create() 
         { 
            psm_Lotok.create(); 
@@ -587,7 +591,7 @@ namespace ixvadex
 
         public void create3()
         {
-            psm_luk_square.Create();
+            cyteria_luk_square.Create();
         }
 
         [CommandMethod("PSM_KKC_TEST")]
@@ -618,21 +622,24 @@ namespace ixvadex
         
         public void Create10()
         {
-            psm_K_1a.Create(1);
+            acad_lib.Add_Ent(psm_K_1a.Create(1));
         }
         [CommandMethod("PSM_OPKC-4")]
         
         public void Create11()
         {
-            ixvadex.psm_OPKC_4.Create();
+            ixvadex.cyteria_OPKC_4.Create();
         }
         [CommandMethod("PSM_UOP_6")]
-
+        public void Create24()
+        {
+            acad_lib.Add_Ent(psm_uop_6.acadnet_createimage_oporna_plita(2, 1));
+        }
         [CommandMethod("PSM_PVK_8")]
 
         public void Create25()
         {
-            BlockReference ent = psm_pvk_8.psm_plta_resh(1000,800,400,true);
+            BlockReference ent = cyteria_pvk_8.cyteria_plta_resh(1000,800,400,true);
             acad_lib.Add_Ent(ent);
         }
 

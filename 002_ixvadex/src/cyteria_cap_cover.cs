@@ -1,7 +1,6 @@
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Runtime;
-using cyteria_knl;
 using ixvadex.CYTERIA_KKC;
 using System;
 using System.Collections.Generic;

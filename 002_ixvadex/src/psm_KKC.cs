@@ -14,16 +14,15 @@ namespace ixvadex
         /// </summary>
         public static BlockReference Create(int codecol, int addcode, double ms, double RotRadians)
         {
-            PSM_KKC.IShapeData data = null;
+            CYTERIA_KKC.IShapeData data = null;
             if (codecol == 1 && addcode == 10)
             {
-                // Codecol 1 leaves data null after CreateKKC_1, so both codecol 1 cases always
-                // reach the exception below.
-                PSM_KKC.KKC_1_10.CreateKKC_1();
+                // Both codecol 1 cases take the one ККС-1 shape.
+                data = PSM_KKC.KKC_1_10.CreateKKC_1();
             }
             else if (codecol == 1 && addcode == 80)
             {
-                PSM_KKC.KKC_1_10.CreateKKC_1();
+                data = PSM_KKC.KKC_1_10.CreateKKC_1();
             }
             else if (codecol == 2 && addcode == 10)
             {

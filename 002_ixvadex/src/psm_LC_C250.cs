@@ -10,8 +10,6 @@ using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Windows;
-using psm_knl;
-using psm_ac;
 using acApp = Autodesk.AutoCAD.ApplicationServices.Application;
 #endregion
 #region Comments

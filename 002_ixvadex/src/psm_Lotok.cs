@@ -8,8 +8,6 @@ using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Windows;
 using System;
 using System.Collections.Generic;
-using psm_knl;
-using psm_ac;
 using acApp = Autodesk.AutoCAD.ApplicationServices.Application;
 #endregion
 

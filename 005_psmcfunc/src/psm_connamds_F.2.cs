@@ -33,7 +33,7 @@ public partial class psm_connamds_F
         List<int> L2 = new List<int>(0);
         if (per.IsProject)
         {
-            Ud = per.Get_project_Diams_Int();
+            Ud = per.Get_project_Diams_Int(false);
         }
         else
         {
@@ -723,7 +723,7 @@ public partial class psm_connamds_F
                 + "\t" + pik
                 + "\t" + per.Name + "\t"
                 + per.Specif
-                + "\t" + per.ProfPos.H1.FH(false, format: "#.00") +
+                + "\t" + per.ProfPos.H1.FH(false, "#.00") +
                 lev;
             s = s + tbl + "\r\n";
             rec.Add(tbl);

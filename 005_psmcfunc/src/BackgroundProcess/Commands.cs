@@ -304,7 +304,7 @@ namespace BackgroundProcess
             if (psm_acad_Global.Fmain_ != null)
             {
 
-                psm_acad_Global.Fmain_.Visible = true;
+                ((Control)psm_acad_Global.Fmain_).Visible = true;
             }
         }
         private delegate void SetrefpiketDelegate();
@@ -432,7 +432,7 @@ namespace BackgroundProcess
             MyFrm.Hide();
             if (psm_acad_Global.Fmain_ != null)
             {
-                psm_acad_Global.Fmain_.Visible = true;
+                ((Control)psm_acad_Global.Fmain_).Visible = true;
             }
         }
 
@@ -500,7 +500,7 @@ namespace BackgroundProcess
             MyFrm.Hide();
             if (psm_acad_Global.Fmain_ != null)
             {
-                psm_acad_Global.Fmain_.Visible = true;
+                ((Control)psm_acad_Global.Fmain_).Visible = true;
             }
         }
         private delegate void FinishedProcessingDelegate();

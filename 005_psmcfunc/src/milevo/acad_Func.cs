@@ -963,6 +963,7 @@ namespace milevo
 			}
 			catch {}
 		}
+#if GEO_SKV // sorting helpers of milevo/GEO_SKV.cs, which is out of the build
 		/// <summary>
 		/// Hoare quicksort on pCnt.Y, in place over the inclusive range _First..Last. Call it with
 		/// 0 and Count-1. An empty list throws on the pivot index. Equal keys can change their
@@ -1020,6 +1021,7 @@ namespace milevo
 				SortN(ref elem, i, Last);
 		}
 
+#endif
 		/// <summary>
 		/// Appends clones of ents to the named block definition. The caller keeps ownership of the
 		/// originals, which are never added to the database. An empty list returns before anything

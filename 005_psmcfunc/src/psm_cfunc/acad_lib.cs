@@ -8,7 +8,7 @@ using milevo;
 
 namespace psm_cfunc
 {
-    static class acad_lib
+    public static partial class acad_lib
     {
         public static BlockReference CREATE_BLOCK_ELEMENTS(Entity[] ents, string BlkName, Point3d pos, double scale)
         {

@@ -13,6 +13,7 @@ using Autodesk.AutoCAD.ApplicationServices;
 using obmevel;
 using milevo;
 using System.Linq;
+using Exception = System.Exception;
 
 
 namespace psm_cfunc
@@ -33,7 +34,7 @@ namespace psm_cfunc
       if (fnds != null)
         if (fnds.Count > 0)
         {
-          string nm = fnds[0].txt;
+          string nm = fnds[0].name;
 
           // asRight selects the end of the pipe: the right well is stored on the segment's base
           // point and the left well on the axis itself. When the well column is hidden, the number
@@ -172,7 +173,7 @@ namespace psm_cfunc
 
         // The route's segment data is saved once after all its pipes are processed, even if no
         // number was assigned.
-        ltrs.SaveLocal_Data_Segments(false);
+        ltrs.SaveLocal_Data_Segments(false, false, false);
       }
       if (kk > 0)
       {
@@ -678,7 +679,7 @@ namespace psm_cfunc
     [CommandMethod("PSM_ZIP")]
     public void COMPRESS_PROPJECT()
     {
-      psm_zip.Compress_TRGS(obmevel.psm_knl.psm_Global.psm_Vars.Treangles, obmevel.psm_knl.psm_Global.psm_Vars.pridefenPiketsAll,false,14);
+      psm_zip.Compress_TRGS(obmevel.psm_knl.psm_Global.psm_Vars.Treangles, obmevel.psm_knl.psm_Global.psm_Vars.mggtPiketsAll,false,14);
     }
 
     /// <summary>

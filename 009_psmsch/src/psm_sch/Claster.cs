@@ -6,6 +6,7 @@ using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using obmevel.psm_knl;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 namespace psm_sch
 {
     public class Claster

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using psm_cfunc;
 using obmevel.psm_knl;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 namespace psm_sch
 {
     /// <summary>

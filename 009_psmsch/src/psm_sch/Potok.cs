@@ -1,4 +1,3 @@
-using BDLibrary;
 using psm_cfunc;
 using obmevel.psm_knl;
 using System;
@@ -7,8 +6,6 @@ using System.ComponentModel;
 using Autodesk.AutoCAD.Geometry;
 using obmevel.psm_knl.psm_Kernel;
 using Autodesk.AutoCAD.DatabaseServices;
-using System.Windows.Forms.PropertyGridInternal;
-using psm_schema.Properties;
 
 namespace psm_sch
 {

@@ -1,4 +1,3 @@
-using BDLibrary;
 using obmevel.psm_knl;
 using System;
 using System.Collections.Generic;
@@ -12,6 +11,7 @@ using System.Drawing;
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.Runtime;
 using Autodesk.AutoCAD.Geometry;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 
 namespace psm_sch
 {
@@ -248,7 +248,7 @@ namespace psm_sch
         {
             bool HasPrevSelection = false;
             Entity prims = null;
-            acad_Func.get_ent("укажите полилинию", ref HasPrevSelection, ref prims);
+            acad_Func.get_ent("укажите полилинию", out HasPrevSelection, out prims);
 
             if (!HasPrevSelection) return null;
             List<Entity> rEnts = new List<Entity>();

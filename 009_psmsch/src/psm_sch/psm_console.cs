@@ -8,6 +8,7 @@ using psm_cfunc;
 using Autodesk.AutoCAD.Geometry;
 
 using obmevel.psm_knl;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 using Autodesk.AutoCAD.EditorInput;
 using milevo;
 namespace psm_sch
@@ -144,6 +145,27 @@ namespace psm_sch
             Autodesk.AutoCAD.Geometry.Vector3d dispVector = new Autodesk.AutoCAD.Geometry.Vector3d(move.X, move.Y, 0);
             Autodesk.AutoCAD.Geometry.Matrix3d displaceMatrix = Autodesk.AutoCAD.Geometry.Matrix3d.Displacement(dispVector);
             ent.TransformBy(displaceMatrix);
+        }
+        /// <summary>
+        /// Solid hatch in colour c with the vertices and bulges of pl as its one loop. It is
+        /// returned without being added to the drawing.
+        /// </summary>
+        public static Hatch acadnet_add_hatch_forent(Polyline pl, Autodesk.AutoCAD.Colors.Color c)
+        {
+            Hatch h = new Hatch();
+            h.SetDatabaseDefaults();
+            h.SetHatchPattern(HatchPatternType.PreDefined, "SOLID");
+            h.Color = c;
+            Point2dCollection pnts = new Point2dCollection();
+            DoubleCollection bulges = new DoubleCollection();
+            for (int i = 0; i < pl.NumberOfVertices; i++)
+            {
+                pnts.Add(pl.GetPoint2dAt(i));
+                bulges.Add(pl.GetBulgeAt(i));
+            }
+            h.AppendLoop(HatchLoopTypes.Default, pnts, bulges);
+            h.EvaluateHatch(true);
+            return h;
         }
         public static int k = 0;
 
