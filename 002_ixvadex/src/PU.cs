@@ -78,7 +78,6 @@ namespace ixvadex
             if (mainSloiRing!=null)
             {
                 mainSloiRing.BooleanOperation(BooleanOperationType.BoolSubtract, moveCyl);
-                acad_lib.Add_Ent(mainSloiRing);
             }
 
 

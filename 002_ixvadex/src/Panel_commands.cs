@@ -429,8 +429,8 @@ namespace ixvadex
             foreach (DataColdec dc in collist)
             {
                 double z = dc.Hzem0.H1.H ;
-                double h_gorlovina = dc.Hgorlovina / 1000;
-                double h_res = dc.cH / 1000;
+                double h_gorlovina = dc.Hgorlovina / 1000.0;
+                double h_res = dc.cH / 1000.0;
                 // The base starts below ground by the neck height plus the cH value, both in
                 // millimetres.
                 double z_top_3 = z - h_gorlovina - h_res;

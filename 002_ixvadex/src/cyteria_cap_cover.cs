@@ -2,6 +2,7 @@ using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Runtime;
 using ixvadex.CYTERIA_KKC;
+using cyteria_alphavit = psm_cfunc.psm_alphavit;
 using System;
 using System.Collections.Generic;
 using System.Windows.Forms;

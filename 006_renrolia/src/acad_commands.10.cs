@@ -8,8 +8,6 @@ using Autodesk.AutoCAD.Geometry;
 using Autodesk.Civil.ApplicationServices;
 using Autodesk.Civil.DatabaseServices;
 using obmevel.psm_knl;
-using obmevel_knl.PSM_Kernel;
-using psm_library_civ_core;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -23,7 +21,7 @@ partial class acad_commands
     {
         bool result;
         Autodesk.AutoCAD.DatabaseServices.Entity entity=null;
-        ObjectId _world = acad_Func.get_ent("Укажите поверхность", out result, out entity);
+        ObjectId _world = get_ent("Укажите поверхность", out result, out entity);
         if (result)
         {
             Database acDb = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database;
@@ -42,7 +40,7 @@ partial class acad_commands
                     {                        
                         // The border is extracted flattened and then copied into model space by
                         // the loop further down.
-                        ObjectIdCollection tinborder = tin.ExtractBorder(SurfaceExtractionSettingsType.Flatten);
+                        ObjectIdCollection tinborder = tin.ExtractBorder(Autodesk.Civil.SurfaceExtractionSettingsType.Plan);
 
                         BlockTable acBlkTbl;
                         acBlkTbl = acTrans.GetObject(acDb.BlockTableId, OpenMode.ForWrite) as BlockTable;
@@ -140,7 +138,7 @@ partial class acad_commands
         bool result;
         Autodesk.AutoCAD.DatabaseServices.Entity entity=null;
         // When nothing valid is picked, result is false and no faces are built.
-        ObjectId _world = acad_Func.get_ent("Укажите поверхность", out result, out entity);
+        ObjectId _world = get_ent("Укажите поверхность", out result, out entity);
         if (result)
         {
             Database acDb = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database;

@@ -5,34 +5,14 @@ using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.Civil.DatabaseServices;
-using acad_Func;
 using Autodesk.AutoCAD.PlottingServices;
 using Autodesk.AutoCAD.Colors;
 using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.GraphicsInterface;
 using System.Collections.Generic;
 using Autodesk.AutoCAD.Windows;
-using ПСМ.Справочник;
-using static ПСМ.GetData;
-using static ПСМ.Справочник.Получить_данные;
-using static ПСМ.Func_AcadNet;
-using static ПСМ.Func_civ;
-using static ПСМ.Сentering_of_structures;
 
-using static renrolia.acad_Func;
-using static ПСМ.Func_civ;
-using static renrolia.mygeometry_civil;
-using static acad_Func.geometry_functions;
-using static ПСМ.func_basic;
-using static ПСМ.knl_only_acad;
-using static ПСМ.getdata_acad;
-using static acad_Func.acad_primitives;
-using static renrolia.Temp;
-using static ПСМ.running_user;
-using static ПСМ.civiL2016func;
-using static renrolia.civil_funcs;
-using static renrolia.geometry_objects;
-using static ПСМ.Специализированный.Колодец;
+using static milevo.acad_Func;
 
 namespace renrolia
 {
@@ -61,7 +41,7 @@ namespace renrolia
                     var ent = cover.Clone() as Entity;
                     (ent as BlockReference).Position = (((struc as Structure) as Part).Position);
                     add_Ent(ent);
-                    ent_delete(cover.ObjectId);
+                    delete_EntById(cover.ObjectId);
                 }
                 catch { return; }
             }
@@ -70,22 +50,22 @@ namespace renrolia
 
 
         [CommandMethod("PSM_CIVIL_VDS_COL_TYPE")]
-        public void COMM_KAN_CALC_TYPE()
+        public void COMM_VDS_CALC_TYPE()
         {
             COMM_CALC_TYPE(true, false, true, true);
         }
         [CommandMethod("PSM_CIVIL_KAN_COL_TYPE")]
-        public void COMM_VDS_CALC_TYPE()
+        public void COMM_KAN_CALC_TYPE()
         {
             COMM_CALC_TYPE(false, true, true, false);
         }
         [CommandMethod("PSM_CIVIL_VDS_COL_TYPE_PIPE_AXIS")]
-        public void COMM_KAN_CALC_TYPE_AXE()
+        public void COMM_VDS_CALC_TYPE_AXE()
         {
             COMM_CALC_TYPE(true, false, false, true);
         }
         [CommandMethod("PSM_CIVIL_KAN_COL_TYPE_PIPE_AXIS")]
-        public void COMM_VDS_CALC_TYPE_AXE()
+        public void COMM_KAN_CALC_TYPE_AXE()
         {
             COMM_CALC_TYPE(false, true, false, false);
         }
@@ -111,7 +91,7 @@ namespace renrolia
                 add_Ent(cr);
                 acadnet_Primitive_Rotate_blk(ref blk, Math.PI, blk.Position);
                 add_Ent(blk);
-                ent_delete(ent.ObjectId);
+                delete_EntById(ent.ObjectId);
             }
         }
 

@@ -44,7 +44,7 @@ namespace renrolia
 
                     // When no cover template is picked, existing covers are gathered by this
                     // criteria name and later matched per structure.
-                    acad_Func.get_Ents_criteria("_psm_vallevo_vds_type_02", ref cols_criteria);
+                    acad_Func.get_Ents_criteria("_psm_vallevo_vds_type_02", ref cols_criteria, false);
                 }
 
             }
@@ -54,7 +54,7 @@ namespace renrolia
             bool issel = false;
             AcDb.Entity ent_tin;
 
-            AcDb.ObjectId id = acad_Func.get_ent("Укажите поверхность-tin", out issel, out ent_tin);
+            AcDb.ObjectId id = get_ent("Укажите поверхность-tin", out issel, out ent_tin);
 
             // Nothing is reported if the pick fails or the picked object is not a Civil 3D
             // surface.
@@ -165,11 +165,13 @@ namespace renrolia
                     int koll_glub = 0;
                     double high_over_colol = 9999;
 
-                    if (TypeColovec == null)
+                    // Covers are gathered only for vds2 (no template picked); the sewer types
+                    // gather none and take the ground level from the surface below.
+                    if (TypeColovec == null && vds2)
                     {
                         i_have_tion = FindMyCover(cl, cols_criteria);
                         // The block rotation is stored in radians and reported in degrees. The
-                        // 9999 placeholder remains only when a cover template was picked.
+                        // 9999 placeholder remains when no cover block is used.
                         if (i_have_tion != null) high_over_colol = i_have_tion.Rotation * 180 / Math.PI; else
                         {
                             // A structure without a matching cover block is skipped entirely. It
@@ -193,7 +195,7 @@ namespace renrolia
                         vds2 = false;
                         double h = 0;
                         getH_formSurface(out h, myTIN, cl.Position.X, cl.Position.Y);
-                        point1 = new AcGe.Point3d(h, cl.Position.X, cl.Position.Y);
+                        point1 = new AcGe.Point3d(cl.Position.X, cl.Position.Y, h);
                         koll_krish = (int)(h * 1000);
                     }
 
@@ -578,7 +580,7 @@ namespace renrolia
                         // The marker circle is drawn at elevation 0 with radius 1, or 0.5 for
                         // VD_08. It goes on a layer named after the network and the type.
                         AcDb.Circle ss = new AcDb.Circle() { Radius = unit, Center = new AcGe.Point3d(cl.Position.X, cl.Position.Y, 0) };
-                        ss.Layer = acadnet_Add_laeyer(cl.NetworkName + '_' + TYPE);
+                        ss.Layer = acad_Func.acadnet_Add_laeyer(cl.NetworkName + '_' + TYPE);
                         ss.ColorIndex = 40;
                         acad_Func.add_Ent(ss);
                     }
@@ -586,9 +588,9 @@ namespace renrolia
                 }
 
             }
-            string fileName = @"I:\Объект-01\_PROJECT_CIVIL\Автоматизация REVIT\positions_test_01.txt";
+            string fileName = obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\positions_test_01.txt";
 
-            if (vds2) fileName = @"I:\Объект-01\_PROJECT_CIVIL\Автоматизация REVIT\positions_test_02.txt";
+            if (vds2) fileName = obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\positions_test_02.txt";
 
             csv = new StringBuilder();
             // Sorting puts the rows in order of network name, then structure ID, because those are
@@ -690,7 +692,7 @@ namespace renrolia
 
             bool get = false;
             AcDb.Entity v;
-            AcDb.ObjectId id = acad_Func.get_ent("Укажите поверхность-tin", out get, out v);
+            AcDb.ObjectId id = get_ent("Укажите поверхность-tin", out get, out v);
 
             if (v == null) return;
             if (!(v is Autodesk.Civil.DatabaseServices.Surface)) return;

@@ -15,12 +15,13 @@ using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.Civil;
 using Autodesk.Civil.ApplicationServices;
 using Autodesk.Civil.DatabaseServices;
-using Autodesk.Civil.DatabaseServices.Styles;
 
 using obmevel.psm_knl;
 
 using Entity = Autodesk.AutoCAD.DatabaseServices.Entity;
 using Surface = Autodesk.Civil.DatabaseServices.Surface;
+using piket = obmevel.psm_knl.psm_Kernel.piket;
+using static obmevel.psm_knl.psm_User.functions;
 
 namespace renrolia
 {
@@ -175,7 +176,7 @@ namespace renrolia
 
 			bool dummy;
 			Entity e1;
-			ObjectId id = acad_Func.get_ent("Укажите поверхность-tin", out dummy, out e1);
+			ObjectId id = get_ent("Укажите поверхность-tin", out dummy, out e1);
 			if (e1 == null)
 				return;
 			if (!(e1 is Surface))
@@ -223,7 +224,7 @@ namespace renrolia
 
 
 
-								a = COMM_GET_ANGEL(p1, p2d1);
+								a = PSM_COMM_GET_ANGEL(p1, p2d1);
 							}
 							catch { }
 						}
@@ -442,7 +443,7 @@ namespace renrolia
 			acad_Func.add_Ent(l2);
 			// After the two connecting lines are added, the second source entity is deleted. The
 			// first one is kept.
-			acad_Func.ent_delete(id2);
+			acad_Func.delete_EntById(id2);
 
 
 

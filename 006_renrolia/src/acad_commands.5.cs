@@ -15,6 +15,7 @@ using Autodesk.AutoCAD.LayerManager;
 
 using Entity = Autodesk.AutoCAD.DatabaseServices.Entity;
 using piket = obmevel.psm_knl.psm_Kernel.piket;
+using static obmevel.psm_knl.psm_User.functions;
 
 namespace renrolia
 {
@@ -24,7 +25,7 @@ namespace renrolia
         public void COMM_CIVIL_VODA_OTV()
         {
             bool sel; Entity ent;
-            obmevel.psm_knl.acad_Func.get_ent("Укажите контур колодца", out sel, out ent);
+            acad_Func.get_ent("Укажите контур колодца", out sel, out ent);
             if (sel != true) return;
             List<Entity> polys = new List<Entity>();
             Document doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
@@ -88,7 +89,7 @@ namespace renrolia
                                 piket ln1 = MakeLine(pk1, pk2);
                                 piket ln2 = MakeLine(pk2, pk3);
 
-                                double mAng = COMM_GET_ANGEL(ln1, ln2);
+                                double mAng = PSM_COMM_GET_ANGEL(ln1, ln2);
                                 // Radians to degrees, rounded to 2 places. For example, 0.7854 rad
                                 // gives 45.00.
                                 double angGrad = Math.Round(mAng / (Math.PI) * 180, 2);

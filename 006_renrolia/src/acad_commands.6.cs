@@ -16,11 +16,6 @@ namespace renrolia
 {
     partial class acad_commands
     {
-        public const string PSM_CIR = "CIRCLE";
-        public const string PSM_LIN = "LINE";
-        public const string PSM_BRF = "BLK_REF";
-        public const string PSM_PLY = "POLY";
-        public List<Civ_Trassa> CivTrs;
 
         public static Point2d[] get3pnt(BlockReference bref)
         {
@@ -324,7 +319,7 @@ namespace renrolia
         {
             Entity ent;
             bool ok4 = false;
-            ObjectId id= acad_Func.get_ent("Укажите поверхность-tin", out ok4, out ent);
+            ObjectId id= get_ent("Укажите поверхность-tin", out ok4, out ent);
             if (ent == null) return;
              if (!(ent is Surface))
              {
@@ -398,43 +393,6 @@ namespace renrolia
             acad_Func.add_Ents(ents, "");
         }
 
-        public string acadnet_Add_laeyer(string NewName)
-        {
-            Autodesk.AutoCAD.ApplicationServices.Document adoc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
-            if (adoc == null) return null;
-            Database adb = adoc.Database;
-            if (adb == null) return null;
-
-            string ret = null;
-            // The document is locked because the layer table is written from a command that may
-            // run outside the document context.
-            using (Autodesk.AutoCAD.ApplicationServices.DocumentLock docloc = adoc.LockDocument())
-            {
-                using (Transaction Tr = adb.TransactionManager.StartTransaction())
-                {
-                    LayerTable Lt = (LayerTable)Tr.GetObject(adb.LayerTableId, OpenMode.ForWrite);
-                    // An existing layer is reused as is, so the name comes back in both branches;
-                    // null means there is no open document or database.
-                    if (!Lt.Has(NewName))
-                    {
-                        LayerTableRecord Ltr = new LayerTableRecord();
-                        Ltr.Name = NewName;
-                        if (!Lt.IsWriteEnabled) Lt.UpgradeOpen();
-                        Lt.Add(Ltr);
-                        Tr.AddNewlyCreatedDBObject(Ltr, true);
-                        ret = NewName;
-
-                    }
-                    else
-                    {
-                        ret = NewName;
-                    }
-                    Tr.Commit();
-                }
-            }
-            return ret;
-        }
-
         [CommandMethod("PSM_CIVIL_TRS_2D")]
         public void COMM_MAKE_TRS()
         {
@@ -490,7 +448,7 @@ namespace renrolia
                         
                         // Each alignment gets its own layer, "_PSM_" followed by the alignment
                         // name.
-                        string lay = acadnet_Add_laeyer("_PSM_" + Ali.Name);
+                        string lay = acad_Func.acadnet_Add_laeyer("_PSM_" + Ali.Name);
                         if (lay != null)
                         {
                             

@@ -271,24 +271,24 @@ namespace renrolia
                             _load_ents(entity, ref ents);
                         else
                         {
-                            if (TypeObj.ToUpper() == CYTERIA_PLY)
+                            if (TypeObj.ToUpper() == PSM_PLY)
                             {
                                 if (entity is Polyline)
                                     ents.Add((Entity)entity.Clone());
                             }
-                            if (TypeObj.ToUpper() == CYTERIA_BRF)
+                            if (TypeObj.ToUpper() == PSM_BRF)
                                 if(entity is BlockReference)
                                     if (NameBlk != "")
                                         if (NameBlk == (entity as BlockReference).Name)
                                             ents.Add(entity);
                                     else
                                         ents.Add(entity);
-                            if (TypeObj.ToUpper() == CYTERIA_LIN)
+                            if (TypeObj.ToUpper() == PSM_LIN)
                                 if (entity is Line)
                                     ents.Add((Entity)entity.Clone());
                             if (entity is Polyline)
                                 ents.Add((Entity)entity.Clone());
-                            if (TypeObj.ToUpper() == CYTERIA_CIR)
+                            if (TypeObj.ToUpper() == PSM_CIR)
                                 if (entity is Circle)
                                     if(entity.Layer.IndexOf(SpecSloy) != -1)
                                         ents.Add((Entity)entity.Clone());
@@ -308,7 +308,7 @@ namespace renrolia
             Document doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
             if (doc == null) return null;
         
-            Database cDB = doc.TryGetDatabase(); 
+            Database cDB = doc.Database; 
             if (cDB == null) return null;
 
             return cDB;
@@ -463,13 +463,13 @@ namespace renrolia
             List<Pipe> ppx = get_pipes();
             // The reference drawing with rotated 2D blocks must exist. Without it the command
             // stops before anything is placed.
-            if (System.IO.File.Exists(@"I:\Объект-Север\_PROJECT_CIVIL\_Канализация\КОЛОДЦЫ ОТ BIM ПРОЕКТ\DWG\3D_ВИДЫ\BODY_3D\ROTATE_2D.DWG"))
+            if (System.IO.File.Exists(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\RESOURCES\BODY_3D\ROTATE_2D.DWG"))
             {
-                read_db(@"I:\Объект-Север\_PROJECT_CIVIL\_Канализация\КОЛОДЦЫ ОТ BIM ПРОЕКТ\DWG\3D_ВИДЫ\BODY_3D\ROTATE_2D.DWG", "*", CYTERIA_BRF, ref csl);
+                read_db(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\RESOURCES\BODY_3D\ROTATE_2D.DWG", "*", PSM_BRF, ref csl);
             }
             else
             {
-                System.Windows.Forms.MessageBox.Show(@"Не найден файл углов поворотов: I:\Объект-Север\_PROJECT_CIVIL\_Канализация\КОЛОДЦЫ ОТ BIM ПРОЕКТ\DWG\3D_ВИДЫ\BODY_3D\ROTATE_2D.DWG");
+                System.Windows.Forms.MessageBox.Show("Не найден файл углов поворотов: " + obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\RESOURCES\BODY_3D\ROTATE_2D.DWG");
                 return;
             }
             List<Structure> strs = get_vallevos();
@@ -504,8 +504,8 @@ namespace renrolia
                     string[] mas = new string[] { c1, c2 };
                     // Files whose name contains "КЖ" or "КР" are never picked as the model.
                     string[] masnot = new string[] { "КЖ", "КР" };
-                    var fn = find_file(@"I:\Объект-Север\_PROJECT_CIVIL\_Канализация\КОЛОДЦЫ ОТ BIM ПРОЕКТ\DWG\3D_ВИДЫ\BODY_3D\ТИПОВЫЕ\", mas, false, masnot);
-                    var ikp = find_file(@"I:\Объект-Север\_PROJECT_CIVIL\_Канализация\КОЛОДЦЫ ОТ BIM ПРОЕКТ\DWG\3D_ВИДЫ\BODY_3D\КАМЕРЫ\CENTER_2D\", mas, false);
+                    var fn = find_file(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\RESOURCES\BODY_3D\ТИПОВЫЕ\", mas, false, masnot);
+                    var ikp = find_file(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\RESOURCES\BODY_3D\КАМЕРЫ\CENTER_2D\", mas, false);
                     if (fn != "")
                     {
                         countok1++;
@@ -518,7 +518,7 @@ namespace renrolia
                         // A circle on the IKP_CNT layer in the centre drawing sets the insertion
                         // centre. Without one, the centre falls back to the long lines of the
                         // model.
-                        if (ikp != "") read_db(ikp, IKP_CNT, CYTERIA_CIR, ref csl3);
+                        if (ikp != "") read_db(ikp, IKP_CNT, PSM_CIR, ref csl3);
                         if (csl2 != null)
                         {
                             if (csl2.Count > 0)

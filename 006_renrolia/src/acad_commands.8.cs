@@ -11,6 +11,7 @@ using System.IO;
 using System.Windows.Forms;
 using System;
 using piket = obmevel.psm_knl.psm_Kernel.piket;
+using static obmevel.psm_knl.psm_User.functions;
 
 namespace renrolia
 {
@@ -55,8 +56,8 @@ namespace renrolia
                     string[] FNAMES_VK = { CorrectColNameLeft, CorrectColNameRight, BlockVK };
                     string[] FNAMES = { CorrectColNameLeft, CorrectColNameRight, BlockKJ, BlockPROF };
 
-                    string filevk = find_file(@"O:\Иванова\21-08-18\DWG_3D\01\Камеры\", FNAMES_VK, false, null);
-                    string filekj = find_file(@"O:\Иванова\21-08-18\DWG_3D\01\Камеры\КЖ\", FNAMES, false, null);
+                    string filevk = find_file(psm_function_system._sys_GetAppPathWork(true) + @"\RESOURCES\Камеры\", FNAMES_VK, false, null);
+                    string filekj = find_file(psm_function_system._sys_GetAppPathWork(true) + @"\RESOURCES\Камеры\КЖ\", FNAMES, false, null);
                     // Counts structures with at least one file found, not files. One structure
                     // adds at most 1.
                     if (filevk != "" || filekj != "") FilesIsFinded++;
@@ -145,7 +146,7 @@ namespace renrolia
             {
                 bool isok;
                 Autodesk.AutoCAD.DatabaseServices.Entity isnull;
-                ObjectId curid = acad_Func.get_ent("Укажите текст", out isok, out isnull);
+                ObjectId curid = get_ent("Укажите текст", out isok, out isnull);
                 if (isok == false) return;
                 // Only single-line text is used. Any other pick is ignored and the prompt repeats.
                 if ((isnull as DBText) is DBText)
@@ -194,7 +195,7 @@ namespace renrolia
         {
             Document doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
             if (doc == null) return null;
-            Database db = doc.TryGetDatabase();
+            Database db = doc.Database;
             if (db == null) return null;
             List<Autodesk.AutoCAD.DatabaseServices.Entity> sEntList = new List<Autodesk.AutoCAD.DatabaseServices.Entity>();
             using (DocumentLock docLock = doc.LockDocument())
@@ -296,7 +297,7 @@ namespace renrolia
                                 part = part.Replace("M", "");
                                 retSkvOtm = System.Convert.ToDouble(part);
                             }
-                            catch (Exception ex)
+                            catch (System.Exception ex)
                             {
                                 MessageBox.Show(ex.Message);
                             }
@@ -326,7 +327,7 @@ namespace renrolia
         {
             bool x;
             Autodesk.AutoCAD.DatabaseServices.Entity Base_Skva;
-            ObjectId arPrim = acad_Func.get_ent("Укажите любой блок скважины", out x, out Base_Skva);
+            ObjectId arPrim = get_ent("Укажите любой блок скважины", out x, out Base_Skva);
 
             // Takes every block reference on the picked block's layer.
             List<Autodesk.AutoCAD.DatabaseServices.Entity> BlockSkva = psm_select("INSERT", Base_Skva.Layer);
@@ -361,7 +362,7 @@ namespace renrolia
         {
             Autodesk.AutoCAD.DatabaseServices.Entity sel_obj = null;
             bool isOk = false;
-            ObjectId startline = acad_Func.get_ent(msg, out isOk, out sel_obj);
+            ObjectId startline = get_ent(msg, out isOk, out sel_obj);
             // Returns null when the pick is cancelled.
             if (!isOk) return null;
             List<Autodesk.AutoCAD.DatabaseServices.Entity> TextSkva = new List<Autodesk.AutoCAD.DatabaseServices.Entity>();
@@ -372,7 +373,7 @@ namespace renrolia
         {
             Autodesk.AutoCAD.DatabaseServices.Entity sel_obj = null;
             bool isOk = false;
-            ObjectId startline = acad_Func.get_ent(msg, out isOk, out sel_obj);
+            ObjectId startline = get_ent(msg, out isOk, out sel_obj);
             if (!isOk) return null;
             List<Autodesk.AutoCAD.DatabaseServices.Entity> TextSkva = new List<Autodesk.AutoCAD.DatabaseServices.Entity>();
             acad_Func.get_Ents_criteriaByTypeOrColor(sel_obj, ref TextSkva, false, true);
@@ -449,7 +450,7 @@ namespace renrolia
                 cnt.Radius = 1;
                 // One marker circle of radius 1 per structure, on a layer named
                 // "network@structure".
-                cnt.Layer = acadnet_Add_laeyer(block.NetworkName + '@' + block.Name);
+                cnt.Layer = acad_Func.acadnet_Add_laeyer(block.NetworkName + '@' + block.Name);
                 acad_Func.add_Ent(cnt);
             }
         }
@@ -588,7 +589,7 @@ namespace renrolia
                     Circle cnt = new Circle();
                     cnt.Center = col.Position;
                     cnt.Radius = 1;
-                    cnt.Layer = acadnet_Add_laeyer(col.NetworkName + '@' + col.Name);
+                    cnt.Layer = acad_Func.acadnet_Add_laeyer(col.NetworkName + '@' + col.Name);
                     acad_Func.add_Ent(cnt);
                 }
 

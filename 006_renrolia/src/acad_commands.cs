@@ -4,14 +4,12 @@ using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.Civil.DatabaseServices;
-using acad_Func;
 using Autodesk.AutoCAD.PlottingServices;
 using Autodesk.AutoCAD.Colors;
 using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.GraphicsInterface;
 using System.Collections.Generic;
 using Autodesk.AutoCAD.Windows;
-using ПСМ.Справочник;
 
 namespace renrolia
 {

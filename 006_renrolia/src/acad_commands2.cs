@@ -12,6 +12,7 @@ using Autodesk.Civil.DatabaseServices;
 using Entity = Autodesk.AutoCAD.DatabaseServices.Entity;
 
 using obmevel.psm_knl;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 
 namespace renrolia
 {
@@ -117,7 +118,7 @@ namespace renrolia
         public static int pipeInPolygone(Autodesk.Civil.DatabaseServices.Pipe t, Polyline pl)
         {
             psm_Kernel.piket pk = acadnet_primitive_LoadCoordPolyLine2D(pl);
-            if (pk.Count() > 2)
+            if (pk.CountSegments() > 1)
             {
                 if (pk.InPolygon(t.StartPoint.X, t.StartPoint.Y)) return 0;
                 if (pk.InPolygon(t.EndPoint.X, t.EndPoint.Y)) return 1;
@@ -128,7 +129,7 @@ namespace renrolia
         public static int point_InPolygone(Point3d p, Polyline pl)
         {
             psm_Kernel.piket pk = acadnet_primitive_LoadCoordPolyLine2D(pl);
-            if (pk.Count() > 2)
+            if (pk.CountSegments() > 1)
                 if (pk.InPolygon(p.X, p.Y)) return 0;
             return -1;
         }

@@ -4,6 +4,7 @@ using System.IO;
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 using obmevel.psm_knl;
 using obmevel.psm_knl.psm_Kernel;
 using milevo;

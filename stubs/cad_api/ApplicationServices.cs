@@ -153,34 +153,36 @@ namespace Autodesk.AutoCAD.EditorInput
             var kw = o.Keywords.items.Where(k => k.Equals(a, StringComparison.OrdinalIgnoreCase)).ToList();
             if (kw.Count == 0) kw = o.Keywords.items.Where(k => k.StartsWith(a, StringComparison.OrdinalIgnoreCase)).ToList();
             if (kw.Count == 1) { r.status = o is PromptKeywordOptions ? PromptStatus.OK : PromptStatus.Keyword; r.text = kw[0]; return r; }
-            if (o is PromptKeywordOptions) { Host.Say("Invalid option keyword."); r.status = PromptStatus.Error; return r; }
             return null;
         }
         static bool Num(string s, out double d) { return double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, out d); }
 
+        // An answer that doesn't fit is refused with the host's message and the prompt is asked again.
         public PromptPointResult GetPoint(PromptPointOptions options)
         {
-            string a;
-            var r = Ask(options, "point x,y[,z]", out a, new PromptPointResult());
-            if (r != null) return r;
-            r = new PromptPointResult();
-            var p = a.Split(',');
-            double x, y, z = 0;
-            if ((p.Length == 2 || p.Length == 3) && Num(p[0], out x) && Num(p[1], out y) && (p.Length == 2 || Num(p[2], out z)))
-            { r.status = PromptStatus.OK; r.value = new Point3d(x, y, z); }
-            else { Host.Say("Point or option keyword required."); r.status = PromptStatus.Error; }
-            return r;
+            while (true)
+            {
+                string a;
+                var r = Ask(options, "point x,y[,z]", out a, new PromptPointResult());
+                if (r != null) return r;
+                var p = a.Split(',');
+                double x, y, z = 0;
+                if ((p.Length == 2 || p.Length == 3) && Num(p[0], out x) && Num(p[1], out y) && (p.Length == 2 || Num(p[2], out z)))
+                    return new PromptPointResult { status = PromptStatus.OK, value = new Point3d(x, y, z) };
+                Host.Say("Point or option keyword required.");
+            }
         }
         public PromptDoubleResult GetDistance(PromptDistanceOptions options)
         {
-            string a;
-            var r = Ask(options, "distance", out a, new PromptDoubleResult());
-            if (r != null) return r;
-            r = new PromptDoubleResult();
-            double d;
-            if (Num(a, out d)) { r.status = PromptStatus.OK; r.value = d; }
-            else { Host.Say("Requires numeric distance or two points."); r.status = PromptStatus.Error; }
-            return r;
+            while (true)
+            {
+                string a;
+                var r = Ask(options, "distance", out a, new PromptDoubleResult());
+                if (r != null) return r;
+                double d;
+                if (Num(a, out d)) return new PromptDoubleResult { status = PromptStatus.OK, value = d };
+                Host.Say("Requires numeric distance or two points.");
+            }
         }
         public PromptResult GetString(PromptStringOptions options)
         {
@@ -195,21 +197,25 @@ namespace Autodesk.AutoCAD.EditorInput
         }
         public PromptResult GetKeywords(PromptKeywordOptions options)
         {
-            string a;
-            var r = Ask(options, "keyword", out a, new PromptResult());
-            if (r.status == PromptStatus.None && !options.AllowNone) { Host.Say("Invalid option keyword."); r.status = PromptStatus.Error; }
-            return r;
+            while (true)
+            {
+                string a;
+                var r = Ask(options, "keyword", out a, new PromptResult());
+                if (r != null && (r.status != PromptStatus.None || options.AllowNone)) return r;
+                Host.Say("Invalid option keyword.");
+            }
         }
         public PromptEntityResult GetEntity(PromptEntityOptions options)
         {
-            string a;
-            var r = Ask(options, "entity #handle", out a, new PromptEntityResult());
-            if (r != null) return r;
-            r = new PromptEntityResult();
-            var ids = Pick(a.Split(' ')[0]);
-            if (ids.Count == 1) { r.status = PromptStatus.OK; r.id = ids[0]; }
-            else { Host.Say("*Invalid selection*"); r.status = PromptStatus.Error; }
-            return r;
+            while (true)
+            {
+                string a;
+                var r = Ask(options, "entity #handle", out a, new PromptEntityResult());
+                if (r != null) return r;
+                var ids = Pick(a.Split(' ')[0]);
+                if (ids.Count == 1) return new PromptEntityResult { status = PromptStatus.OK, id = ids[0] };
+                Host.Say("*Invalid selection*");
+            }
         }
         public PromptSelectionResult GetSelection()
         {

@@ -34,6 +34,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public override int GetHashCode() { return obj == null ? 0 : obj.GetHashCode(); }
         public override string ToString() { return obj == null ? "(0)" : "(" + obj.handle + ")"; }
         public bool IsValid { get { return obj != null; } }
+        /// <summary>A number unique to the object in this process (0 for the null id).</summary>
+        public long OldId { get { return obj == null ? 0 : obj.serial; } }
         public bool IsErased { get { return obj != null && obj.erased; } }
         public bool IsEffectivelyErased
         {
@@ -70,6 +72,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public abstract class DBObject : Drawable
     {
+        static long lastSerial;
+        internal long serial = System.Threading.Interlocked.Increment(ref lastSerial);
         internal Database db;
         internal long handle;
         internal DBObject owner;
@@ -119,6 +123,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public override object Clone()
         {
             var c = (DBObject)MemberwiseClone();
+            c.serial = System.Threading.Interlocked.Increment(ref lastSerial);
             c.db = null; c.handle = 0; c.owner = null; c.erased = false; c.writeEnabled = true;
             if (xdata != null) c.xdata = new List<TypedValue>(xdata);
             c.CopyDeep();

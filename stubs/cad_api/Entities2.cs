@@ -21,6 +21,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public enum MTextFragmentCallbackStatus { Continue = 1, Terminate = 0 }
     public enum CellAlignment { MiddleCenter = 5 }
     public enum HatchLoopTypes { Default = 0 }
+    public enum HatchPatternType { UserDefined = 0, PreDefined = 1, CustomDefined = 2 }
     public enum BooleanOperationType { BoolUnite = 0, BoolIntersect = 1, BoolSubtract = 2 }
     public enum SweepOptionsAlignOption { AlignSweepEntityToPath = 1 }
 
@@ -143,7 +144,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             }
             contents = s;
         }
-        /// <summary>Text runs: ('T', text), ('P', paragraph break), ('U'/'D', stack top/bottom).</summary>
+        /// <summary>Text runs: ('T', text), ('P', paragraph break), ('U'/'D', stack top/bottom; the bottom starts with the stack's separator).</summary>
         internal List<Tuple<char, string>> Runs()
         {
             var r = new List<Tuple<char, string>>();
@@ -168,7 +169,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
                     int sep = st.IndexOfAny(new[] { '^', '/', '#' });
                     flush();
                     r.Add(Tuple.Create('U', sep < 0 ? st : st.Substring(0, sep)));
-                    r.Add(Tuple.Create('D', sep < 0 ? "" : st.Substring(sep + 1)));
+                    r.Add(Tuple.Create('D', sep < 0 ? "" : st.Substring(sep)));
                     i = e;
                 }
                 else { int e = s.IndexOf(';', i); i = e < 0 ? s.Length : e; }
@@ -184,11 +185,11 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 if (run.Item1 == 'P') { x = 0; y -= height * 1.6667; continue; }
                 var f = new MTextFragment
                 {
-                    text = run.Item2, top = run.Item1 == 'U', bottom = run.Item1 == 'D',
+                    text = run.Item1 == 'D' && run.Item2.Length > 0 ? run.Item2.Substring(1) : run.Item2, top = run.Item1 == 'U', bottom = run.Item1 == 'D',
                     location = new Point3d(location.X + x * Math.Cos(rotation) - (y - height) * Math.Sin(rotation),
                                            location.Y + x * Math.Sin(rotation) + (y - height) * Math.Cos(rotation), location.Z)
                 };
-                if (run.Item1 != 'U') x += TextGeo.Width(run.Item2, height);
+                if (run.Item1 != 'U') x += TextGeo.Width(f.text, height);
                 if (mTextFragmentCallback(f, null) != MTextFragmentCallbackStatus.Continue) return;
             }
         }
@@ -302,7 +303,16 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal static Loop FromSegs(IEnumerable<Seg> segs)
         {
             var l = new Loop();
-            foreach (var s in segs) { l.Pts.Add(s.A.To2d()); l.Bulges.Add(s.Bulge); }
+            foreach (var s in segs)
+            {
+                if (s.Arc && Math.Abs(s.Sw) > Math.PI)   // a full circle (or more than half) as two pieces
+                {
+                    var h = Seg.ArcOf(s.Cx, s.Cy, s.A.Z, s.R, s.A0, s.Sw / 2);
+                    l.Pts.Add(s.A.To2d()); l.Bulges.Add(h.Bulge);
+                    l.Pts.Add(h.B.To2d()); l.Bulges.Add(h.Bulge);
+                }
+                else { l.Pts.Add(s.A.To2d()); l.Bulges.Add(s.Bulge); }
+            }
             return l;
         }
         /// <summary>Arcs replaced by straight pieces.</summary>
@@ -325,7 +335,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal List<Loop> loops = new List<Loop>();
         internal bool associative;
         internal double elevation;
+        internal string pattern = "";
         public Hatch() { }
+        /// <summary>Only the name is kept (no pattern lines are made).</summary>
+        public void SetHatchPattern(HatchPatternType patternType, string patternName) { pattern = patternName ?? ""; }
         public bool Associative { get { return associative; } set { associative = value; } }
         public void AppendLoop(HatchLoopTypes loopType, ObjectIdCollection dbObjIds)
         {

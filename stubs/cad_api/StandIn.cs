@@ -34,6 +34,9 @@ namespace CadStandIn
             var d = new Document(db, name);
             DocumentCollection.Instance.active = d;
             HostApplicationServices.WorkingDatabase = db;
+            Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("DWGNAME", Path.GetFileName(name));
+            string dir = Path.GetDirectoryName(name);
+            Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("DWGPREFIX", string.IsNullOrEmpty(dir) ? "" : dir + Path.DirectorySeparatorChar);
             return d;
         }
     }
@@ -47,6 +50,12 @@ namespace CadStandIn
     /// </summary>
     internal static class DwgText
     {
+        /// <summary>An entity type of another stand-in (Civil) that writes its own fields.</summary>
+        internal interface ITextRecord { void WriteFields(StringBuilder s, List<string> more); }
+        /// <summary>Readers of the records of other stand-ins' entity types, by type word.</summary>
+        internal static readonly Dictionary<string, Func<Rec, Entity>> Readers = new Dictionary<string, Func<Rec, Entity>>();
+        static bool readersLoaded;
+
         static readonly CultureInfo Inv = CultureInfo.InvariantCulture;
         static string N(double d) { return Fmt.N(d); }
         static string Deg(double r) { return N(Math.Round(r * 180 / Math.PI, 10)); }
@@ -153,7 +162,8 @@ namespace CadStandIn
 
         static void Specific(Entity e, StringBuilder s, List<string> more)
         {
-            if (e is Line) { var l = (Line)e; s.Append(" from=").Append(P3(l.a)).Append(" to=").Append(P3(l.b)); }
+            if (e is ITextRecord) ((ITextRecord)e).WriteFields(s, more);
+            else if (e is Line) { var l = (Line)e; s.Append(" from=").Append(P3(l.a)).Append(" to=").Append(P3(l.b)); }
             else if (e is Circle || e is Arc)
             {
                 Circ c = e is Circle ? ((Circle)e).c : ((Arc)e).c;
@@ -203,6 +213,7 @@ namespace CadStandIn
             {
                 var h = (Hatch)e;
                 if (h.elevation != 0) s.Append(" elev=").Append(N(h.elevation));
+                if (h.pattern != "") s.Append(" pattern=").Append(Val(h.pattern));
                 s.Append(" loops=").Append(string.Join("|", h.loops.Select(LoopText)));
             }
             else if (e is Region)
@@ -578,7 +589,7 @@ namespace CadStandIn
                     }
                 case "HATCH":
                     {
-                        var h = new Hatch { elevation = r.Has("elev") ? D(r["elev"]) : 0 };
+                        var h = new Hatch { elevation = r.Has("elev") ? D(r["elev"]) : 0, pattern = r["pattern"] ?? "" };
                         foreach (var l in (r["loops"] ?? "").Split(new[] { '|' }, StringSplitOptions.RemoveEmptyEntries)) h.loops.Add(ReadLoop(l));
                         e = h; break;
                     }
@@ -618,7 +629,27 @@ namespace CadStandIn
                 case "SPLINE": e = new Spline(); break;
                 case "POLYLINE2D": e = new Polyline2d(); break;
                 case "POLYFACEMESH": e = new PolyFaceMesh(); break;
-                default: return null;
+                default:
+                    {
+                        Func<Rec, Entity> read;
+                        if (!Readers.TryGetValue(r.Word, out read) && !readersLoaded)
+                        {
+                            // Other stand-ins register their readers in their types' static constructors.
+                            readersLoaded = true;
+                            foreach (var a in AppDomain.CurrentDomain.GetAssemblies())
+                            {
+                                Type[] ts;
+                                try { ts = a.GetTypes(); } catch (System.Reflection.ReflectionTypeLoadException ex) { ts = ex.Types.Where(t => t != null).ToArray(); }
+                                foreach (var t in ts)
+                                    if (typeof(ITextRecord).IsAssignableFrom(t) && !t.IsInterface)
+                                        System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(t.TypeHandle);
+                            }
+                        }
+                        if (read == null && !Readers.TryGetValue(r.Word, out read)) return null;
+                        e = read(r);
+                        if (e == null) return null;
+                        break;
+                    }
             }
             e.layer = r["layer"] ?? "0";
             string col = r["color"];

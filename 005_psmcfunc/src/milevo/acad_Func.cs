@@ -18,7 +18,7 @@ using Application = Autodesk.AutoCAD.ApplicationServices.Core.Application;
 using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 namespace milevo
 {
-	public static class acad_Func
+	public static partial class acad_Func
 	{
 		/// <summary>
 		/// Merges two six-point chamber contours into two six-point outlines. The first uses cont1

@@ -194,8 +194,8 @@ namespace psm_cfunc
         }
         /// <summary>
         /// Gathers the wells of trss into cols, each number once: the left well of every pipe and
-        /// the right well of a route's last pipe, linked to their pipes as
-        /// Trasses.GET_DATABASE_VALLEVO_ALL links them and with their ground level read. Broken
+        /// the right well of a route's last pipe, linked to the pipes on either side of them (as
+        /// Trasses.GET_DATABASE_VALLEVO_ALL links them) and with their ground level read. Broken
         /// routes are skipped.
         /// </summary>
         public static void ProcessTrasses(List<Trassa> trss, List<DataColdec> cols)
@@ -214,6 +214,7 @@ namespace psm_cfunc
                     if (trb.IsLast() && trb.IsColVis(true))
                     {
                         trb.dtColRight._LeftTrb = trb;
+                        trb.dtColRight._RightTrb = trb.GetNextTrb(1);
                         add_col(trb.dtColRight, cols);
                     }
                 }

@@ -13,7 +13,6 @@ using System.IO;
 using Xbim.Ifc4.GeometricModelResource;
 using Xbim.Ifc4.GeometryResource;
 using Xbim.Ifc4.ProfileResource;
-using Xbim.Ifc4.ExternalReferenceResource;
 using Xbim.Ifc4.PresentationAppearanceResource;
 using Xbim.Ifc4.RepresentationResource;
 using Xbim.Ifc4.ElectricalDomain;
@@ -21,16 +20,14 @@ using Xbim.Ifc4.HvacDomain;
 using Xbim.Ifc4.StructuralElementsDomain;
 using Xbim.Ifc4.SharedBldgElements;
 using System.Drawing;
-using Xbim.Common.ExpressValidation;
 using Xbim.Common;
 using System.Xml.Linq;
 using Xbim.Common.Step21;
-using Xbim.Common.Logging;
 using System.Windows;
 using Xbim.Common.Metadata;
 using va = Autodesk.AutoCAD.ApplicationServices;
 using vd = Autodesk.AutoCAD.DatabaseServices;
-using k = obmevel.psm_cfunc.psd_Kernel;
+using psm_Kernel = obmevel.psm_knl.psm_Kernel;
 
 namespace psm_ifc
 {

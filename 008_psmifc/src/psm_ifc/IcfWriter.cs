@@ -4,10 +4,10 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
-using obmevel.psm_alg;
 using milevo;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 using Xbim.Ifc4.Interfaces;
 using Xbim.Ifc4.Kernel;
 using Xbim.Ifc4.MeasureResource;
@@ -135,7 +135,7 @@ namespace psm_ifc
                 ifcLocalPlacement.RelativePlacement = ifcAxisPlacement;
                 ifcAxisPlacement.Location = Model.Instances.New<Xbim.Ifc4.GeometryResource.IfcCartesianPoint>(p => p.SetXYZ(0, 0, 0));
 
-                parent.AddElement(bS);
+                parent.AddBuildingStorey(bS);
 
                 transaction.Commit();
 

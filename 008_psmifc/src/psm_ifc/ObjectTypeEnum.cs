@@ -1,12 +1,7 @@
 using CTrassa = obmevel.psm_knl.psm_Kernel.Trassa;          //псми Трасса  
-using CProfil = obmevel.psm_knl.psm_Kernel.Profil;          //псми Профиль 
 
-using CSector = obmevel.psm_knl.psm_Kernel.Sector;
 using CCommunics = obmevel.psm_knl.psm_Kernel.Communics;
 
-using CSkvagine = obmevel.psm_knl.psm_Kernel.Skvagine;      //psm-класс - Скважина
-using CGeology = obmevel.psm_knl.psm_Kernel.Геология;       //psm-класс - Геология  
-using CLayer = obmevel.psm_knl.psm_Kernel.Layer;            //psm-класс - Схема слоев  
 
 
 namespace psm_ifc

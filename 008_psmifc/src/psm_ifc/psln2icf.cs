@@ -1,5 +1,6 @@
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
 using Microsoft.Win32.SafeHandles;
 using System;
 using System.Collections.Generic;
@@ -12,11 +13,9 @@ using Xbim.Ifc4.RepresentationResource;
 using Xbim.Ifc4.ProductExtension;
 using obmevel.psm_knl.psm_Kernel;
 using Xbim.Ifc4.Interfaces;
-using Xbim.Ifc4.MaterialResource;
 using System.Drawing;
 using obmevel.psm_knl;
 using psm_cfunc;
-using Xbim.Common.Geometry;
 
 namespace psm_ifc
 {
@@ -411,8 +410,8 @@ namespace psm_ifc
 
 
         /// <summary>
-        /// All volumes are written through one writer, opened once here; Finish is called at the
-        /// end of each volume's loop body, after all its groups and routes are written.
+        /// All volumes are written through one writer, opened once here; Finish is called once,
+        /// after all volumes, their groups and routes are written.
         /// </summary>
         public static void Convert(TOM[] toms, Trasses traces)
         {
@@ -504,7 +503,7 @@ namespace psm_ifc
                                 // that case and is passed as null to CreateWell.
                                 if (mater != "")
                                 {
-                                    ObjectTypeEnum ot1 = (trs.IsElectrical()) ? ObjectTypeEnum.Cable : ObjectTypeEnum.Pipe;
+                                    ObjectTypeEnum ot1 = (trs.IsElectrical()) ? ObjectTypeEnum.CabelElement : ObjectTypeEnum.Pipe;
                                     if (trs.TypeComm == "Телефонная канализация")
                                     {
                                         // Half the duct block width in metres; the first column of
@@ -1248,8 +1247,8 @@ namespace psm_ifc
                         }
                     }
                 }
-                icf3.Finish();
             }
+            icf3.Finish();
         }
     }
 }

@@ -10,17 +10,18 @@ using Trasses = obmevel.psm_knl.psm_Kernel.Trasses;
 namespace psm_ifc
 {
     /// <summary>
-    /// AutoCAD command class that exports the project routes into one combined model file under a
-    /// fixed folder.
+    /// AutoCAD command class that exports the project routes into one combined model file under the
+    /// kernel's IFC folder.
     /// </summary>
     public class psm_commands_test_ifc
     {
         [CommandMethod("PSM_TEST_IFC")]
         public void test()
         {
-            // The trailing backslash is required because the file name is appended by plain
+            // The folder is the kernel's IfcPathName, or the work folder when that is not set; the
+            // trailing backslash is required because the file name is appended by plain
             // concatenation, not Path.Combine.
-            string dir = @"C:\WORK\IFC\";
+            string dir = (string.IsNullOrEmpty(obmevel.psm_knl.psm_Global.psm_Vars.IfcPathName) ? obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) : obmevel.psm_knl.psm_Global.psm_Vars.IfcPathName) + @"\";
             // The output path is set through a static field before CreateToms and Convert run, so
             // it must be assigned first.
             Psln2Icf.outputFile = dir + "Сводный файл модели.IFC";

@@ -3,13 +3,13 @@ using System.Collections.Generic;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 
-namespace ixvadex
+namespace psm_cfunc
 {
     /// <summary>
     /// Raised 3D letters for the covers: each letter is a solid of straight strokes, 60 high, set
     /// on z = 0 and centred with the rest of the word on the origin.
     /// </summary>
-    public static class cyteria_alphavit
+    public static class psm_alphavit
     {
         /// <summary>
         /// Strokes of each letter as x1, y1, x2, y2 on a cell 4 wide and 6 high (Д has feet down
