@@ -76,13 +76,15 @@ namespace renrolia
         }
 
         /// <summary>
-        /// p1 flows into p2 where p1 ends: true when the pipes meet there at 90 degrees or more, so a standard well takes
-        /// the joint.
+        /// Two pipes with a common end: true when they meet there at 90 degrees or more, so a standard well takes the
+        /// joint.
         /// </summary>
         public bool COMM_CIVIL_VDS_COL(Pipe p1, Pipe p2)
         {
-            Point2d[] p = { Pnt3dToPnt2d(p1.StartPoint), Pnt3dToPnt2d(p1.EndPoint), Pnt3dToPnt2d(p2.EndPoint) };
-            return PipesAngle(p) >= 90;
+            Point3d j = p1.EndPoint;
+            if (!isEqalPnt2d(j, p2.StartPoint) && !isEqalPnt2d(j, p2.EndPoint)) j = p1.StartPoint;
+            Point2d c = Pnt3dToPnt2d(j);
+            return PipesAngle(new Point2d[] { FarEnd(p1, c), c, FarEnd(p2, c) }) >= 90;
         }
 
         public static void acadnet_Primitive_Rotate(ref Entity ent, double ang, Point3d basePnt)

@@ -397,7 +397,7 @@ namespace renrolia
                 }
                 if (kn != "")
                 {
-                    kn.Substring(1, kn.Length - 1);
+                    kn = kn.Substring(0, kn.Length - 1);
 
                     if (Res.Count == 0 || Res.IndexOf(kn) == -1) Res.Add(kn);
                 }

@@ -1,5 +1,4 @@
 using System;
-using System.Globalization;
 using System.IO;
 using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
@@ -150,8 +149,6 @@ namespace psm_ac
             string h = cmm.AXE.ID;
             using (acad_doc.Lock(db))
             {
-                dwg_loader.acadnet_add_dict(psm_constants.XDIC_PR_TRS_OBJECTS, db);
-                dwg_loader.acadnet_Xrecord_Set_String(psm_constants.XDIC_PR_TRS_OBJECTS, h, cmm.XmlToString(), db);
                 using (Transaction tr = db.TransactionManager.StartTransaction())
                 {
                     Entity ent = (Entity)tr.GetObject(acad_doc.IdByHandle(h, db), OpenMode.ForWrite);
@@ -159,6 +156,8 @@ namespace psm_ac
                                                              new object[] { psm_constants.XDATA_EXCOMM, h }, db);
                     tr.Commit();
                 }
+                dwg_loader.acadnet_add_dict(psm_constants.XDIC_PR_TRS_OBJECTS, db);
+                dwg_loader.acadnet_Xrecord_Set_String(psm_constants.XDIC_PR_TRS_OBJECTS, h, cmm.XmlToString(), db);
             }
             return true;
         }

@@ -466,7 +466,6 @@ namespace psm_ifc
 
             var obj = CreateObject(type, objName);
 
-            var axis = Model.Instances.New<IfcDirection>();
             var cylinder = ObjCylinder(r, x0, y0, z0, x1, y1, z1, 0, 0, locZ);
 
             // Shape representation

@@ -353,6 +353,7 @@ namespace psm_ifc
                     clipping.SecondOperand = (Xbim.Ifc4.GeometricModelResource.IfcBooleanOperand)solid;
 
                     var clippedBody = Model.Instances.New<Xbim.Ifc4.RepresentationResource.IfcShapeRepresentation>();
+                    clippedBody.ContextOfItems = e1_rep_1.ContextOfItems;
                     clippedBody.Items.Add(clipping);
 
                     var definitionShape = Model.Instances.New<Xbim.Ifc4.RepresentationResource.IfcProductDefinitionShape>();
@@ -382,6 +383,7 @@ namespace psm_ifc
                     clipping.SecondOperand = (Xbim.Ifc4.GeometricModelResource.IfcBooleanOperand)e2_rep_1.Items[0];
 
                     var clippedBody = Model.Instances.New<Xbim.Ifc4.RepresentationResource.IfcShapeRepresentation>();
+                    clippedBody.ContextOfItems = e1_rep_1.ContextOfItems;
                     clippedBody.Items.Add(clipping);
 
                     var definitionShape = Model.Instances.New<Xbim.Ifc4.RepresentationResource.IfcProductDefinitionShape>();

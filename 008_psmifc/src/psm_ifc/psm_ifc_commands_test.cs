@@ -1,4 +1,5 @@
 using System.Windows.Forms;
+using System.Linq;
 
 using Autodesk.AutoCAD.Runtime;
 using ide = System.Drawing.Point;
@@ -6,6 +7,9 @@ using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.DatabaseServices;
 using Trassa = obmevel.psm_knl.psm_Kernel.Trassa;
 using Trasses = obmevel.psm_knl.psm_Kernel.Trasses;
+using piket = obmevel.psm_knl.psm_Kernel.piket;
+using psm_acad_Global = obmevel.psm_knl.psm_acad_Global;
+using System.Collections.Generic;
 
 namespace psm_ifc
 {
@@ -25,6 +29,7 @@ namespace psm_ifc
             // The output path is set through a static field before CreateToms and Convert run, so
             // it must be assigned first.
             Psln2Icf.outputFile = dir + "Сводный файл модели.IFC";
+            LoadWellContours();
             // The route collection is read before the try block, so an exception thrown here
             // reaches AutoCAD and is not swallowed.
             var TOMS = Psln2Icf.CreateToms(obmevel.psm_knl.psm_Global.psm_Vars.PrTrasses);
@@ -41,6 +46,49 @@ namespace psm_ifc
             {
             }
 
+        }
+
+        /// <summary>
+        /// Fills the kernel's well contour lists from the drawing, by the layers psm_acad_Global
+        /// names for them: telephone well outlines and their covers (PSM_CONTUR_COL_SS,
+        /// PSM_CONTUR_CVR_SS), and the bottom, wall, make-up beam, slab and cover of a water well
+        /// on layers starting with ROOT_VD and DNO_, WALL, DBAL, PLIT, LUCK (what follows on the
+        /// layer name is the part's name, e.g. the slab mark). Outlines come as polyline vertices
+        /// (a closed one ends on its first vertex again), covers as the centre of the entity;
+        /// H1 and H2 are the values the entity carries as point data.
+        /// </summary>
+        public static void LoadWellContours()
+        {
+            var lists = new Dictionary<string, List<piket>>
+            {
+                { psm_acad_Global.PSM_CONTUR_COL_SS, psm_acad_Global.Conturs_ss_Vallevo = new List<piket>() },
+                { psm_acad_Global.PSM_CONTUR_CVR_SS, psm_acad_Global.Covers_ss_Vallevo = new List<piket>() },
+                { psm_acad_Global.ROOT_VD + psm_acad_Global.DNO_, psm_acad_Global.Objs_vd_Dno = new List<piket>() },
+                { psm_acad_Global.ROOT_VD + psm_acad_Global.WALL, psm_acad_Global.Objs_vd_Wall = new List<piket>() },
+                { psm_acad_Global.ROOT_VD + psm_acad_Global.DBAL, psm_acad_Global.Objs_vd_DobBalk = new List<piket>() },
+                { psm_acad_Global.ROOT_VD + psm_acad_Global.PLIT, psm_acad_Global.Objs_vd_Plits = new List<piket>() },
+                { psm_acad_Global.ROOT_VD + psm_acad_Global.LUCK, psm_acad_Global.Objs_vd_Luck = new List<piket>() },
+            };
+            Database db = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database;
+            using (Transaction tr = db.TransactionManager.StartTransaction())
+            {
+                BlockTableRecord ms = (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead);
+                foreach (ObjectId id in ms)
+                {
+                    Entity ent = (Entity)tr.GetObject(id, OpenMode.ForRead);
+                    string key = lists.Keys.FirstOrDefault(k => ent.Layer == k || k.StartsWith(psm_acad_Global.ROOT_VD) && ent.Layer.StartsWith(k));
+                    if (key == null) continue;
+                    bool cover = key == psm_acad_Global.PSM_CONTUR_CVR_SS || key == psm_acad_Global.ROOT_VD + psm_acad_Global.LUCK;
+                    Polyline pl = ent as Polyline;
+                    piket p = cover ? psm_cfunc.dwg_loader.acadnet_Entity_Center2d(ref ent) : pl != null ? psm_cfunc.dwg_loader.acadnet_Primitive_Load_CoordPolyLine2D_FOR_TRASSA(pl) : null;
+                    if (p == null) continue;
+                    if (!cover && pl.Closed) p.Add(new piket(p.x, p.y));
+                    p.Name = ent.Layer.Substring(key.Length);
+                    psm_cfunc.dwg_loader.acadnet_Piket_GetXdata(ref p, ent);
+                    lists[key].Add(p);
+                }
+                tr.Commit();
+            }
         }
 
     }

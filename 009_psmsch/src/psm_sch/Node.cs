@@ -124,7 +124,7 @@ namespace psm_sch
             string uu = "";
             foreach (var var in Output)
                 uu += "Vрасч. = " + Math.Round(var.v, 3).ToString() + "м/с;\nVмин. = " + Math.Round(var.Vmin, 3).ToString() + "м/с;\ni = " 
-                    + Math.Abs(Math.Round(var.Mytrb.func_Uklon(), 5)).ToString();
+                    + var.iShow.ToString();
             return uu;
         }
         public psm_Kernel.piket nodeGetDH(Node n, out string Report)

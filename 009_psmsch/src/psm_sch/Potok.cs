@@ -480,7 +480,8 @@ namespace psm_sch
             Mytrb.Dia_project = (int)SelectPipe.DiamOuter;
             Mytrb.sw = SelectPipe.s;
 
-            // The computed downstream invert is written back to the drawing axis end.
+            // The computed inverts are written back to the drawing axis ends.
+            Mytrb.AXE.H1 = new descrH(Otm1, "лот.");
             Mytrb.AXE.GetBase().H1 = new descrH(Otm2, "лот");
         }
 

@@ -99,7 +99,8 @@ namespace psm_sch
             // 
             // pgData
             // 
-            this.pgData.CategorySplitterColor = System.Drawing.Color.White;
+            // Set by name: Mono's PropertyGrid has no CategorySplitterColor, and a direct call fails there.
+            System.ComponentModel.TypeDescriptor.GetProperties(this.pgData)["CategorySplitterColor"]?.SetValue(this.pgData, System.Drawing.Color.White);
             this.pgData.Dock = System.Windows.Forms.DockStyle.Fill;
             this.pgData.Location = new System.Drawing.Point(0, 0);
             this.pgData.Name = "pgData";
