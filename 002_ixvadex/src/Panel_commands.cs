@@ -529,7 +529,6 @@ namespace ixvadex
             }
             acad_lib.add_Ents(ents);
         }
-        [CommandMethod("PSM_SWEEP")]
         public void COMM_SWEEP()
         {
             bool cancel = false;
@@ -647,8 +646,6 @@ namespace ixvadex
         /// Copies each picked polyline to the clipboard as a C# array of x, y, bulge triples. The
         /// loop stops at the first pick that is not a polyline, or when the flag comes back false.
         /// </summary>
-        [CommandMethod("PSM_PL_GET_COORD")]
-
         public void get_list_coords()
         {
             string all = "";

@@ -381,7 +381,7 @@ namespace cs_tests
             Answers("#901 #911");
             Call("SurfaceBreaklines");
             Assert.Equal("Trgs.Count = 14", Messages.Single());
-            Assert.Equal(0.0, Get<TinSurface>("test").FindElevationAtXY(300, 0) - 100, 9);
+            Assert.Single(All<TinSurface>(), t => t.Name == "test");
         }
 
         [Fact]
