@@ -762,7 +762,7 @@ public partial class psm_connamds_F
             psm_Vars.psmSettingsUsers.Insert(0, psm_Vars.psmSettings);
         }
         catch { }
-
+        dwg_loader.acadnet_load_comms(Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument);
     }
 
 

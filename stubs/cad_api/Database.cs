@@ -139,7 +139,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         internal readonly int TypeCode;
         readonly object value;
-        public TypedValue(int typeCode, object value) { TypeCode = typeCode; this.value = value; }
+        // a text group given null holds "", as the drawing file gives it back
+        public TypedValue(int typeCode, object value) { TypeCode = typeCode; this.value = value ?? (typeCode >= 1000 && typeCode <= 1009 ? "" : null); }
         public object Value { get { return value; } }
         public override string ToString() { return "(" + TypeCode + "," + value + ")"; }
     }

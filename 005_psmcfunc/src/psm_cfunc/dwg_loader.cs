@@ -331,6 +331,25 @@ namespace psm_cfunc
             }
         }
 
+        /// <summary>
+        /// Loads the routes of the open drawing into PrTrasses (acadnet_load_comm on each model-space
+        /// entity), once a drawing; the first route is the active one until another is chosen.
+        /// </summary>
+        public static void acadnet_load_comms(Document doc)
+        {
+            if (doc == null || (psm_Global.psm_Vars.PrTrasses as psm_Kernel.Trasses).ToList().Exists(t => t.MyDWGPlanFileName == doc.Name)) return;
+            Database db = doc.Database;
+            using (doc.LockDocument())
+            using (Transaction tr = db.TransactionManager.StartTransaction())
+            {
+                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
+                    acadnet_load_comm(tr.GetObject(id, OpenMode.ForWrite) as Entity, doc.Name, db);
+                tr.Commit();
+            }
+            if (psm_Global.psm_Vars.ActiveTrassa == null && psm_Global.psm_Vars.PrTrasses.Count > 0)
+                psm_Global.psm_Vars.ActiveTrassa = psm_Global.psm_Vars.PrTrasses[psm_Global.psm_Vars.ActiveTrassaIndex = 0];
+        }
+
         private static bool acadnet_load_comm(Entity pl, string Fn, Database db)
         {
             if (!(pl is Polyline)) return false;
@@ -352,6 +371,7 @@ namespace psm_cfunc
                                 if (trs.ListIndex == -1) trs.ListIndex = (psm_Global.psm_Vars.PrTrasses as psm_Kernel.Trasses).Count;
                                 trs.SolutionName = "";
                                 trs.MyDWGPlanFileName = Fn;
+                                if (acadnet_Trassa_GetXdata(ref trs, pl, db)) acadnet_Project_XRec_Load(ref trs, ref db);
                                 acadnet_Trassa_SetXdata(trs, pl, "", db);
                                 (psm_Global.psm_Vars.PrTrasses as psm_Kernel.Trasses).Add(trs);
                                 return true;

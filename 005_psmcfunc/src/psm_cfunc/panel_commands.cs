@@ -10,7 +10,7 @@ namespace psm_cfunc
         [CommandMethod("PSM_TRS_TEST_LOAD")]
         public void test_load() 
         {
-            ProjModel.load("C:\\WORK\\file.dwg");
+            ProjModel.load(Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Name);
             string Name_Col = "K1.3";
             var collist = ProjModel.Trasses.FindAll(t => t.TypeComm == "Дождевая канализация");
             psmNodeData pd = ProjModel.Get_Connects(Name_Col, collist);
