@@ -4,11 +4,8 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Text.RegularExpressions;
-using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
-using Autodesk.AutoCAD.EditorInput;
 using Autodesk.AutoCAD.Geometry;
-using Autodesk.AutoCAD.Runtime;
 using obmevel.psm_knl;
 using obmevel.psm_knl.psm_Kernel;
 using psm_ifc;
@@ -184,25 +181,6 @@ namespace cs_tests
             Assert.Empty(psm_acad_Global.Objs_vd_Wall);
             Assert.Empty(psm_acad_Global.Objs_vd_Luck);
             Assert.Empty(psm_acad_Global.Objs_vd_DobBalk);
-        }
-    }
-
-    /// <summary>
-    /// For the runner (cs_tests.dll loaded as a plug-in, data/ifc008/run.txt): the routes of a
-    /// drawing file, read by 005's ProjModel.load, made the kernel's project routes, which the
-    /// export takes; no command of the plug-ins does that yet.
-    /// </summary>
-    public class Ifc008Commands
-    {
-        [CommandMethod("IFC008_ROUTES")]
-        public void Routes()
-        {
-            PromptResult file = Application.DocumentManager.MdiActiveDocument.Editor.GetString(new PromptStringOptions("\nDrawing file: "));
-            psm_cfunc.ProjModel.load(file.StringResult);
-            var trss = new Trasses(false);
-            foreach (Trassa t in psm_cfunc.ProjModel.Trasses) trss.Add(t);
-            psm_Global.psm_Vars.PrTrasses = trss;
-            Console.WriteLine("routes: " + string.Join(", ", trss.ToList().Select(t => t.TypeComm + " (" + t.Trubs.Count + ")")));
         }
     }
 

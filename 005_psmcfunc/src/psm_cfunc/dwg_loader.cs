@@ -333,7 +333,8 @@ namespace psm_cfunc
 
         /// <summary>
         /// Loads the routes of the open drawing into PrTrasses (acadnet_load_comm on each model-space
-        /// entity), once a drawing; the first route is the active one until another is chosen.
+        /// entity), once a drawing; the first route is the active one until the main window picks one
+        /// (ActiveTrassaIndex stays unset, as the routes' saves put ActiveTrassa back at that index).
         /// </summary>
         public static void acadnet_load_comms(Document doc)
         {
@@ -347,7 +348,7 @@ namespace psm_cfunc
                 tr.Commit();
             }
             if (psm_Global.psm_Vars.ActiveTrassa == null && psm_Global.psm_Vars.PrTrasses.Count > 0)
-                psm_Global.psm_Vars.ActiveTrassa = psm_Global.psm_Vars.PrTrasses[psm_Global.psm_Vars.ActiveTrassaIndex = 0];
+                psm_Global.psm_Vars.ActiveTrassa = psm_Global.psm_Vars.PrTrasses[0];
         }
 
         private static bool acadnet_load_comm(Entity pl, string Fn, Database db)
