@@ -148,8 +148,11 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public Point3d GetPointAtDist(double value) { return Chain.AtDist(PlanSegs(), value); }
         public double GetDistAtPoint(Point3d point)
         {
+            var segs = PlanSegs();
             double t, d;
-            if (Chain.Nearest(PlanSegs(), point, false, out t, out d) < 0) throw new AcException(ErrorStatus.InvalidInput);
+            int i = Chain.Nearest(segs, point, false, out t, out d);
+            // as the host: a point that is not on the curve (in plan) is invalid input
+            if (i < 0 || segs[i].At(t).DistanceTo(new Point3d(point.X, point.Y, segs[i].At(t).Z)) > 1e-6) throw new AcException(ErrorStatus.InvalidInput);
             return d;
         }
         public Point3d GetClosestPointTo(Point3d givenPoint, bool extend)

@@ -398,9 +398,9 @@ Namespace psm_Kernel
         ''' <summary>
         ''' ms stores each scale as 100 divided by the scale number, so 500 is held as 0.2 and 1000
         ''' as 0.1. When ms is Nothing it is created from psmSettings.Mash_X (0.2 when there are no
-        ''' settings) with y = 1, which is vertical scale 100. In that case the derived scale is
-        ''' returned and val is not used. Otherwise a numeric val comes back through CInt and
-        ''' anything else as 500.
+        ''' settings) with y = 1, which is vertical scale 100, and anything but a numeric val comes
+        ''' back as that derived scale. Otherwise anything but a numeric val comes back as 500. A
+        ''' numeric val comes back through CInt.
         ''' </summary>
         Private Function SetDef_MS(ByVal val As String) As Integer
             If ms Is Nothing Then
@@ -409,7 +409,7 @@ Namespace psm_Kernel
                     sV = 100 / CInt(psmSettings.Mash_X)
                 End If
                 ms = New piket(sV, 1, Nothing, Nothing, Nothing, Nothing, "", False)
-                Return 100 / ms.x
+                Return If(IsNumeric(val), CInt(val), 100 / ms.x)
             Else
                 ' A stored ms.x of exactly 20 (scale number 5) is replaced by 0.2 (scale number
                 ' 500) before the caller goes on.

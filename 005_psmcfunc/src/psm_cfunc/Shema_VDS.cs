@@ -381,7 +381,7 @@ namespace psm_cfunc
             double prevBas = 0;
             psm_Kernel.Communic prevTr = pot.Mytrb.GetPrevTrb(1);
             if (prevTr != null) prevBas = prevTr.Bassein_Area;
-            pot.Report_TB = pot.Mytrb.GET_VALLEVO_OR_POINT_NAME(false) + "-" + pot.Mytrb.GET_VALLEVO_OR_POINT_NAME(false)
+            pot.Report_TB = pot.Mytrb.GET_VALLEVO_OR_POINT_NAME(false) + "-" + pot.Mytrb.GET_VALLEVO_OR_POINT_NAME(true)
                 + "\t" + Nbas.ToString() + "\t" + System.Math.Round(pot.Mytrb.Bassein_Area - prevBas, 3).ToString()
                 + "\t" + System.Math.Round(pot.Mytrb.Bassein_Area, 3).ToString() + "\t" + "0,65"
                 + "\t" + System.Math.Round(((psm_Kernel.psm_point2d)pot.Mytrb.AXE.GetBase()).x - ((psm_Kernel.psm_point2d)pot.Mytrb.AXE).x, 2).ToString()

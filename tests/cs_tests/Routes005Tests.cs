@@ -1,0 +1,312 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.AutoCAD.Geometry;
+using obmevel.psm_knl;
+using obmevel.psm_knl.psm_Kernel;
+using psm_cfunc;
+using Xunit;
+using psm_Vars = obmevel.psm_knl.psm_Global.psm_Vars;
+using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
+
+namespace cs_tests
+{
+    // 005 commands on routes, well numbering and storm drainage, run as the runner runs them on the
+    // example drawing examples/routes005.dwg.txt: two storm-sewer routes (axes on _ТС_ОСЬ, their
+    // data on the axis and their pipes in the drawing), wells K1.1-K1.3, K2.1, multileaders
+    // ДК-1..ДК-4 at the wells and two basin outlines.
+    [CollectionDefinition("drawing")]
+    public class DrawingCollection : ICollectionFixture<Routes005Tests.MessageReader> { }
+
+    [Collection("drawing")]
+    public class Routes005Tests
+    {
+        static readonly string Example = Path.Combine(Path.GetDirectoryName(typeof(Routes005Tests).Assembly.Location), "..", "examples", "routes005.dwg.txt");
+        static readonly Type Host = typeof(Database).Assembly.GetType("CadStandIn.Host", true);
+        readonly Database db;
+        readonly string file;
+        /// <summary>Texts of the message boxes shown (closed at once, as the runner's --autoclose does).</summary>
+        static readonly List<string> Messages = new List<string>();
+        static readonly HashSet<Form> Seen = new HashSet<Form>();
+
+        /// <summary>
+        /// Made before the first test of the collection: the texts of the message boxes are taken
+        /// before any test class's closer (the runner's --autoclose) closes them.
+        /// </summary>
+        public class MessageReader
+        {
+            public MessageReader()
+            {
+                Application.Idle += (s, e) =>
+                {
+                    foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal && f.Visible && Seen.Add(f)))
+                    {
+                        var text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance);
+                        if (text != null) Messages.Add((string)text.GetValue(f));
+                    }
+                };
+            }
+        }
+
+        static Routes005Tests()
+        {
+            Application.Idle += (s, e) =>
+            {
+                foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal && f.Visible).ToList()) f.Close();
+            };
+        }
+
+        public Routes005Tests()
+        {
+            file = Path.Combine(Path.GetTempPath(), "routes005_" + Guid.NewGuid().ToString("N") + ".txt");
+            File.Copy(Example, file);
+            db = new Database(false, true);
+            db.ReadDwgFile(file, FileShare.Read, false, null);
+            Host.GetMethod("OpenDocument", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new object[] { db, file });
+            Host.GetField("Out", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, TextWriter.Null);
+            psm_Vars.PrTrasses = new Trasses(false);
+            psm_Vars.ActiveTrassa = null;
+            Messages.Clear();
+        }
+
+        /// <summary>Prompt answers, one a line, as typed in the runner.</summary>
+        static void Answers(params string[] lines)
+        {
+            var q = new Queue<string>(lines);
+            Host.GetField("ReadLine", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, (Func<string>)(() => q.Count > 0 ? q.Dequeue() : null));
+        }
+
+        /// <summary>The command's method run as the runner runs it: an instance of its class made for the drawing.</summary>
+        static void Run(string method, params string[] answers)
+        {
+            Answers(answers);
+            MethodInfo m = typeof(psm_connamds_F).GetMethod(method);
+            m.Invoke(m.IsStatic ? null : new psm_connamds_F(), null);
+            Application.DoEvents();
+        }
+
+        static Trassa Route(string name) { return psm_Vars.PrTrasses.ToList().Single(t => t.SolutionName == name); }
+
+        List<T> All<T>() where T : Entity
+        {
+            var r = new List<T>();
+            using (var tr = db.TransactionManager.StartTransaction())
+                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
+                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
+            return r;
+        }
+
+        /// <summary>The route's pipes as they stand in the drawing now (the loader's reading).</summary>
+        Trassa Saved(string axis)
+        {
+            Entity ent = null;
+            milevo.acad_Func.get_obj_ByHandle(axis, db, ref ent);
+            var t = new Trassa(0, 0, new piket(0, 0) { ID = axis });
+            Database d = db;
+            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
+            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            return t;
+        }
+
+        // ------------------------------------------------------------------ routes and profiles
+
+        [Fact]
+        public void PSM_TRS_INIT_loads_the_routes_of_the_drawing_and_lists_them_by_type()
+        {
+            Run("COMM_TRS_INIT");
+            Assert.Equal(new[] { "Дождевая К1", "Дождевая К2" }, psm_Vars.PrTrasses.ToList().Select(t => t.SolutionName).ToArray());
+            Assert.Equal(new[] { 2, 1 }, psm_Vars.PrTrasses.ToList().Select(t => t.Trubs.Count).ToArray());
+            Form f = Application.OpenForms.Cast<Form>().Last(x => x is FrmStartData);
+            TreeView tree = (TreeView)f.Controls.Find("TrassaTree", true).Single();
+            f.Close();
+            Assert.Equal("Дождевая канализация", tree.Nodes[0].Text);
+            Assert.Equal(2, tree.Nodes[0].Nodes.Count);
+        }
+
+        [Fact]
+        public void PSM_TRS_SET_HORIZ_and_SET_SCALE_X_write_each_route()
+        {
+            Run("COMM_TRS_SET_UGOR", "115");
+            Run("COMM_TRS_SET_SACLE_X_ALL", "1000");
+            foreach (string h in new[] { "21", "28" })
+            {
+                Entity axis = null;
+                milevo.acad_Func.get_obj_ByHandle(h, db, ref axis);
+                object[] data = null;
+                Assert.True(dwg_loader.acadnet_primitive_read_Xdata(axis, "ПР.СЕТЬ", ref data));
+                Assert.Equal(new object[] { "115", "1000" }, new[] { data[6], data[7] });
+            }
+        }
+
+        [Fact]
+        public void PSM_TRS_PIKET_100_labels_every_100_m_of_a_route()
+        {
+            Run("COMM_TRS_PIKET_100");
+            var pk = All<MLeader>().Where(m => m.Layer == "_PSM_TRS_PIKET_100").ToList();
+            Assert.Equal(new[] { "ПК1", "ПК2" }, pk.Select(m => m.MText.Contents).ToArray());
+            Assert.Equal(100, pk[0].GetVertex(0, 0).X, 6);
+            Assert.Equal(80, pk[1].GetVertex(0, 0).Y, 6);
+        }
+
+        [Fact]
+        public void PSM_TRS_TEST_LOAD_reads_the_routes_of_the_drawing_file_and_the_pipes_at_K1_3()
+        {
+            new panel_commands().test_load();
+            Assert.Equal(2, ProjModel.Trasses.Count);
+            psmNodeData pd = ProjModel.Get_Connects("K1.3", ProjModel.Trasses);
+            Assert.Equal(new[] { 120.65, 121.5 }, pd.connects.Select(c => Math.Round(c.otmetka.H, 6)).ToArray());
+        }
+
+        [Fact]
+        public void PSM_TRS_PEREPAD_CONTROL_puts_the_drop_at_K1_2_on_the_clipboard()
+        {
+            Clipboard.SetText("-");
+            Run("COMM_PEREPAD_CONTROL");
+            // 121.9 at the end of the first pipe, 121.1 + 0.15 at the top of the next.
+            Assert.Equal("Дождевая К1\tK1.2\t0.65\r\n", Clipboard.GetText().Replace(",", "."));
+        }
+
+        [Fact]
+        public void PSM_TRS_DATA_PIPE_AXIS_TO_TXT_writes_x_y_H_of_each_route_to_the_export_folder()
+        {
+            Run("PSM_TRS_DATA_TO_TXT");
+            string dir = Path.Combine(psm_function_system._sys_GetAppPathWork(true), "EXPORT", DateTime.Now.ToString("yyyy_MM_dd"));
+            string[] rows = File.ReadAllText(Path.Combine(dir, "PSM_EXP_AXIS_TRS_Дождевая канализация__Дождевая К2.txt")).Split(new[] { "\r\n" }, StringSplitOptions.None);
+            Assert.Equal(new[] { "200;90;121.9", "120;90;121.5" }, rows.Select(r => r.Replace(",", ".")).ToArray());
+        }
+
+        // ------------------------------------------------------------------ well numbering
+
+        [Fact]
+        public void PSM_COL_GET_NUM_numbers_the_wells_from_the_multileaders_at_them()
+        {
+            Run("COMM_DARW_COL_FND_NUMCOL", "#40");
+            Trassa k1 = Saved("21"), k2 = Saved("28");
+            Assert.Equal(new[] { "ДК-1", "ДК-2", "ДК-3" }, new[] { k1.Trubs[0].dtColLeft.Col_Number, k1.Trubs[1].dtColLeft.Col_Number, k1.Trubs[1].dtColRight.Col_Number });
+            Assert.Equal(new[] { "ДК-4", "ДК-3" }, new[] { k2.Trubs[0].dtColLeft.Col_Number, k2.Trubs[0].dtColRight.Col_Number });
+        }
+
+        [Fact]
+        public void PSM_COL_GET_NUM_ML_numbers_the_wells_of_every_route_from_the_multileaders()
+        {
+            Run("COMM_DARW_COL_FND_NUMCOL_ML", "#40");
+            Assert.Equal(new[] { "ДК-4", "ДК-3" }, new[] { Saved("28").Trubs[0].dtColLeft.Col_Number, Saved("28").Trubs[0].dtColRight.Col_Number });
+            Assert.Equal("ДК-2", Saved("21").Trubs[1].dtColLeft.Col_Number);
+        }
+
+        [Fact]
+        public void PSM_COL_DBL_MARKER_and_DEL_NUM_mark_the_same_number_red_and_remove_a_copy_at_the_same_place()
+        {
+            Run("COMM_DARW_COL_DBL_MARKER", "#45");
+            Run("COMM_DARW_COL_DEL_NUM", "#45");
+            var dup = All<MLeader>().Where(m => m.Layer == "_НОМЕРА_ДУБЛИ").ToList();
+            Assert.Equal(2, dup.Count);
+            Assert.All(dup, m => Assert.Equal(1, m.ColorIndex));
+            Assert.Equal(5, All<MLeader>().Count(m => m.ColorIndex != 1));
+        }
+
+        [Fact]
+        public void PSM_COL_ADD_NUM_draws_numbered_multileaders_from_the_start_number()
+        {
+            Run("acad_comm_col_num_add", "ДК-", "10", "0,-20", "5,-15", "10,-20", "15,-15", "", "");
+            Assert.Equal(new[] { "ДК-10", "ДК-11" }, All<MLeader>().Where(m => m.GetVertex(0, 0).Y == -20).Select(m => m.MText.Contents).ToArray());
+        }
+
+        [Fact]
+        public void PSM_FIND_DIA_shows_the_diameter_written_in_a_multileader()
+        {
+            Run("COMM_TEST_DIA", "#44", "#42", "*cancel*");
+            // The diameter is read after "D=" (latin, any case); without one the default 200.
+            Assert.Equal(new[] { "d=1500\n1500", "ДК-3\n200" }, Messages.Select(m => m.Replace("\r", "")).ToArray());
+        }
+
+        // ------------------------------------------------------------------ storm drainage
+
+        [Fact]
+        public void PSM_TRS_VDS_SET_DIA_COL_marks_the_well_where_an_800_pipe_ends_as_DKSU_4()
+        {
+            Run("COMM_TRS_VDS_SET_COL_DIA");
+            Circle c = All<Circle>().Single();
+            Assert.Equal(new[] { 120, 90, 0.75, 5 }, new[] { c.Center.X, c.Center.Y, c.Radius, c.ColorIndex });
+            Assert.Equal("ДКСУ-4", Route("Дождевая К2").Trubs[0].dtColRight.typeCol_);
+        }
+
+        [Fact]
+        public void PSM_TRS_VDS_SHEMA_S_and_DIA_take_the_basins_and_calculate_the_flow_to_the_outfall()
+        {
+            Run("COMM_TRS_VDS_SHEMA", "#50");
+            Assert.Equal(new[] { "50", "50" }, Saved("21").Trubs.Cast<Communic>().Select(c => c.Bassein_ID).ToArray());
+            Assert.Equal("51", Saved("28").Trubs[0].Bassein_ID);
+            Run("COMM_TRS_VDS_SHOW");
+            Assert.Single(ManagerData_VDS.shems);
+            Assert.Equal(3, ManagerData_VDS.shems[0].pots.Count);
+            // The outfall's main section is the widest one coming in: K2's 800.
+            Assert.Equal("Выпуск 1 (Дождевая К2)", ManagerData_VDS.shems[0].Name);
+            // Interval, basin area of the section (ha) and the design flow Qр (l/s) of each section.
+            Assert.Equal(new[] { "K1.1-K1.2 0.84 115.64", "K1.2-K1.3 1.68 191.07", "K2.1-K1.3 0.48 418.92" },
+                ManagerData_VDS.shems[0].pots.Select(p => p.Report_TB.Split('\t')).Select(c => c[0] + " " + c[3] + " " + c[14]).OrderBy(x => x).ToArray());
+            Form f = Application.OpenForms.Cast<Form>().Single(x => x is FrmQParam);
+            Assert.Equal(3, ((TreeView)typeof(FrmQParam).GetField("treeShems", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f)).Nodes[0].Nodes.Count);
+        }
+
+        /// <summary>The rules these jobs rest on: routes loaded from the drawing, wells numbered from multileaders.</summary>
+        [Collection("drawing")]
+        public class Rules
+        {
+            static Autodesk.AutoCAD.ApplicationServices.Document Doc { get { return Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument; } }
+
+            [Fact]
+            public void Polylines_on_the_axis_layer_load_once_as_routes_with_the_data_and_pipes_saved_with_them()
+            {
+                Database db = PsmAcCheck.NewDrawing("rules_routes.dwg");
+                Point2d[] p = { new Point2d(0, 0), new Point2d(30, 40), new Point2d(30, 100) };
+                string saved = PsmAcCheck.AddAxis(db, "_ТС_ОСЬ", p);
+                string bare = PsmAcCheck.AddAxis(db, "_ТС_ОСЬ", new Point2d(0, 0), new Point2d(-50, 0));
+                PsmAcCheck.AddAxis(db, "ГРАНИЦА", new Point2d(0, 0), new Point2d(10, 0));
+                var t = new Trassa(0, 0, PsmAcCheck.Axis(saved, p)) { TypeComm = "Водопровод" };
+                t.masx = "2000";
+                t.ESKIZ_CALC(true, false);
+                t.SaveLocal_MainData();
+                t.SaveLocal_Data_Segments(false, false, false);
+                psm_Vars.PrTrasses = new Trasses(false);
+                psm_Vars.ActiveTrassa = null;
+
+                dwg_loader.acadnet_load_comms(Doc);
+                dwg_loader.acadnet_load_comms(Doc);
+
+                Assert.Equal(new[] { saved, bare }, psm_Vars.PrTrasses.ToList().Select(r => r.AXE.ID).ToArray());
+                Trassa a = psm_Vars.PrTrasses[0], b = psm_Vars.PrTrasses[1];
+                Assert.Equal(new object[] { "Водопровод", "2000", 2 }, new object[] { a.TypeComm, a.masx, a.Trubs.Count });
+                Assert.Equal(50, a.Trubs[0].AXE.GetBase().x - a.Trubs[0].AXE.x, 6);
+                Assert.Equal(0, b.Trubs.Count);
+                Assert.Same(a, psm_Vars.ActiveTrassa);
+                // The route's data now stands on the bare axis too.
+                Entity axis = null;
+                milevo.acad_Func.get_obj_ByHandle(bare, db, ref axis);
+                object[] data = null;
+                Assert.True(dwg_loader.acadnet_primitive_read_Xdata(axis, "ПР.СЕТЬ", ref data));
+            }
+
+            [Fact]
+            public void A_well_takes_the_text_of_the_multileader_pointing_at_it_and_a_well_without_one_gets_a_mark()
+            {
+                Database db = PsmAcCheck.NewDrawing("rules_wells.dwg");
+                Point2d[] p = { new Point2d(0, 0), new Point2d(30, 40) };
+                var t = new Trassa(0, 0, PsmAcCheck.Axis(PsmAcCheck.AddAxis(db, "_ТС_ОСЬ", p), p)) { masx = "500" };
+                t.ESKIZ_CALC(true, false);
+                t.Trubs[0].LColVis = true;
+                t.Trubs[0].RColVis = true;
+                MLeader ml = null;
+                milevo.acad_Func.acadnet_add_MLeader("ДК-7", new Point3d(0.1, -0.1, 0), new Point3d(5, 5, 0), ref ml);
+                ObjectId id = milevo.acad_Func.add_Ent(ml);
+                Answers("#" + ml.Handle);
+                new psm_connamds_F().COL_FND_NUMCOL_TRASSA(t);
+                Assert.Equal(new[] { "ДК-7", "!" }, new[] { t.Trubs[0].dtColLeft.Col_Number, t.Trubs[0].dtColRight.Col_Number });
+            }
+        }
+    }
+}
