@@ -210,6 +210,30 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_COL_INFO_opens_with_the_network_types_of_the_routes()
+        {
+            Run("COMM_DARW_COL_TABL_INFO");
+            Form f = Application.OpenForms.Cast<Form>().Last(x => x is FrmListData);
+            var types = (CheckedListBox)typeof(FrmListData).GetField("lstTypes", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f);
+            f.Close();
+            Assert.Equal(new object[] { "Дождевая канализация" }, types.CheckedItems.Cast<object>().ToArray());
+        }
+
+        [Fact]
+        public void PSM_TRS_CONNECTS_finds_the_pipes_meeting_at_a_well()
+        {
+            Run("COMM_TRS_CONN");
+            Form f = Application.OpenForms.Cast<Form>().Last(x => x is FrmSummTrs);
+            Func<string, object> field = n => typeof(FrmSummTrs).GetField(n, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f);
+            ((TextBox)field("txtNum")).Text = "K1.3";
+            typeof(FrmSummTrs).GetMethod("btnFind_Click", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { null, EventArgs.Empty });
+            string res = ((TextBox)field("txtRes")).Text;
+            f.Close();
+            Assert.Contains("Отм. = 120.65", res.Replace(",", "."));
+            Assert.Contains("Д нар. = 800", res);
+        }
+
+        [Fact]
         public void PSM_COL_ADD_NUM_draws_numbered_multileaders_from_the_start_number()
         {
             Run("acad_comm_col_num_add", "ДК-", "10", "0,-20", "5,-15", "10,-20", "15,-15", "", "");

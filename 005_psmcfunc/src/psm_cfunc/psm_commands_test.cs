@@ -21,7 +21,7 @@ namespace psm_cfunc
                     lna.GetBase().x.ToString() + ";" + lna.GetBase().y.ToString() + ";" + lna.GetBase().H1.FH() + ";" +
                     lna.GetBase().GetBase().x.ToString() + ";" + lna.GetBase().GetBase().y.ToString() + ";" + lna.GetBase().GetBase().H1.FH());
             }
-            File.WriteAllLines("c:\\work\\trgs.txt", lines);
+            File.WriteAllLines(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + "\\trgs.txt", lines);
         }
         [CommandMethod("PSM_TRG_SAVE_TXT_FILE_RED")]
         public void psm_command_save_from_3d_RED()
@@ -44,7 +44,7 @@ namespace psm_cfunc
             }
             // The file name carries the triangle count, so exports of different sizes do not
             // overwrite each other.
-            File.WriteAllLines("c:\\work\\TRGS_" + (psm_Vars.RedTreangles as arrPikets).Count.ToString() + ".txt", lines);
+            File.WriteAllLines(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + "\\TRGS_" + (psm_Vars.RedTreangles as arrPikets).Count.ToString() + ".txt", lines);
         }
         [CommandMethod("PSM_TRG_CLASTER")]
         public void ClasterIndex()
@@ -114,7 +114,7 @@ namespace psm_cfunc
             // The redtrg flag chooses the file extension, and with it the format, so the load
             // command reads only the "tsur" file.
             string x = redtrg ? "rsur" : "tsur";
-            psm.save(@"C:\WORK\file." + x, arrPro1, arrPro, redtrg);
+            psm.save(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\file." + x, arrPro1, arrPro, redtrg);
         }
 
         [CommandMethod("PSM_TRG_LOAD")]
@@ -125,7 +125,7 @@ namespace psm_cfunc
             // contents are lost even if the load then fails.
             arrPro1.Clear();
             psm_surface_model psm = new psm_surface_model();
-            psm.load(@"C:\WORK\file.tsur", ref arrPro1);
+            psm.load(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true) + @"\file.tsur", ref arrPro1);
         }
     }
 }
