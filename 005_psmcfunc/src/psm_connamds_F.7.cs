@@ -461,7 +461,7 @@ public partial class psm_connamds_F
     {
         string s = "";
 
-        string folderPath = @"C:\";
+        string folderPath = obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true);
         // получаем путь к папкам
         string[] folders = Directory.GetDirectories(folderPath);
         foreach (string name in folders) s += Path.GetFileName(name) + "\r\n";

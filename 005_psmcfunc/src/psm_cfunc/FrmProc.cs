@@ -40,6 +40,16 @@ namespace psm_cfunc
             base.OnFormClosing(e);
         }
 
+        /// <summary>
+        /// The jobs hide the window from their worker thread when done; it is shown or hidden on
+        /// the thread that owns it, as the window system does for a window of another thread.
+        /// </summary>
+        protected override void SetVisibleCore(bool value)
+        {
+            if (IsHandleCreated && InvokeRequired) Invoke((Action)(() => base.SetVisibleCore(value)));
+            else base.SetVisibleCore(value);
+        }
+
         private void InitializeComponent()
         {
             this.ProgBar = new ProgressBar();

@@ -523,6 +523,7 @@ public string get_attr_byName(BlockReference blk,string attName){
 			
 			string ss=KAD_NUN(ent.Layer);
 			DBText txt=new DBText();
+			txt.SetDatabaseDefaults();
 			txt.Position=milevo.acad_Func.get_ent_center(ent);
 			
 			string res=ss;
@@ -535,7 +536,6 @@ public string get_attr_byName(BlockReference blk,string attName){
 			
 			txt.Layer=ent.Layer;
 			txt.TextString=res;
-			txt.SetDatabaseDefaults();
 			milevo.acad_Func.add_Ent(txt);
 			cnt++;
 		}
