@@ -403,6 +403,14 @@ public partial class psm_connamds_F
     {
         if (psm_Vars.ActiveTrassa == null) return;
         piket vertex = null;
+        // Each pipe's side lines: the sides of its plan region (corners start-left, start-right, end-right, end-left).
+        foreach (Communic c in psm_Vars.ActiveTrassa.Trubs)
+        {
+            piket g = c.GetPlanRegion(null, 0);
+            if (g == null) continue;
+            c.AXE.PlanSegment_R = g.@base.Copy(true); c.AXE.PlanSegment_R.Add(g.@base.@base);
+            c.AXE.PlanSegment_L = g.Copy(true); c.AXE.PlanSegment_L.Add(g.@base.@base.@base);
+        }
         try
         {
 
