@@ -462,7 +462,7 @@ namespace ixvadex
                         z_top_3 = z_top_3 + (ent.GeometricExtents.MaxPoint.Z - ent.GeometricExtents.MinPoint.Z);
                         acad_lib.Add_Ent(ent);
                     }
-                    Scan_materials(dc, x, y, z_top, ref names);
+                    Scan_materials(dc, x, y, z_top_3, ref names);
                     test_fill_materials(dc);
                 }
             }

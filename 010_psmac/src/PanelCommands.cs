@@ -48,10 +48,13 @@ namespace psm_ac.PanelCommands
                 net.acadnet_Project_XRec_Save(t, false, false);
         }
 
+        /// <summary>3D polylines drawn by psm_trs_3dpoly, by mode.</summary>
+        static readonly Dictionary<int, List<ObjectId>> drawn = new Dictionary<int, List<ObjectId>>();
         /// <summary>
         /// 3D polylines of the pipe axes of the project routes (mode 0) or of the published ones
         /// (mode 1), through the plan ends of the pipes at their heights, on layer
-        /// _IXVADEX_MODEL_AXIS; with erasePrev the 3D polylines already on that layer go first.
+        /// _IXVADEX_MODEL_AXIS; with erasePrev the 3D polylines this mode drew there before go first
+        /// (PSM_TRS_3D_ALL draws both modes in turn, so one mode keeps the other's axes).
         /// </summary>
         public void psm_trs_3dpoly(int mode, bool erasePrev)
         {
@@ -68,7 +71,7 @@ namespace psm_ac.PanelCommands
                     foreach (ObjectId id in ms)
                     {
                         Entity ent = (Entity)tr.GetObject(id, OpenMode.ForRead);
-                        if (ent is Polyline3d && ent.Layer == layer) { ent.UpgradeOpen(); ent.Erase(); }
+                        if (ent is Polyline3d && ent.Layer == layer && drawn.ContainsKey(mode) && drawn[mode].Contains(id)) { ent.UpgradeOpen(); ent.Erase(); }
                     }
                     tr.Commit();
                 }
@@ -90,6 +93,8 @@ namespace psm_ac.PanelCommands
                 ObjectId pid;
                 fnc.acadnet_primitive_Create3dPolyline(db, ref arr, out len, out pid, false);
                 acad_Func.SetLayer_ent(pid, layer);
+                if (!drawn.ContainsKey(mode)) drawn[mode] = new List<ObjectId>();
+                drawn[mode].Add(pid);
             }
         }
     }

@@ -143,6 +143,92 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_TRS_CONTUR_draws_the_outline_of_the_active_route_along_its_pipes()
+        {
+            Run("COMM_TRS_INIT");
+            Run("COMM_CONTUR");
+            Polyline c = All<Polyline>().Single(p => p.Layer == "0");
+            Assert.True(c.Closed);
+            var pts = Enumerable.Range(0, c.NumberOfVertices).Select(i => c.GetPoint2dAt(i)).ToList();
+            foreach (var p in new[] { new Point2d(0, 0), new Point2d(120, 0), new Point2d(120, 90) })
+                Assert.Contains(pts, q => q.GetDistanceTo(p) < 1e-6);
+        }
+
+        [Fact]
+        public void PSM_TRS_COL_RENAME_renumbers_the_multileaders_of_the_active_route_from_the_start_number()
+        {
+            Run("COMM_TRS_SET_UGOR", "115");
+            Run("COMM_COL_RENAME", "5", "#40", "#42");
+            Assert.Equal(new[] { "ДК-5", "ДК-6", "ДК-7", "ДК-4" }, All<MLeader>().Where(m => m.Layer == "_НОМЕРА_КОЛОДЦЕВ").Select(m => m.MText.Contents).ToArray());
+        }
+
+        [Fact]
+        public void PSM_TEST_SEC_draws_the_pipes_of_the_sample_section_row_by_row_at_their_size()
+        {
+            milevo.acad_Func.COMM_TEST_SEC();
+            var e = All<Ellipse>();
+            Assert.Equal(10, e.Count);
+            Assert.Equal(new[] { 0.05, 0.05, 0.1, 0.1, 0.05, 0.05, 0.15, 0.15, 0.15, 0.15 }, e.Select(x => Math.Round(x.MajorRadius, 6)).ToArray());
+            Assert.Equal(0.65, e[9].Center.Y, 6);
+        }
+
+        /// <summary>examples/routes005b.dwg.txt opened in place of the first drawing: a cable duct К3 (asbestos-cement
+        /// pipes, axis #21) and a 6 m storm drain in trays Л1 (axis #28).</summary>
+        Database Second()
+        {
+            string f = Path.Combine(Path.GetTempPath(), "routes005b_" + Guid.NewGuid().ToString("N") + ".txt");
+            File.Copy(Path.Combine(Path.GetDirectoryName(Example), "routes005b.dwg.txt"), f);
+            var d = new Database(false, true);
+            d.ReadDwgFile(f, FileShare.Read, false, null);
+            Host.GetMethod("OpenDocument", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new object[] { d, f });
+            return d;
+        }
+
+        [Fact]
+        public void PSM_TRS_SET_MATER_ALL_gives_the_pipes_of_a_cable_duct_polyethylene()
+        {
+            Database d = Second();
+            Run("COMM_TRS_SET_MATER_ALL");
+            Entity ent = null;
+            milevo.acad_Func.get_obj_ByHandle("21", d, ref ent);
+            var t = new Trassa(0, 0, new piket(0, 0) { ID = "21" });
+            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
+            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            Assert.Equal(new[] { "Трубы ПЭ", "Трубы ПЭ" }, new[] { t.Trubs[0].Mater, t.Trubs[1].Mater });
+        }
+
+        [Fact]
+        public void PSM_TRS_COL_BLK_numbers_the_wells_from_the_attribute_of_the_blocks_at_them_named_in_setting_62()
+        {
+            Database d = Second();
+            Run("COMM_TRS_INIT");
+            string old = psm_Vars.psmSettings.AttColNumColBlk;
+            psm_Vars.psmSettings.AttColNumColBlk = "НОМЕР";
+            try { Run("COMM_COL_BLK", "#62"); } finally { psm_Vars.psmSettings.AttColNumColBlk = old; }
+            Entity ent = null;
+            milevo.acad_Func.get_obj_ByHandle("21", d, ref ent);
+            var t = new Trassa(0, 0, new piket(0, 0) { ID = "21" });
+            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
+            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            Assert.True(new[] { "КК-11", "КК-12", "КК-13" }.SequenceEqual(new[] { t.Trubs[0].dtColLeft.Col_Number, t.Trubs[1].dtColLeft.Col_Number, t.Trubs[1].dtColRight.Col_Number }), string.Join("|", Messages));
+        }
+
+        [Fact]
+        public void IXVADEX_TRS_LOT_puts_a_tray_every_1_5_m_of_a_storm_drain_in_trays_at_its_level()
+        {
+            Database d = Second();
+            Run("COMM_TRS_INIT");
+            psm_commands.create_lot_trassa();
+            var ins = new List<BlockReference>();
+            using (var tr = d.TransactionManager.StartTransaction())
+                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(d), OpenMode.ForRead))
+                    if (tr.GetObject(id, OpenMode.ForRead) is BlockReference b && b.Name == "IXVADEX_VDS_LOTOK_450") ins.Add(b);
+            Assert.Equal(new[] { 0.75, 2.25, 3.75, 5.25 }, ins.Select(b => Math.Round(b.Position.X, 6)).ToArray());
+            Assert.All(ins, b => Assert.Equal(300, b.Position.Y, 6));
+            Assert.Equal(121 - 0.005 * 5.25, ins[3].Position.Z, 6);
+        }
+
+        [Fact]
         public void PSM_TRS_PIKET_100_labels_every_100_m_of_a_route()
         {
             Run("COMM_TRS_PIKET_100");

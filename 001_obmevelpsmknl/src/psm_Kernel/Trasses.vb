@@ -358,7 +358,8 @@ Public Class Trasses
             End Try
         End Get
         Set(ByVal value As Trassa)
-            List.Item(index) = value
+            ' A route put back in its own place leaves the list as it is, so a loop over the routes can save them.
+            If List.Item(index) IsNot value Then List.Item(index) = value
         End Set
     End Property
 

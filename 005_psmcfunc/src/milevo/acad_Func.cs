@@ -583,13 +583,13 @@ namespace milevo
 			List<Entity> retVal = new List<Entity>();
 			// w is half the section width. For example, SecW() = 600 with kx = 0.2 gives
 			// 600/2000*0.2 = 0.06.
-			double w = per.SecExist.SecW()/2000*kx;
+			double w = per.SecExist.SecW()/2000.0*kx;
 			double curry = 0;
 			if (per.ProfPos.H1!=null) curry = per.ProfPos.H1.H*ky;
 			foreach (TrbString tr in per.SecExist.RecTrubs)
 			{
 				double currX = per.ProfPos.x-w;
-				double aw = tr.W()/1000*kx;
+				double aw = tr.W()/1000.0*kx;
 				// Rows start at the left edge by default. "R" puts the row against the right edge,
 				// and "C" centres it on ProfPos.x.
 				if (tr.aligment=="R")
@@ -599,8 +599,8 @@ namespace milevo
 				double maxd = tr.MaxD();
 				foreach (PipePos  pp in tr.trubs)
 				{
-					double d1 = pp.diam/2000*kx;
-					double d2 = pp.diam/2000*ky;
+					double d1 = pp.diam/2000.0*kx;
+					double d2 = pp.diam/2000.0*ky;
 					// The larger scaled radius becomes the major axis and the smaller one sets the
 					// ratio, which keeps the ratio at or below 1.
 					double d = Math.Max(d1,d2);
@@ -617,11 +617,11 @@ namespace milevo
 					add_Ent(e);
 					// The next pipe starts after this pipe's full scaled width plus its own
 					// offsetX gap.
-					currX+=2*d1+pp.offsetX/1000*kx;
+					currX+=2*d1+pp.offsetX/1000.0*kx;
 				}
 				// Each row raises the baseline by its h plus the largest diameter in the row, so
 				// rows do not overlap.
-				curry += (tr.h+maxd)/1000*ky;
+				curry += (tr.h+maxd)/1000.0*ky;
 			}
 			return retVal;
 		}

@@ -333,8 +333,8 @@ namespace psm_cfunc
 
         /// <summary>
         /// Loads the routes of the open drawing into PrTrasses (acadnet_load_comm on each model-space
-        /// entity), once a drawing; the first route is the active one until the main window picks one
-        /// (ActiveTrassaIndex stays unset, as the routes' saves put ActiveTrassa back at that index).
+        /// entity), once a drawing; the first route is the active one (ActiveTrassa and its index
+        /// ActiveTrassaIndex) until the main window picks one.
         /// </summary>
         public static void acadnet_load_comms(Document doc)
         {
@@ -348,7 +348,10 @@ namespace psm_cfunc
                 tr.Commit();
             }
             if (psm_Global.psm_Vars.ActiveTrassa == null && psm_Global.psm_Vars.PrTrasses.Count > 0)
+            {
                 psm_Global.psm_Vars.ActiveTrassa = psm_Global.psm_Vars.PrTrasses[0];
+                psm_Global.psm_Vars.ActiveTrassaIndex = 0;
+            }
         }
 
         private static bool acadnet_load_comm(Entity pl, string Fn, Database db)
