@@ -470,10 +470,10 @@ public partial class psm_connamds_F
     {
         Autodesk.AutoCAD.DatabaseServices.Polyline pol = new Autodesk.AutoCAD.DatabaseServices.Polyline();
         // Each later vertex is inserted at index 0, so the polyline gets the piket chain in
-        // reverse order, with the head vertex last.
-        pol.AddVertexAt(0, new Autodesk.AutoCAD.Geometry.Point2d(vertex.x, vertex.y), 0, 0, 0);
+        // reverse order, with the head vertex last. MoveNext yields the head first and stops on the final point.
         while (vertex.MoveNext())
             pol.AddVertexAt(0, new Autodesk.AutoCAD.Geometry.Point2d(vertex.Current.x, vertex.Current.y), 0, 0, 0);
+        pol.AddVertexAt(0, new Autodesk.AutoCAD.Geometry.Point2d(vertex.Current.x, vertex.Current.y), 0, 0, 0);
 
         pol.Closed = closed;
         return pol;

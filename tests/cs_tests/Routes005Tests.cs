@@ -143,14 +143,18 @@ namespace cs_tests
         }
 
         [Fact]
-        public void PSM_TRS_CONTUR_draws_the_outline_of_the_active_route_along_its_pipes()
+        public void PSM_TRS_CONTUR_draws_the_outline_of_the_active_route_its_section_wide()
         {
+            Database d = Second("heat002.dwg.txt");  // a heating route 0,0 - 40,0 in a channel 400 wide in plan
             Run("COMM_TRS_INIT");
             Run("COMM_CONTUR");
-            Polyline c = All<Polyline>().Single(p => p.Layer == "0");
+            Polyline c;
+            using (var tr = d.TransactionManager.StartTransaction())
+                c = ((BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(d), OpenMode.ForRead)).Cast<ObjectId>()
+                    .Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<Polyline>().Single(p => p.Layer == "0");
             Assert.True(c.Closed);
             var pts = Enumerable.Range(0, c.NumberOfVertices).Select(i => c.GetPoint2dAt(i)).ToList();
-            foreach (var p in new[] { new Point2d(0, 0), new Point2d(120, 0), new Point2d(120, 90) })
+            foreach (var p in new[] { new Point2d(0, 0.2), new Point2d(40, 0.2), new Point2d(40, -0.2), new Point2d(0, -0.2) })
                 Assert.Contains(pts, q => q.GetDistanceTo(p) < 1e-6);
         }
 
@@ -172,12 +176,13 @@ namespace cs_tests
             Assert.Equal(0.65, e[9].Center.Y, 6);
         }
 
-        /// <summary>examples/routes005b.dwg.txt opened in place of the first drawing: a cable duct К3 (asbestos-cement
-        /// pipes, axis #21) and a 6 m storm drain in trays Л1 (axis #28).</summary>
-        Database Second()
+        /// <summary>Another example drawing opened in place of the first one; by default examples/routes005b.dwg.txt: a cable
+        /// duct К3 (asbestos-cement pipes, axis #29, blocks КОЛОДЕЦ #62.. at its wells), a 6 m storm drain in trays Л1
+        /// (axis #2E) and, first and so the active route, a directional drilling ГНБ-1 (axis #21, its drill line drawn as #70).</summary>
+        Database Second(string name = "routes005b.dwg.txt")
         {
             string f = Path.Combine(Path.GetTempPath(), "routes005b_" + Guid.NewGuid().ToString("N") + ".txt");
-            File.Copy(Path.Combine(Path.GetDirectoryName(Example), "routes005b.dwg.txt"), f);
+            File.Copy(Path.Combine(Path.GetDirectoryName(Example), name), f);
             var d = new Database(false, true);
             d.ReadDwgFile(f, FileShare.Read, false, null);
             Host.GetMethod("OpenDocument", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new object[] { d, f });
@@ -190,8 +195,8 @@ namespace cs_tests
             Database d = Second();
             Run("COMM_TRS_SET_MATER_ALL");
             Entity ent = null;
-            milevo.acad_Func.get_obj_ByHandle("21", d, ref ent);
-            var t = new Trassa(0, 0, new piket(0, 0) { ID = "21" });
+            milevo.acad_Func.get_obj_ByHandle("29", d, ref ent);
+            var t = new Trassa(0, 0, new piket(0, 0) { ID = "29" });
             Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
             dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
             Assert.Equal(new[] { "Трубы ПЭ", "Трубы ПЭ" }, new[] { t.Trubs[0].Mater, t.Trubs[1].Mater });
@@ -206,11 +211,26 @@ namespace cs_tests
             psm_Vars.psmSettings.AttColNumColBlk = "НОМЕР";
             try { Run("COMM_COL_BLK", "#62"); } finally { psm_Vars.psmSettings.AttColNumColBlk = old; }
             Entity ent = null;
+            milevo.acad_Func.get_obj_ByHandle("29", d, ref ent);
+            var t = new Trassa(0, 0, new piket(0, 0) { ID = "29" });
+            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
+            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            Assert.True(new[] { "КК-11", "КК-12", "КК-13" }.SequenceEqual(new[] { t.Trubs[0].dtColLeft.Col_Number, t.Trubs[1].dtColLeft.Col_Number, t.Trubs[1].dtColRight.Col_Number }), string.Join("|", Messages));
+        }
+
+        [Fact]
+        public void PSM_TRS_GET_PROFIL_makes_the_pipes_of_the_drilling_from_the_drill_line_every_rod_length()
+        {
+            Database d = Second();
+            Run("COMM_TRS_GET_PROFIL", "#70", "0,500", "120", "1");
+            Entity ent = null;
             milevo.acad_Func.get_obj_ByHandle("21", d, ref ent);
             var t = new Trassa(0, 0, new piket(0, 0) { ID = "21" });
             Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
             dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
-            Assert.True(new[] { "КК-11", "КК-12", "КК-13" }.SequenceEqual(new[] { t.Trubs[0].dtColLeft.Col_Number, t.Trubs[1].dtColLeft.Col_Number, t.Trubs[1].dtColRight.Col_Number }), string.Join("|", Messages));
+            Assert.Equal(16, t.Trubs.Count);  // points every 3 m (WorkR) along the 50.7 m line
+            Assert.Equal(3 * 12 / Math.Sqrt(12 * 12 + 3 * 3), t.Trubs[0].AXE.GetBase().x - t.Trubs[0].AXE.x, 6);  // x is the drill line's x
+            Assert.Equal(120, t.Trubs[0].AXE.H1.H, 6);
         }
 
         [Fact]
@@ -226,6 +246,13 @@ namespace cs_tests
             Assert.Equal(new[] { 0.75, 2.25, 3.75, 5.25 }, ins.Select(b => Math.Round(b.Position.X, 6)).ToArray());
             Assert.All(ins, b => Assert.Equal(300, b.Position.Y, 6));
             Assert.Equal(121 - 0.005 * 5.25, ins[3].Position.Z, 6);
+        }
+
+        [Fact]
+        public void PSM_SHEMA_writes_each_part_chosen_for_the_route_one_under_the_other()
+        {
+            Run("acad_comm_shema", "ТРОйник", "", "*cancel*");
+            Assert.Equal(new[] { "ТРОйник 0", "Труба 2" }, All<DBText>().Select(t => t.TextString + " " + t.Position.Y).ToArray());
         }
 
         [Fact]
