@@ -37,22 +37,28 @@ Namespace psm_User
         End Function
 
         ''' <summary>
+        ''' Зона сечения теплосети (Hzone) на конце участка (right - правый конец); Nothing, если
+        ''' участок не теплосети, сечения нет или зона не найдена.
+        ''' </summary>
+        Private Shared Function TeplosetZone(ByVal c As Communic, ByVal right As Boolean) As piket
+            Try
+                If c.MyTrassa.TypeComm = "Теплосеть" Then
+                    Dim sec As psm_Universal_Sec = c.GetSecObj
+                    If sec IsNot Nothing Then Return sec.Hzone(IIf(right, c.AXE.base.x, c.AXE.x), c)
+                End If
+            Catch ex As Exception
+            End Try
+            Return Nothing
+        End Function
+
+        ''' <summary>
         ''' Верх сети на конце участка (right - правый конец), м. Для теплосети с сечением это верх
         ''' зоны сечения (Hzone: потолок канала или верх трубы в грунте) и он сдвигается вместе с
         ''' DHLeft/DHRight; иначе - ось трубы плюс радиус.
         ''' </summary>
         Public Shared Function psm_GetVerhSeti(ByVal c As Communic, ByVal right As Boolean) As Double
-            Dim x As Double = IIf(right, c.AXE.base.x, c.AXE.x)
-            Try
-                If c.MyTrassa.TypeComm = "Теплосеть" Then
-                    Dim sec As psm_Universal_Sec = c.GetSecObj
-                    If sec IsNot Nothing Then
-                        Dim z As piket = sec.Hzone(x, c)
-                        If z IsNot Nothing Then Return z.H2.H
-                    End If
-                End If
-            Catch ex As Exception
-            End Try
+            Dim z As piket = TeplosetZone(c, right)
+            If z IsNot Nothing Then Return z.H2.H
             Dim h As Double = IIf(right, c.AXE.base.H1.H, c.AXE.H1.H)
             Return h + c.GetProjectRadius
         End Function
@@ -63,17 +69,8 @@ Namespace psm_User
         ''' подготовка, мм. bezPodsypki / bezBetonki не вычитают соответствующий слой.
         ''' </summary>
         Public Shared Function psm_GetNizTranshei(ByVal c As Communic, ByVal right As Boolean, ByVal bezPodsypki As Boolean, ByVal bezBetonki As Boolean) As Double
-            Dim x As Double = IIf(right, c.AXE.base.x, c.AXE.x)
-            Try
-                If c.MyTrassa.TypeComm = "Теплосеть" Then
-                    Dim sec As psm_Universal_Sec = c.GetSecObj
-                    If sec IsNot Nothing Then
-                        Dim z As piket = sec.Hzone(x, c)
-                        If z IsNot Nothing Then Return z.H1.H
-                    End If
-                End If
-            Catch ex As Exception
-            End Try
+            Dim z As piket = TeplosetZone(c, right)
+            If z IsNot Nothing Then Return z.H1.H
             Dim h As Double = IIf(right, c.AXE.base.H1.H, c.AXE.H1.H)
             Dim r As Double = c.GetProjectRadius
             Dim rFut As Double = c.GetFUTLARDia / 2000
