@@ -770,6 +770,8 @@ public partial class psm_connamds_F
             psm_Vars.psmSettingsUsers.Insert(0, psm_Vars.psmSettings);
         }
         catch { }
+        // The project's section library, kept by Libs.SaveLocalDisk in its file.
+        psm_Vars.psm_lib = psm_function_system.sys_Lib_Load(psm_Vars.psm_lib.FileName);
         dwg_loader.acadnet_load_comms(Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument);
     }
 

@@ -183,9 +183,7 @@ public partial class psm_connamds_F
                         catch { }
                     }
                 }
-                // In numbered mode polylines are only added when the header row is met, so
-                // vertices after the last header row are never added.
-                if (startInd == 0) 
+                if (startInd == 0 || CnVertex > 0) 
                     milevo.acad_Func.add_Ent(Poly);
             }
         }

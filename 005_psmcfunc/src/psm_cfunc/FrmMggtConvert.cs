@@ -44,7 +44,7 @@ namespace psm_cfunc
             double x, y, h;
             if (!double.TryParse(f[k], out x) || !double.TryParse(f[k + 1], out y) || !double.TryParse(f[k + 2], out h)) return null;
             piket p = new piket(x, y, new descrH(h, "не определен"), null, null, null, "", false);
-            if (k == 1) p.ID = f[0];
+            p.ID = k == 1 ? f[0] : "";
             return p;
         }
 

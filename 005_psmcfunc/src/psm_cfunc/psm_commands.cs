@@ -228,6 +228,7 @@ namespace psm_cfunc
         {
 
             BlockReference vds_lot = psm_Lotok_resh.create(1);
+            acad_Func.add_Ent(vds_lot);
         }
 
     }

@@ -67,10 +67,10 @@ namespace psm_cfunc
                     inds_r[ip] = psm_Regions.GetIndexXY(l, pd);
                     if (inds_r[ip] != null)
                     {
-                        // A cell is drawn only when its "x;y" key is new, so a cell shared by many
+                        // A cell is drawn only when its "size;x;y" key is new, so a cell shared by many
                         // pickets is outlined once.
                         int b1 = inds.Count;
-                        inds.Add(inds_r[ip].x.ToString() + ";" + inds_r[ip].y.ToString());
+                        inds.Add(pd.ToString() + ";" + inds_r[ip].x.ToString() + ";" + inds_r[ip].y.ToString());
                         if (b1 < inds.Count) psm_Regions.AddPL(inds_r[ip], pd, _dbObj, zi[ip]);
                     }
                     pd <<= 4;
