@@ -29,9 +29,6 @@ namespace cs_tests
         static readonly Type Host = typeof(Database).Assembly.GetType("CadStandIn.Host", true);
         readonly Database db;
         readonly string file;
-        /// <summary>Texts of the message boxes shown (closed at once, as the runner's --autoclose does).</summary>
-        static readonly List<string> Messages = new List<string>();
-        static readonly HashSet<Form> Seen = new HashSet<Form>();
 
         /// <summary>
         /// Made before the first test of the collection: the texts of the message boxes are taken
@@ -39,6 +36,10 @@ namespace cs_tests
         /// </summary>
         public class MessageReader
         {
+            /// <summary>Texts of the message boxes shown (closed at once, as the runner's --autoclose does); kept here so
+            /// that making the fixture doesn't register this class's closer before those of the classes that run first.</summary>
+            internal static readonly List<string> Messages = new List<string>();
+            static readonly HashSet<Form> Seen = new HashSet<Form>();
             public MessageReader()
             {
                 Application.Idle += (s, e) =>
@@ -70,7 +71,7 @@ namespace cs_tests
             Host.GetField("Out", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, TextWriter.Null);
             psm_Vars.PrTrasses = new Trasses(false);
             psm_Vars.ActiveTrassa = null;
-            Messages.Clear();
+            MessageReader.Messages.Clear();
         }
 
         /// <summary>Prompt answers, one a line, as typed in the runner.</summary>
@@ -215,7 +216,7 @@ namespace cs_tests
             var t = new Trassa(0, 0, new piket(0, 0) { ID = "29" });
             Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
             dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
-            Assert.True(new[] { "КК-11", "КК-12", "КК-13" }.SequenceEqual(new[] { t.Trubs[0].dtColLeft.Col_Number, t.Trubs[1].dtColLeft.Col_Number, t.Trubs[1].dtColRight.Col_Number }), string.Join("|", Messages));
+            Assert.True(new[] { "КК-11", "КК-12", "КК-13" }.SequenceEqual(new[] { t.Trubs[0].dtColLeft.Col_Number, t.Trubs[1].dtColLeft.Col_Number, t.Trubs[1].dtColRight.Col_Number }), string.Join("|", MessageReader.Messages));
         }
 
         [Fact]
@@ -358,7 +359,7 @@ namespace cs_tests
         {
             Run("COMM_TEST_DIA", "#44", "#42", "*cancel*");
             // The diameter is read after "D=" (latin, any case); without one the default 200.
-            Assert.Equal(new[] { "d=1500\n1500", "ДК-3\n200" }, Messages.Select(m => m.Replace("\r", "")).ToArray());
+            Assert.Equal(new[] { "d=1500\n1500", "ДК-3\n200" }, MessageReader.Messages.Select(m => m.Replace("\r", "")).ToArray());
         }
 
         // ------------------------------------------------------------------ storm drainage

@@ -484,10 +484,9 @@ namespace psm_cfunc
           if (ent != null)
           {
             Extents3d z1 = ent.GeometricExtents;
-            // Every copy is moved by the same vector so that the unscaled selection's lower-left
-            // corner lands on the picked point. The vector comes from the extents before
-            // stretching.
-            Point3d p1 = new Point3d(PointTo.X - ext.MinPoint.X, PointTo.Y - ext.MinPoint.Y, 0);
+            // Every copy is moved by the same vector so that the stretched image of the
+            // selection's lower-left corner (its X times the factor) lands on the picked point.
+            Point3d p1 = new Point3d(PointTo.X - ext.MinPoint.X * dr, PointTo.Y - ext.MinPoint.Y, 0);
             milevo.acad_Func.Move(id, p1);
           }
         }
