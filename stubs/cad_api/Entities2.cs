@@ -797,7 +797,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal Dictionary<long, Cell> cells = new Dictionary<long, Cell>();
         internal List<CellRange> merged = new List<CellRange>();
         internal bool headerSuppressed, titleSuppressed;
-        public Table() { }
+        public Table() { btr = new BlockTableRecord(); }   // its own (anonymous) block, holding no references
         internal Cell CellAt(int r, int c)
         {
             if (r < 0 || c < 0 || r >= rows.Count || c >= cols.Count) throw new AcException(ErrorStatus.InvalidIndex);
@@ -831,7 +831,21 @@ namespace Autodesk.AutoCAD.DatabaseServices
             return b;
         }
         internal override List<Seg> PlanSegs() { return new List<Seg>(); }
-        internal override IEnumerable<Entity> ExplodeParts() { throw new AcException(ErrorStatus.NotApplicable); }
+        /// <summary>A text for each filled cell, at the cell's lower left corner (rotation left out).</summary>
+        internal override IEnumerable<Entity> ExplodeParts()
+        {
+            double y = 0;
+            for (int r = 0; r < rows.Count; y -= rows[r++].height)
+            {
+                double x = 0;
+                for (int c = 0; c < cols.Count; x += cols[c++].width)
+                {
+                    Cell cell;
+                    if (cells.TryGetValue(((long)r << 32) | (uint)c, out cell) && cell.Text != "")
+                        yield return Props(new DBText { Position = new Point3d(Position.X + x, Position.Y + y - rows[r].height, Position.Z), TextString = cell.Text });
+                }
+            }
+        }
         internal override void CopyDeep()
         {
             base.CopyDeep();
