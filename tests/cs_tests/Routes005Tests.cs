@@ -235,6 +235,23 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_GNB_PROTOKOL_puts_the_drilling_log_at_the_picked_point_with_its_header()
+        {
+            Database d = Second();
+            Run("COMM_TRS_GET_PROFIL", "#70", "0,500", "120", "1");
+            Run("Add_tabl_GNB_Protokol", "60,500");
+            Table t;
+            using (var tr = d.TransactionManager.StartTransaction())
+                t = ((BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(d), OpenMode.ForRead)).Cast<ObjectId>()
+                    .Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<Table>().Single();
+            Assert.Equal(new Point3d(60, 500, 0), t.Position);
+            // Only the header: its rows need the ground profile under the drilling, which nothing here builds (README).
+            Assert.Equal(1, t.NumRows);
+            Assert.Equal(new[] { "№№ п/п", "Длина пилотной скважины, м", "Угол наклона буровой головки, %", "Глубина нахождения буровой головки, см", "Примечание (фискирование ориентиров по профилю бурения)" },
+                Enumerable.Range(0, t.NumColumns).Select(i => t.Cells[0, i].Contents[0].TextString).ToArray());
+        }
+
+        [Fact]
         public void IXVADEX_TRS_LOT_puts_a_tray_every_1_5_m_of_a_storm_drain_in_trays_at_its_level()
         {
             Database d = Second();
@@ -285,6 +302,18 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_TRS_V_LOTOK_puts_the_materials_of_the_routes_in_trays_on_the_clipboard()
+        {
+            Second();
+            Run("COMM_TRS_INIT");
+            Clipboard.SetText("-");   // Л1: one 6 m pipe of material Лоток, 550
+            Run("COMM_TRS_V_LOTOK");
+            Assert.Equal(new[] { "линейка\tбетон, м3\tщебень, м3\tсух. смесь, м3\tгидроизол., м2", "Лоток Л1\t1,68\t0,54\t0,06\t2,04",
+                "для ВОР: \t1,68\t0,54\t0,06\t2,04", "для спецификации: \t1,68\t0,54\t0,06\t4,49", "" },
+                Clipboard.GetText().Split(new[] { "\r\n" }, StringSplitOptions.None));
+        }
+
+        [Fact]
         public void PSM_TRS_DATA_PIPE_AXIS_TO_TXT_writes_x_y_H_of_each_route_to_the_export_folder()
         {
             Run("PSM_TRS_DATA_TO_TXT");
@@ -302,6 +331,16 @@ namespace cs_tests
             Trassa k1 = Saved("21"), k2 = Saved("28");
             Assert.Equal(new[] { "ДК-1", "ДК-2", "ДК-3" }, new[] { k1.Trubs[0].dtColLeft.Col_Number, k1.Trubs[1].dtColLeft.Col_Number, k1.Trubs[1].dtColRight.Col_Number });
             Assert.Equal(new[] { "ДК-4", "ДК-3" }, new[] { k2.Trubs[0].dtColLeft.Col_Number, k2.Trubs[0].dtColRight.Col_Number });
+        }
+
+        [Fact]
+        public void PSM_COL_GET_NUM_TRASSA_numbers_the_wells_of_the_active_route_only()
+        {
+            Run("COMM_DARW_COL_FND_NUMCOL_TRS", "#40");
+            Trassa k1 = Saved("21"), k2 = Saved("28");
+            Assert.Equal(new[] { "ДК-1", "ДК-2", "ДК-3" }, new[] { k1.Trubs[0].dtColLeft.Col_Number, k1.Trubs[1].dtColLeft.Col_Number, k1.Trubs[1].dtColRight.Col_Number });
+            Assert.Equal(new[] { "K2.1", "K1.3" }, new[] { k2.Trubs[0].dtColLeft.Col_Number, k2.Trubs[0].dtColRight.Col_Number });
+            Assert.Equal("Присвоено номеров 3 из 3 возможных.\nОбработано 4 мультивыносок.\nОбрботана трасса:Дождевая К1", MessageReader.Messages.Single());
         }
 
         [Fact]
@@ -331,6 +370,42 @@ namespace cs_tests
             var types = (CheckedListBox)typeof(FrmListData).GetField("lstTypes", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f);
             f.Close();
             Assert.Equal(new object[] { "Дождевая канализация" }, types.CheckedItems.Cast<object>().ToArray());
+        }
+
+        /// <summary>The modal dialog of type T the command shows, seen while it is open (the closer above then closes it).</summary>
+        static T Dialog<T>(string method) where T : Form
+        {
+            var filter = new DialogSeen<T>();
+            Application.AddMessageFilter(filter);
+            try { Run(method); } finally { Application.RemoveMessageFilter(filter); }
+            Assert.NotNull(filter.Form);
+            return filter.Form;
+        }
+
+        class DialogSeen<T> : IMessageFilter where T : Form
+        {
+            internal T Form;
+            public bool PreFilterMessage(ref Message m)
+            {
+                if (Form == null) Form = Application.OpenForms.OfType<T>().FirstOrDefault(f => f.Modal && f.Visible);
+                return false;
+            }
+        }
+
+        [Fact]
+        public void PSM_PIKET_OPTN_shows_the_settings_in_its_dialog()
+        {
+            FrmOptionalPiket f = Dialog<FrmOptionalPiket>("COMM_PIK_OPT");
+            Assert.Equal("Параметры пикетов", f.Text);
+            Assert.Same(psm_Vars.psmSettings, f.Controls.OfType<PropertyGrid>().Single().SelectedObject);
+        }
+
+        [Fact]
+        public void PSM_TK_DIA_lists_the_table_templates_in_its_dialog()
+        {
+            FrmTabConstr f = Dialog<FrmTabConstr>("PSM_TK_DIA");
+            Assert.Equal("Конструктор таблиц", f.Text);
+            Assert.Equal(new object[] { "Ведомость колодцев водостока" }, f.L_tabs.Items.Cast<object>().ToArray());
         }
 
         [Fact]
