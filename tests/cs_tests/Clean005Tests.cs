@@ -79,14 +79,6 @@ namespace cs_tests
         }
         static void Click(object o, string handler) { o.GetType().GetMethod(handler, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(o, new object[] { null, EventArgs.Empty }); }
 
-        List<T> All<T>() where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            return r;
-        }
         List<string> Blocks()
         {
             var r = new List<string>();
@@ -98,7 +90,7 @@ namespace cs_tests
                 }
             return r;
         }
-        string Inserts() { return string.Join(" ", All<BlockReference>().Select(b => b.Name + "@" + b.Position.X + "/" + Math.Round(b.Rotation * 180 / Math.PI))); }
+        string Inserts() { return string.Join(" ", db.All<BlockReference>().Select(b => b.Name + "@" + b.Position.X + "/" + Math.Round(b.Rotation * 180 / Math.PI))); }
 
         // ------------------------------------------------------------------ drawing clean-up
 
@@ -109,11 +101,11 @@ namespace cs_tests
             Run("PSM_OPTIMA_MGGT");
             // The group's well comes out at 35,0; КОЛОДЕЦ_Л (one circle) becomes its circle.
             Assert.Equal("КОЛОДЕЦ@0/0 КОЛОДЕЦ@10/30 КОЛОДЕЦ@35/0", Inserts());
-            Assert.Equal(20, All<Circle>().Single().Center.X, 9);
+            Assert.Equal(20, db.All<Circle>().Single().Center.X, 9);
             // КОЛОДЕЦ_1 is still used inside ГРУППА when the purge comes to it (ГРУППА goes later).
             Assert.Equal(new[] { "КОЛОДЕЦ", "КОЛОДЕЦ_1" }, Blocks());
-            Assert.Equal(new[] { "51", "55" }, All<Line>().Select(l => l.Handle.ToString()));
-            Assert.Single(All<Region>());
+            Assert.Equal(new[] { "51", "55" }, db.All<Line>().Select(l => l.Handle.ToString()));
+            Assert.Single(db.All<Region>());
             Assert.DoesNotContain("ГРУППА", File.ReadAllText(file));
         }
 
@@ -123,7 +115,7 @@ namespace cs_tests
             Open("cln005.dwg");
             Run("PSM_OPTIMA_UP_PP");
             Assert.Equal("КОЛОДЕЦ@0/0 КОЛОДЕЦ@10/30 КОЛОДЕЦ@35/0", Inserts());
-            Assert.Equal(3, All<Line>().Count);
+            Assert.Equal(3, db.All<Line>().Count);
             Assert.Equal(File.ReadAllText(Example), File.ReadAllText(file));
         }
 
@@ -133,8 +125,8 @@ namespace cs_tests
             Open("cln005.dwg");
             Run("PSM_OPTIMA_KL");
             Assert.Equal("КОЛОДЕЦ@0/0 КОЛОДЕЦ_1@10/30 КОЛОДЕЦ_Л@20/0 КОЛОДЕЦ_1@35/0", Inserts());
-            Assert.Empty(All<Region>());
-            Assert.Empty(All<PolyFaceMesh>());
+            Assert.Empty(db.All<Region>());
+            Assert.Empty(db.All<PolyFaceMesh>());
             Assert.DoesNotContain("ЛИШНИЙ", Blocks());
             Assert.DoesNotContain("REGION", File.ReadAllText(file));
         }
@@ -248,7 +240,7 @@ namespace cs_tests
         {
             Open("cln005.dwg");
             Run("IXVADEX_LOT_RESH");
-            BlockReference b = All<BlockReference>().Last();
+            BlockReference b = db.All<BlockReference>().Last();
             Assert.Equal("_IXVADEX_VDS_LOTOK_450_COVER", b.Name);
             Assert.Equal(537, b.GeometricExtents.MaxPoint.X - b.GeometricExtents.MinPoint.X, 6);
         }

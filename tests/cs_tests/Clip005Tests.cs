@@ -9,6 +9,7 @@ using Autodesk.AutoCAD.Runtime;
 using obmevel.psm_knl.psm_Kernel;
 using Xunit;
 using psm_Vars = obmevel.psm_knl.psm_Global.psm_Vars;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -64,7 +65,6 @@ namespace cs_tests
             return r;
         }
 
-        static string Pts(Polyline p) { return string.Join(";", Enumerable.Range(0, p.NumberOfVertices).Select(i => p.GetPoint2dAt(i).X + "," + p.GetPoint2dAt(i).Y)); }
 
         [Fact]
         public void PSM_POLY_FROM_BUFFER_YX_12345_draws_the_copied_table_with_Y_as_x()

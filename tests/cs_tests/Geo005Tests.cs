@@ -11,6 +11,7 @@ using obmevel.psm_knl.psm_Global;
 using obmevel.psm_knl.psm_Kernel;
 using Xunit;
 using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -65,15 +66,15 @@ namespace cs_tests
                 Run("PSM_CART", "#2A", "0,0", "0,10", "#2B");
             }
             finally { psm_Vars.Treangles.Clear(); }
-            var pl = All<Polyline>();
+            var pl = db.All<Polyline>();
             Assert.Equal(4, pl.Count(p => p.Layer == "PSM_CONTUR_AREA"));
             Assert.Equal(new[] { "30,0;40,0;40,20;30,20", "40,20;40,30;30,30;30,20" }, pl.Where(p => p.Layer == "PSM_CONTUR_OTKOS").Select(Pts));
             // The existing level of the file's plane 100 + 0.02 x at each node (a node shared by squares is labelled again); no planned surface is loaded, so no volume.
-            var ml = All<MLeader>().GroupBy(m => m.GetVertex(0, 0).X + "," + m.GetVertex(0, 0).Y).ToDictionary(g => g.Key, g => g.First().MText.Contents);
+            var ml = db.All<MLeader>().GroupBy(m => m.GetVertex(0, 0).X + "," + m.GetVertex(0, 0).Y).ToDictionary(g => g.Key, g => g.First().MText.Contents);
             Assert.Equal(@"0 {\C1;-}\P100,00", ml["0,0"]);
             Assert.Equal(@"0 {\C1;-}\P100,60", ml["30,30"]);
-            Assert.Empty(All<DBText>().Where(t => t.Layer == "TXT_BLNS"));
-            Assert.Equal(3, All<Table>().Count);
+            Assert.Empty(db.All<DBText>().Where(t => t.Layer == "TXT_BLNS"));
+            Assert.Equal(3, db.All<Table>().Count);
         }
 
         [Fact]
@@ -81,7 +82,7 @@ namespace cs_tests
         {
             Drawing();
             Run("PSM_BERG", "2", "#40", "#41", "0,50", "20,50", "0,44", "20,44", "1", "*cancel*");
-            var l = All<Line>().Where(x => x.StartPoint.Y == 50).ToList();
+            var l = db.All<Line>().Where(x => x.StartPoint.Y == 50).ToList();
             Assert.Equal(11, l.Count);
             Assert.Equal(new Point3d(0, 44, 0), l[0].EndPoint);
             Assert.Equal(new Point3d(2, 47, 0), l[1].EndPoint);
@@ -93,8 +94,8 @@ namespace cs_tests
         {
             Drawing();
             Run("PSM_TEST_UP", "#44");
-            Assert.Equal(new Point3d(60, 40, 0), All<Circle>().Single(c => c.ColorIndex == 1).Center);
-            Assert.Equal(new[] { "120.5", "121.3", "121.1" }, All<DBText>().Where(t => t.Position.X == 60).Select(t => t.TextString));
+            Assert.Equal(new Point3d(60, 40, 0), db.All<Circle>().Single(c => c.ColorIndex == 1).Center);
+            Assert.Equal(new[] { "120.5", "121.3", "121.1" }, db.All<DBText>().Where(t => t.Position.X == 60).Select(t => t.TextString));
         }
 
         [Fact]
@@ -102,7 +103,7 @@ namespace cs_tests
         {
             Drawing();
             Run("PSM_SWEEP", "#42", "#43");
-            Assert.Single(All<Solid3d>());
+            Assert.Single(db.All<Solid3d>());
         }
 
         [Fact]
@@ -110,10 +111,10 @@ namespace cs_tests
         {
             Drawing();
             Run("PSM_STRETCH_X", "#45 #46", "2", "100,-20");
-            Line l = All<Line>().Last();
+            Line l = db.All<Line>().Last();
             Assert.Equal(new Point3d(100, -20, 0), l.StartPoint);
             Assert.Equal(new Point3d(120, -20, 0), l.EndPoint);
-            Assert.Equal(new Point3d(100, -18, 0), All<DBText>().Last().Position);
+            Assert.Equal(new Point3d(100, -18, 0), db.All<DBText>().Last().Position);
         }
 
         [Fact]
@@ -121,7 +122,7 @@ namespace cs_tests
         {
             Drawing("LWPOLYLINE layer=0 handle=2A closed=1 pts=0,0;10,0;5,4");
             Run("PSM_OVS");
-            var c = All<Circle>().Select(x => x.Center).ToList();
+            var c = db.All<Circle>().Select(x => x.Center).ToList();
             Assert.Contains(new Point3d(1.25, 1, 0), c);
             Assert.Contains(new Point3d(8.75, 1, 0), c);
             Assert.Contains(new Point3d(3.75, 3, 0), c);
@@ -203,14 +204,5 @@ namespace cs_tests
             }
         }
 
-        List<T> All<T>() where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            return r;
-        }
-        static string Pts(Polyline p) { return string.Join(";", Enumerable.Range(0, p.NumberOfVertices).Select(i => p.GetPoint2dAt(i).X + "," + p.GetPoint2dAt(i).Y)); }
     }
 }

@@ -72,14 +72,6 @@ namespace cs_tests
             m.Invoke(m.IsStatic ? null : Activator.CreateInstance(m.DeclaringType, true), null);
         }
 
-        List<T> All<T>() where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            return r;
-        }
 
         // ------------------------------------------------------------------ file dialogs (runner)
 
@@ -138,7 +130,7 @@ namespace cs_tests
                 var p3c = cmd.LoadPointFromtxt(File.ReadAllLines(file));
                 if (p3c.Count > 2) cmd.add_polyLine3d(p3c, db, Path.GetFileName(file).ToUpper().Replace(".TXT", ""));
             }
-            Polyline3d pl = All<Polyline3d>().Single();
+            Polyline3d pl = db.All<Polyline3d>().Single();
             Assert.Equal("LINE1", pl.Layer);
             Assert.Equal(new[] { 100, 200, 10.5 }, pl.StartPoint.ToArray());
             Assert.Equal(new[] { 110, 210.5, 11 }, pl.EndPoint.ToArray());
@@ -156,12 +148,12 @@ namespace cs_tests
                 Assert.Equal(2, form.Import(File.ReadAllText(Path.Combine(Data, "network.txt"))));
             }
             finally { form.Close(); }
-            var c = All<Circle>();
+            var c = db.All<Circle>();
             Assert.Equal(new[] { 10.0, 40.0 }, c.Select(x => x.Center.X));
             TypedValue[] xd = c[0].XData.AsArray();
             Assert.Equal("K1\t98.50\t100.20\t10\t20\tK-1", xd[1].Value);
             Assert.Equal("1\t200\t\t\t98.60\tlotok\n2\t150\t\t\t98.90\tlotok", xd[3].Value);
-            Assert.Equal(new[] { "K1", "K2" }, All<DBText>().Select(t => t.TextString));
+            Assert.Equal(new[] { "K1", "K2" }, db.All<DBText>().Select(t => t.TextString));
         }
 
         [Fact]
@@ -201,7 +193,7 @@ namespace cs_tests
             psm_Vars.RedPiketsAll.Add(new piket(40, 10));
             try { Run("PSM_TRG_CLASTER"); }
             finally { psm_Vars.RedPiketsAll.Clear(); }
-            var p = All<Polyline>();
+            var p = db.All<Polyline>();
             // Cells (0,0) and (1,0) of size 32, then cell (0,0) of each larger size.
             Assert.Equal(new[] { 7, 5, 3, 1, 6, 7 }, p.Select(x => x.ColorIndex));
             Assert.Equal(new[] { 32.0, 512, 8192, 131072, 2097152, 64 }, p.Select(x => x.GetPoint2dAt(1).X));

@@ -8,6 +8,7 @@ using Autodesk.AutoCAD.Runtime;
 using obmevel.psm_knl.psm_Global;
 using obmevel.psm_knl.psm_Kernel;
 using Xunit;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -56,7 +57,7 @@ namespace cs_tests
             System.Windows.Forms.Clipboard.SetText("10.5\t20\n30 40\nтекст\n50\t60.25\n");
             Run("PSM_POLY_FROM_BUFFER_XY");
             Run("PSM_POLY_FROM_BUFFER_YX");
-            var p = All<Polyline>();
+            var p = db.All<Polyline>();
             Assert.Equal("10.5,20;30,40;50,60.25", Pts(p[0]));
             Assert.Equal("20,10.5;40,30;60.25,50", Pts(p[1]));
         }
@@ -68,7 +69,7 @@ namespace cs_tests
             System.Windows.Forms.Clipboard.SetText("1 2 3 4 5\n1 100 200\n2 110 200\n1 2 3 4 5\n");
             Run("PSM_POLY_FROM_BUFFER_XY_12345");
             // The first header row closes the (empty) polyline before it.
-            Assert.Equal(new[] { "", "100,200;110,200" }, All<Polyline>().Select(Pts));
+            Assert.Equal(new[] { "", "100,200;110,200" }, db.All<Polyline>().Select(Pts));
         }
 
         [Fact]
@@ -77,7 +78,7 @@ namespace cs_tests
             Drawing("LWPOLYLINE layer=0 handle=2A closed=0 pts=0,100;30,140", "LWPOLYLINE layer=0 handle=2B closed=0 pts=30,140;60,140;60,100");
             Run("PSM_POLY_COORD_SWAP_XY", "#2A");
             Run("PSM_PL_PLUS", "#2A", "#2B");
-            var p = All<Polyline>();
+            var p = db.All<Polyline>();
             Assert.Equal("0,100;30,140;60,140;60,100", Pts(p[0]));
             Assert.Equal("100,0;140,30", Pts(p[2]));
         }
@@ -91,9 +92,9 @@ namespace cs_tests
             Run("PSM_SCALE_MAX_2", "#2C", "*cancel*");
             Run("PSM_SCALE_MIN_2", "#2B", "*cancel*");
             Run("PSM_LINE_STR", "5", "#40");
-            Assert.Equal(new[] { 30.0, 15.0 }, All<Circle>().Select(c => c.Radius));
-            Assert.Equal("7.5,110;22.5,130", Pts(All<Polyline>().Single()));
-            Line l = All<Line>().Single();
+            Assert.Equal(new[] { 30.0, 15.0 }, db.All<Circle>().Select(c => c.Radius));
+            Assert.Equal("7.5,110;22.5,130", Pts(db.All<Polyline>().Single()));
+            Line l = db.All<Line>().Single();
             Assert.Equal(-2.5, l.StartPoint.X, 9);
             Assert.Equal(12.5, l.EndPoint.X, 9);
         }
@@ -103,9 +104,9 @@ namespace cs_tests
         {
             Drawing();
             Run("PSM_TXT_INC", "Т", "2.5", "1", "2", "200,0", "210,0", "*cancel*");
-            Assert.Equal(new[] { "Т-1", "Т-3" }, All<DBText>().Select(t => t.TextString));
-            Assert.Equal(2.5, All<DBText>()[1].Height);
-            Assert.Equal(210, All<DBText>()[1].Position.X);
+            Assert.Equal(new[] { "Т-1", "Т-3" }, db.All<DBText>().Select(t => t.TextString));
+            Assert.Equal(2.5, db.All<DBText>()[1].Height);
+            Assert.Equal(210, db.All<DBText>()[1].Position.X);
         }
 
         [Fact]
@@ -113,7 +114,7 @@ namespace cs_tests
         {
             Drawing("LAYER name=ГРАНИЦА handle=20", "TEXT layer=ГРАНИЦА handle=42 pos=0,60 h=2 text=\"a\"", "LWPOLYLINE layer=0 handle=2B closed=0 pts=0,100;30,140");
             Run("PSM_ENT_TO_LAYER", "#42", "#2B", "*cancel*");
-            Assert.Equal("ГРАНИЦА", All<Polyline>().Single().Layer);
+            Assert.Equal("ГРАНИЦА", db.All<Polyline>().Single().Layer);
         }
 
         [Fact]
@@ -121,7 +122,7 @@ namespace cs_tests
         {
             Drawing("LWPOLYLINE layer=0 handle=2A closed=1 pts=0,0;100,0;100,50;0,50;0,0");
             Run("PSM_POLY_CENTR_MASS", "#2A");
-            Circle c = All<Circle>().Last();
+            Circle c = db.All<Circle>().Last();
             Assert.Equal(50, c.Center.X, 9);
             Assert.Equal(25, c.Center.Y, 9);
             Assert.Equal(Math.Sqrt(50.0 / Math.PI), c.Radius, 9);
@@ -132,7 +133,7 @@ namespace cs_tests
         {
             Drawing("LWPOLYLINE layer=0 handle=2A closed=0 pts=0,0;100,0;100,50");
             Run("PSM_OFFSET", "#2A");
-            var walls = All<Polyline>().Where(p => p.ColorIndex == 6).ToList();
+            var walls = db.All<Polyline>().Where(p => p.ColorIndex == 6).ToList();
             Assert.Equal(4, walls.Count);
             Assert.Equal("101,-1;99,-1;99,1;99,1;99,1;101,1", Pts(walls[0]));
         }
@@ -149,7 +150,7 @@ namespace cs_tests
             try { Run("PSM_CART", "#2A", "0,0", "0,10", "*cancel*"); }
             finally { psm_Vars.Treangles.Clear(); psm_Vars.RedTreangles.Clear(); }
             // Four squares of 20 (two cut to 20 x 10 by the boundary): the fill (2 m high) and the area of each.
-            Assert.Equal("800 400 400 200 800 400 400 200", string.Join(" ", All<DBText>().Select(t => t.TextString)));
+            Assert.Equal("800 400 400 200 800 400 400 200", string.Join(" ", db.All<DBText>().Select(t => t.TextString)));
         }
 
         // ------------------------------------------------------------------ cadastre
@@ -160,7 +161,7 @@ namespace cs_tests
             Drawing("LAYER name=L_77_01_0004012_345 handle=21", "BLOCK name=KAD handle=33", "CIRCLE layer=0 handle=34 center=0,0 r=1", "ENDBLOCK",
                 "INSERT layer=L_77_01_0004012_345 handle=42 name=KAD pos=50,50", "INSERT layer=0 handle=43 name=KAD pos=0,0");
             Run("PSM_KADASTR_GET_NUMS");
-            var t = All<DBText>();
+            var t = db.All<DBText>();
             Assert.Equal("77:01:0004012:345", t[0].TextString);
             Assert.Equal("L_77_01_0004012_345", t[0].Layer);
             Assert.Equal("0[ERROR_KADASTR_NUM[0]]", t[1].TextString);
@@ -224,7 +225,7 @@ namespace cs_tests
                 "LWPOLYLINE layer=SITE handle=2A closed=1 pts=-10,-10;100,-10;100,100;-10,100;-10,-10",
                 "INSERT layer=0 handle=40 name=SEC1 pos=5,5", "  ATTRIB handle=41 pos=5,5 h=1 tag=ЭТАЖ text=\"5\"");
             Run("PSM_GET_AREA", "#2A", "#40");
-            var t = All<DBText>().Select(x => x.TextString).ToList();
+            var t = db.All<DBText>().Select(x => x.TextString).ToList();
             Assert.Contains("S[5] = 1000", t);
             Assert.Contains("1000=S-1", t);
             Assert.Contains("Q = 0.0900 Гкал*чS-1", t);
@@ -242,7 +243,7 @@ namespace cs_tests
             File.WriteAllLines(list, new[] { "WELL", "" });
             // PSM_BLK_REPLACE with the list picked in its dialog.
             new psm_cfunc.psm_connamds_F().acad_blockReplace(false, list);
-            var b = All<BlockReference>();
+            var b = db.All<BlockReference>();
             Assert.Equal(new[] { "WELL", "WELL" }, b.Select(x => x.Name));
             Assert.Equal(10, b[1].Position.X, 9);
             Assert.Equal(Math.PI / 6, b[1].Rotation, 9);
@@ -297,14 +298,5 @@ namespace cs_tests
             }
         }
 
-        List<T> All<T>() where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            return r;
-        }
-        static string Pts(Polyline p) { return string.Join(";", Enumerable.Range(0, p.NumberOfVertices).Select(i => p.GetPoint2dAt(i).X + "," + p.GetPoint2dAt(i).Y)); }
     }
 }

@@ -9,6 +9,7 @@ using Autodesk.AutoCAD.Runtime;
 using obmevel.psm_knl.psm_Global;
 using obmevel.psm_knl.psm_Kernel;
 using Xunit;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -76,15 +77,15 @@ namespace cs_tests
         public void PSM_METALL_labels_the_mean_depth_between_the_red_and_the_last_polyline_every_step()
         {
             Run("PSM_METALL", null, "2");
-            Assert.Equal(new[] { "3.05", "3.18", "3.3", "3.43" }, All<DBText>().Where(t => t.Height == 0.25).Select(t => t.TextString));
-            Assert.Equal(new[] { 1302.0, 1304, 1306, 1308 }, All<Line>().Where(l => l.StartPoint.Y > 100).Select(l => l.StartPoint.X));
+            Assert.Equal(new[] { "3.05", "3.18", "3.3", "3.43" }, db.All<DBText>().Where(t => t.Height == 0.25).Select(t => t.TextString));
+            Assert.Equal(new[] { 1302.0, 1304, 1306, 1308 }, db.All<Line>().Where(l => l.StartPoint.Y > 100).Select(l => l.StartPoint.X));
         }
 
         [Fact]
         public void PSM_PIKET_EDIT_ML_writes_the_pickets_of_route_60_into_the_leaders_at_its_ends()
         {
             Run("PSM_PIKET_EDIT_ML", null, "#A0");
-            var ml = All<MLeader>().ToDictionary(m => m.Handle.ToString(), m => m.MText.Contents);
+            var ml = db.All<MLeader>().ToDictionary(m => m.Handle.ToString(), m => m.MText.Contents);
             Assert.EndsWith(";ПК0", ml["A0"]);
             Assert.EndsWith(";ПК1", ml["A1"]);
             Assert.StartsWith("Изменено 2 мультивыносок", Routes005Tests.MessageReader.Messages.Single());
@@ -94,7 +95,7 @@ namespace cs_tests
         public void PSM_ML_COPY_draws_a_leader_with_the_text_of_the_picked_MText()
         {
             Run("PSM_ML_COPY", null, "1100,-30", "1105,-25", "#A2", "*cancel*");
-            MLeader m = All<MLeader>().Last();
+            MLeader m = db.All<MLeader>().Last();
             Assert.Equal("В1 ПЭ 110", m.MText.Contents);
             Assert.Equal(-30, m.GetVertex(0, 0).Y);
         }
@@ -103,7 +104,7 @@ namespace cs_tests
         public void PSM_SET_LEN_scales_the_one_pipe_route_to_the_length_about_its_node()
         {
             Run("PSM_SET_LEN", null, "50", "1");
-            Assert.Equal("1150,0;1200,0", Pts(All<Polyline>().Single(p => p.Handle.ToString() == "60")));
+            Assert.Equal("1150,0;1200,0", Pts(db.All<Polyline>().Single(p => p.Handle.ToString() == "60")));
         }
 
         [Fact]
@@ -111,9 +112,9 @@ namespace cs_tests
         {
             Run("PSM_KADASTR_POINTS", null, "т", "1", "1", "600,0", "605,5", "620,0", "625,5", "620,20", "625,25", "*cancel*",
                 "610,10", "615,15", "#4F", "*cancel*", "650,0", "*cancel*", "*cancel*", "*cancel*");
-            Assert.Equal(new[] { "т1", "т2", "т3", "ЗУ1 (200.00 м2)" }, All<MLeader>().Skip(2).Select(m => m.MText.Contents));
-            Assert.Equal("620,20;620,0;600,0", Pts(All<Polyline>().Single(p => p.ColorIndex == 77)));
-            Table t = All<Table>().Single();
+            Assert.Equal(new[] { "т1", "т2", "т3", "ЗУ1 (200.00 м2)" }, db.All<MLeader>().Skip(2).Select(m => m.MText.Contents));
+            Assert.Equal("620,20;620,0;600,0", Pts(db.All<Polyline>().Single(p => p.ColorIndex == 77)));
+            Table t = db.All<Table>().Single();
             Assert.Equal("77:01:0004012:345", t.Cells[1, 1].Contents[0].TextString.Trim());
             Assert.Equal(new[] { "т2", "0.00", "620.00" }, Enumerable.Range(0, 3).Select(c => t.Cells[5, c].Contents[0].TextString));
         }
@@ -147,7 +148,7 @@ namespace cs_tests
             string f = Path.GetFullPath(Path.Combine(Examples, "misc005_xy.txt"));
             Run("PSM_POLY_FROM_FILE_XY", f);
             Run("PSM_POLY_FROM_FILE_YX", f);
-            var p = All<Polyline>().Skip(13).Select(Pts);
+            var p = db.All<Polyline>().Skip(13).Select(Pts);
             Assert.Equal(new[] { "340.2,530.1;340.2,500.1;300.2,500.1", "530.1,340.2;500.1,340.2;500.1,300.2" }, p);
         }
 
@@ -156,7 +157,7 @@ namespace cs_tests
         {
             Run("PSM_TXT_DIF", null, "#54", "#55", "#56", "*cancel*");
             Run("PSM_TXT_OTM", null, "#57", "#58", "#59", "*cancel*");
-            var t = All<DBText>().ToDictionary(x => x.Position.X + "," + x.Position.Y, x => x.TextString);
+            var t = db.All<DBText>().ToDictionary(x => x.Position.X + "," + x.Position.Y, x => x.TextString);
             Assert.Equal("1,9", t["800,-4"]);
             Assert.Equal("123,50", t["820,-2"]);
         }
@@ -165,14 +166,14 @@ namespace cs_tests
         public void PSM_MAKE_STRUCT_LINE_marks_the_crossings_of_the_layer_s_lines_in_order_of_colour()
         {
             Run("PSM_MAKE_STRUCT_LINE", null, "#5A", "#5D");
-            Assert.Equal(new[] { "900/1", "910/2", "920/3" }, All<Circle>().Where(c => c.Radius == 0.2).Select(c => c.Center.X + "/" + c.ColorIndex));
+            Assert.Equal(new[] { "900/1", "910/2", "920/3" }, db.All<Circle>().Where(c => c.Radius == 0.2).Select(c => c.Center.X + "/" + c.ColorIndex));
         }
 
         [Fact]
         public void PSM_SUBS_draws_the_common_part_of_the_two_outlines()
         {
             Run("PSM_SUBS", null, "#5E", "#5F");
-            Assert.Equal("1010,10;1020,10;1020,20;1010,20", Pts(All<Polyline>().Single(p => p.ColorIndex == 5)));
+            Assert.Equal("1010,10;1020,10;1020,20;1010,20", Pts(db.All<Polyline>().Single(p => p.ColorIndex == 5)));
         }
 
         [Fact]
@@ -199,10 +200,10 @@ namespace cs_tests
             Run("IXVADEX_POLY", null, "0,200,1", "10,200,2", "10,210,3", "");
             Run("IXVADEX_LOT", null);
             Run("IXVADEX_COVER", null);
-            var p = All<Polyline3d>().Single();
+            var p = db.All<Polyline3d>().Single();
             Assert.Equal(3, p.EndPoint.Z);
             Assert.Equal(10, p.EndPoint.X);
-            var b = All<BlockReference>().Where(x => x.Name.StartsWith("IXVADEX_")).ToList();
+            var b = db.All<BlockReference>().Where(x => x.Name.StartsWith("IXVADEX_")).ToList();
             Assert.Equal("IXVADEX_VDS_LOTOK_450", b[0].Name);
             // A row of grating covers, then one row for each of 3 radii x 4 overlaps with the 5 types across.
             Assert.Equal(1 + 4 + 12 * 5, b.Count);
@@ -210,14 +211,5 @@ namespace cs_tests
             Assert.Equal(-9600, b.Last().Position.Y);
         }
 
-        List<T> All<T>() where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            return r;
-        }
-        static string Pts(Polyline p) { return string.Join(";", Enumerable.Range(0, p.NumberOfVertices).Select(i => p.GetPoint2dAt(i).X + "," + p.GetPoint2dAt(i).Y)); }
     }
 }

@@ -76,17 +76,7 @@ namespace cs_tests
                 .Single(x => x.Name == name && x.GetParameters().Length == args.Length);
             return m.Invoke(m.IsStatic ? null : cmds, args);
         }
-        List<T> All<T>() where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-            {
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            }
-            return r;
-        }
-        T Get<T>(string name) where T : Feature { return All<T>().Single(f => f.Name == name); }
+        T Get<T>(string name) where T : Feature { return db.All<T>().Single(f => f.Name == name); }
         static string Work { get { return obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true); } }
         static string[] Positions() { return File.ReadAllLines(Path.Combine(Work, "positions_test_01.txt"), Encoding.GetEncoding(1251)); }
 
@@ -102,7 +92,7 @@ namespace cs_tests
             Assert.StartsWith("К1\tК1-1\tКЛ-20\tПК-20\t300x1+150x1+100x1\t", rows[0]);
             Assert.Contains("\t102007\t30,0\tgreen\t101993", rows[0]);   // ground at the two cover points, cover turned 30°
             Assert.StartsWith("К1\tК1-5\tВД-8\t", rows[3]);   // label with "Р"
-            Assert.Equal(new[] { 0.0, 50, 80 }, All<Circle>().Where(c => c.Layer == "К1_КЛ-20").Select(c => c.Center.X));
+            Assert.Equal(new[] { 0.0, 50, 80 }, db.All<Circle>().Where(c => c.Layer == "К1_КЛ-20").Select(c => c.Center.X));
         }
 
         [Fact]
@@ -113,7 +103,7 @@ namespace cs_tests
             string[] rows = Positions();
             Assert.Equal(4, rows.Length);
             Assert.Equal("К1\tК1-1\tВГ-15\tПК-15\t2,75\t00000\t00000\t98900\t90,0\t98500\t101121\t102000\t9999,0\tasfalt\t00000", rows[0]);
-            Assert.Equal(4, All<Circle>().Count(c => c.Layer == "К1_ВГ-15"));
+            Assert.Equal(4, db.All<Circle>().Count(c => c.Layer == "К1_ВГ-15"));
         }
 
         [Fact]
@@ -121,7 +111,7 @@ namespace cs_tests
         {
             Answers("#611", "#100", "#501");
             Call("COMM_VDS_CALC_TYPE_AXE");
-            var covers = All<BlockReference>().Where(b => b.Layer == "ШАБЛОН" && b.Position.X > -1).ToList();
+            var covers = db.All<BlockReference>().Where(b => b.Layer == "ШАБЛОН" && b.Position.X > -1).ToList();
             Assert.Equal(4, covers.Count);
             Assert.Equal(270, covers[0].Rotation * 180 / Math.PI, 6);   // one pipe to the east: 0 + 90 + 180
             Assert.Equal(296.565, covers[1].Rotation * 180 / Math.PI, 3);   // between 180° and 53.13°, + 180
@@ -141,7 +131,7 @@ namespace cs_tests
         {
             Call("GET_COL_REG");
             Assert.Equal("Реестр из 6 колодцев в буфере обмена", Messages.Single());
-            var pipes = All<Pipe>();
+            var pipes = db.All<Pipe>();
             Assert.Equal(98.5, (double)Call("get_civil_getminH", Get<Structure>("К1-2"), pipes));
             Assert.Equal(Math.PI / 2, (double)Call("get_civil_angel_typeVallevo", Get<Structure>("К1-1"), pipes), 9);
         }
@@ -175,7 +165,7 @@ namespace cs_tests
                 Call("COMM_MAKE_VALLEVO_3D");
             }
             finally { foreach (string f in made) File.Delete(f); }
-            var ins = All<BlockReference>().Where(b => b.Name.StartsWith("_ИКП_К1_002")).ToList();
+            var ins = db.All<BlockReference>().Where(b => b.Name.StartsWith("_ИКП_К1_002")).ToList();
             Assert.Equal(new[] { "_ИКП_К1_002", "_ИКП_К1_002_3D" }, ins.Select(b => b.Name));
             Assert.True(ins.All(b => b.Position.X == 50 && b.Position.Y == 0));
             Assert.Equal(30, ins[1].Rotation * 180 / Math.PI, 6);
@@ -189,7 +179,7 @@ namespace cs_tests
         {
             Answers("#612", "#306", "*cancel*");
             Call("COMM_COVER_PNT");
-            var covers = All<BlockReference>().Where(b => b.Layer == "КРЫШКИ").ToList();
+            var covers = db.All<BlockReference>().Where(b => b.Layer == "КРЫШКИ").ToList();
             Assert.Equal(200, covers.Single().Position.X);
             Assert.Equal(0, covers.Single().Position.Y);
         }
@@ -199,17 +189,17 @@ namespace cs_tests
         {
             Answers("#613", "*cancel*");
             Call("COMM_ENT_ROT_180");
-            var arrow = All<BlockReference>().Single(b => b.Name == "ARROW");
+            var arrow = db.All<BlockReference>().Single(b => b.Name == "ARROW");
             Assert.Equal(195, arrow.Rotation * 180 / Math.PI, 6);
-            Assert.Contains(All<Circle>(), c => c.ColorIndex == 82 && c.Radius == 3);
+            Assert.Contains(db.All<Circle>(), c => c.ColorIndex == 82 && c.Radius == 3);
         }
 
         [Fact]
         public void PSM_CIVIL_COL_TO_ACAD_marks_each_well_on_its_own_layer()
         {
             Call("COMM_CIVIL_COL_TO_ACAD");
-            Assert.Equal(6, All<Circle>().Count(c => c.Layer.StartsWith("К1@")));
-            Assert.Contains(All<Circle>(), c => c.Layer == "К1@К1-3" && c.Center.X == 80);
+            Assert.Equal(6, db.All<Circle>().Count(c => c.Layer.StartsWith("К1@")));
+            Assert.Contains(db.All<Circle>(), c => c.Layer == "К1@К1-3" && c.Center.X == 80);
         }
 
         // ------------------------------------------------------------------ pipes
@@ -219,7 +209,7 @@ namespace cs_tests
         {
             Answers("#701");
             Call("COMM_CIVIL_VODA");
-            var t2 = All<Pipe>().Where(p => p.Name == "Т-2").ToList();
+            var t2 = db.All<Pipe>().Where(p => p.Name == "Т-2").ToList();
             Assert.Equal(77.75, t2[0].EndPoint.X, 9);   // where Т-2 enters the outline around К1-3
             Assert.Equal(37, t2[0].EndPoint.Y, 9);
             Assert.Equal(80, t2[1].EndPoint.X, 9);      // the piece inside the well is a pipe of its own
@@ -231,8 +221,8 @@ namespace cs_tests
             Answers("#701");
             Call("COMM_CIVIL_VODA_OTV");
             Assert.EndsWith("Отводов: 5\nПоворотов:3\nУопров: 3", Messages.Single());
-            Assert.Equal(2, All<BlockReference>().Count(b => b.Name == "_ИКП_отвод_10+45_Д_300000_ВЧШГ"));
-            Assert.Contains(All<DBText>(), t => t.TextString == "146.31%%d" && t.ColorIndex == 1);
+            Assert.Equal(2, db.All<BlockReference>().Count(b => b.Name == "_ИКП_отвод_10+45_Д_300000_ВЧШГ"));
+            Assert.Contains(db.All<DBText>(), t => t.TextString == "146.31%%d" && t.ColorIndex == 1);
         }
 
         [Fact]
@@ -247,18 +237,18 @@ namespace cs_tests
         {
             Call("COMM_CIVIL_COLS_CONTROLS_CONNECTION_PIPE");
             Assert.EndsWith("Ошибок подключений колодцев к трубам: 2", Messages.Single());
-            Assert.Contains(All<Circle>(), c => c.ColorIndex == 6 && c.Center.X == 100);   // К1-5: two pipe ends, one pipe
-            Assert.Contains(All<Circle>(), c => c.ColorIndex == 1 && c.Center.X == 200);   // ДК-1: no pipe
+            Assert.Contains(db.All<Circle>(), c => c.ColorIndex == 6 && c.Center.X == 100);   // К1-5: two pipe ends, one pipe
+            Assert.Contains(db.All<Circle>(), c => c.ColorIndex == 1 && c.Center.X == 200);   // ДК-1: no pipe
         }
 
         [Fact]
         public void PSM_CIVIL_PERES_PLAN_marks_the_crossings_of_the_storm_pipes()
         {
             Call("COMM_CIVIL_PERES_MLEADER_CROSS_PIPE");
-            var c = All<Circle>().Single(x => x.ColorIndex == 1);
+            var c = db.All<Circle>().Single(x => x.ColorIndex == 1);
             Assert.Equal(25, c.Center.X, 9);
             Assert.Equal(0, c.Center.Y, 9);
-            Assert.Equal("К1", All<MLeader>().Single(m => m.Layer == "0").MText.Contents);
+            Assert.Equal("К1", db.All<MLeader>().Single(m => m.Layer == "0").MText.Contents);
         }
 
         [Fact]
@@ -266,7 +256,7 @@ namespace cs_tests
         {
             Answers("#100");
             Call("COMM_GET_DATA");
-            var t = All<DBText>().Select(x => x.TextString).ToList();
+            var t = db.All<DBText>().Select(x => x.TextString).ToList();
             Assert.Equal(12 * 4, t.Count(x => x.StartsWith("ось.") || x.StartsWith("СПОЗУ")));
             Assert.Contains("СПОЗУ.Z = 104100", t);   // ground at 130,40
         }
@@ -286,7 +276,7 @@ namespace cs_tests
         {
             Answers("#501");
             Call("COMM_CIVIL_COL_CONTROL_NAME");
-            Assert.Equal(new[] { "К1@К1-2", "К1@ДК-1" }, All<Circle>().Where(c => c.Layer.Contains("@")).Select(c => c.Layer));
+            Assert.Equal(new[] { "К1@К1-2", "К1@ДК-1" }, db.All<Circle>().Where(c => c.Layer.Contains("@")).Select(c => c.Layer));
         }
 
         // ------------------------------------------------------------------ profiles
@@ -296,10 +286,10 @@ namespace cs_tests
         {
             Answers("#100", "#804", "#805");
             Call("COMM_CIVIL_PERES");
-            var labels = All<DBText>().Where(t => t.Layer == "ВЫНОСКИ").ToList();
+            var labels = db.All<DBText>().Where(t => t.Layer == "ВЫНОСКИ").ToList();
             Assert.Contains(labels, t => t.TextString == "Кабель связи 101.55" && t.Position.X == 25);   // 0.7 under the ground
-            Assert.Contains(All<Ellipse>(), e => e.Center.X == 70);   // D=160 at station 70 of Трасса-1
-            Assert.Equal(new[] { "Водопровод D=160 БД", "Кабель связи" }, All<MLeader>().Where(m => m.Layer == "ВЫНОСКИ_1").Select(m => m.MText.Contents).Distinct().OrderBy(x => x));
+            Assert.Contains(db.All<Ellipse>(), e => e.Center.X == 70);   // D=160 at station 70 of Трасса-1
+            Assert.Equal(new[] { "Водопровод D=160 БД", "Кабель связи" }, db.All<MLeader>().Where(m => m.Layer == "ВЫНОСКИ_1").Select(m => m.MText.Contents).Distinct().OrderBy(x => x));
         }
 
         [Fact]
@@ -307,7 +297,7 @@ namespace cs_tests
         {
             Answers("#801", "#803");
             Call("GET_SKVA_PROFIL");
-            Assert.Contains(All<BlockReference>(), b => b.Name == "_PSM_SKVA_12" && b.Position.X == 40 && Math.Abs(b.Position.Y + 135) < 1e-9);
+            Assert.Contains(db.All<BlockReference>(), b => b.Name == "_PSM_SKVA_12" && b.Position.X == 40 && Math.Abs(b.Position.Y + 135) < 1e-9);
         }
 
         [Fact]
@@ -315,7 +305,7 @@ namespace cs_tests
         {
             Answers("#801");
             Call("GET_SKVA_PLAN");
-            Assert.Contains(All<BlockReference>(), b => b.Name == "_PSM_SKVA_12" && b.Position.X == 40 && b.Position.Y == 5);
+            Assert.Contains(db.All<BlockReference>(), b => b.Name == "_PSM_SKVA_12" && b.Position.X == 40 && b.Position.Y == 5);
         }
 
         [Fact]
@@ -323,7 +313,7 @@ namespace cs_tests
         {
             Answers("#807", "*cancel*");
             Call("COMM_MAKE_SHEMA");
-            var lines = All<Line>();
+            var lines = db.All<Line>();
             Assert.Equal(4, lines.Count);
             Assert.Equal(3, lines.Count(l => l.ColorIndex == 1));
             Assert.Contains(lines, l => l.StartPoint.X == 293.5 && l.StartPoint.Y == -51);
@@ -333,7 +323,7 @@ namespace cs_tests
         public void PSM_CIVIL_TRS_2D_copies_each_alignment_to_its_layer()
         {
             Call("COMM_MAKE_TRS");
-            var pl = All<Polyline>().Single(p => p.Layer == "_PSM_Трасса-1");
+            var pl = db.All<Polyline>().Single(p => p.Layer == "_PSM_Трасса-1");
             Assert.Equal(4, pl.NumberOfVertices);
             Assert.Equal(130, pl.GetPoint2dAt(3).X);
         }
@@ -343,7 +333,7 @@ namespace cs_tests
         {
             Answers("0,0", "5,3", "12,3", "*cancel*");
             Call("GET_LENS");
-            Assert.Equal(new[] { 5.0, 7 }, All<Line>().Select(l => l.Length));
+            Assert.Equal(new[] { 5.0, 7 }, db.All<Line>().Select(l => l.Length));
         }
 
         // ------------------------------------------------------------------ surfaces and points
@@ -353,7 +343,7 @@ namespace cs_tests
         {
             Answers("#100");
             Call("PSM_COMM_CIVIL_HORIZONTALI");
-            var levels = All<Polyline>().Where(p => p.Layer == "C-TOPO").Select(p => Math.Round(p.Elevation, 6)).Distinct().ToList();
+            var levels = db.All<Polyline>().Where(p => p.Layer == "C-TOPO").Select(p => Math.Round(p.Elevation, 6)).Distinct().ToList();
             Assert.Equal(53, levels.Count);
             Assert.Equal(101.3, levels.Min(), 6);
         }
@@ -363,8 +353,8 @@ namespace cs_tests
         {
             Answers("#100");
             Call("COMM_GET_KONTUR");
-            Assert.Equal(20, All<Circle>().Count(c => c.Radius == 0.2));
-            Assert.Equal(2, All<Polyline3d>().Count(p => p.Layer == "C-TOPO" && p.Closed));
+            Assert.Equal(20, db.All<Circle>().Count(c => c.Radius == 0.2));
+            Assert.Equal(2, db.All<Polyline3d>().Count(p => p.Layer == "C-TOPO" && p.Closed));
         }
 
         [Fact]
@@ -372,7 +362,7 @@ namespace cs_tests
         {
             Answers("#100");
             Call("COMM_GET_TRG");
-            Assert.Equal(24, All<Face>().Count);
+            Assert.Equal(24, db.All<Face>().Count);
         }
 
         [Fact]
@@ -381,7 +371,7 @@ namespace cs_tests
             Answers("#901 #911");
             Call("SurfaceBreaklines");
             Assert.Equal("Trgs.Count = 14", Messages.Single());
-            Assert.Single(All<TinSurface>(), t => t.Name == "test");
+            Assert.Single(db.All<TinSurface>(), t => t.Name == "test");
         }
 
         [Fact]
@@ -389,7 +379,7 @@ namespace cs_tests
         {
             FileAnswer = Path.GetFullPath(Path.Combine(Data, "points.txt"));
             Call("COMM_SET_POINT");
-            Assert.Equal(2, All<CogoPoint>().Count);
+            Assert.Equal(2, db.All<CogoPoint>().Count);
         }
 
         // ------------------------------------------------------------------ the rules of the well typing

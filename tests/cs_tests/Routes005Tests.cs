@@ -92,14 +92,6 @@ namespace cs_tests
 
         static Trassa Route(string name) { return psm_Vars.PrTrasses.ToList().Single(t => t.SolutionName == name); }
 
-        List<T> All<T>() where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            return r;
-        }
 
         /// <summary>The route's pipes as they stand in the drawing now (the loader's reading).</summary>
         Trassa Saved(string axis)
@@ -164,14 +156,14 @@ namespace cs_tests
         {
             Run("COMM_TRS_SET_UGOR", "115");
             Run("COMM_COL_RENAME", "5", "#40", "#42");
-            Assert.Equal(new[] { "ДК-5", "ДК-6", "ДК-7", "ДК-4" }, All<MLeader>().Where(m => m.Layer == "_НОМЕРА_КОЛОДЦЕВ").Select(m => m.MText.Contents).ToArray());
+            Assert.Equal(new[] { "ДК-5", "ДК-6", "ДК-7", "ДК-4" }, db.All<MLeader>().Where(m => m.Layer == "_НОМЕРА_КОЛОДЦЕВ").Select(m => m.MText.Contents).ToArray());
         }
 
         [Fact]
         public void PSM_TEST_SEC_draws_the_pipes_of_the_sample_section_row_by_row_at_their_size()
         {
             milevo.acad_Func.COMM_TEST_SEC();
-            var e = All<Ellipse>();
+            var e = db.All<Ellipse>();
             Assert.Equal(10, e.Count);
             Assert.Equal(new[] { 0.05, 0.05, 0.1, 0.1, 0.05, 0.05, 0.15, 0.15, 0.15, 0.15 }, e.Select(x => Math.Round(x.MajorRadius, 6)).ToArray());
             Assert.Equal(0.65, e[9].Center.Y, 6);
@@ -270,14 +262,14 @@ namespace cs_tests
         public void PSM_SHEMA_writes_each_part_chosen_for_the_route_one_under_the_other()
         {
             Run("acad_comm_shema", "ТРОйник", "", "*cancel*");
-            Assert.Equal(new[] { "ТРОйник 0", "Труба 2" }, All<DBText>().Select(t => t.TextString + " " + t.Position.Y).ToArray());
+            Assert.Equal(new[] { "ТРОйник 0", "Труба 2" }, db.All<DBText>().Select(t => t.TextString + " " + t.Position.Y).ToArray());
         }
 
         [Fact]
         public void PSM_TRS_PIKET_100_labels_every_100_m_of_a_route()
         {
             Run("COMM_TRS_PIKET_100");
-            var pk = All<MLeader>().Where(m => m.Layer == "_PSM_TRS_PIKET_100").ToList();
+            var pk = db.All<MLeader>().Where(m => m.Layer == "_PSM_TRS_PIKET_100").ToList();
             Assert.Equal(new[] { "ПК1", "ПК2" }, pk.Select(m => m.MText.Contents).ToArray());
             Assert.Equal(100, pk[0].GetVertex(0, 0).X, 6);
             Assert.Equal(80, pk[1].GetVertex(0, 0).Y, 6);
@@ -356,10 +348,10 @@ namespace cs_tests
         {
             Run("COMM_DARW_COL_DBL_MARKER", "#45");
             Run("COMM_DARW_COL_DEL_NUM", "#45");
-            var dup = All<MLeader>().Where(m => m.Layer == "_НОМЕРА_ДУБЛИ").ToList();
+            var dup = db.All<MLeader>().Where(m => m.Layer == "_НОМЕРА_ДУБЛИ").ToList();
             Assert.Equal(2, dup.Count);
             Assert.All(dup, m => Assert.Equal(1, m.ColorIndex));
-            Assert.Equal(5, All<MLeader>().Count(m => m.ColorIndex != 1));
+            Assert.Equal(5, db.All<MLeader>().Count(m => m.ColorIndex != 1));
         }
 
         [Fact]
@@ -426,7 +418,7 @@ namespace cs_tests
         public void PSM_COL_ADD_NUM_draws_numbered_multileaders_from_the_start_number()
         {
             Run("acad_comm_col_num_add", "ДК-", "10", "0,-20", "5,-15", "10,-20", "15,-15", "", "");
-            Assert.Equal(new[] { "ДК-10", "ДК-11" }, All<MLeader>().Where(m => m.GetVertex(0, 0).Y == -20).Select(m => m.MText.Contents).ToArray());
+            Assert.Equal(new[] { "ДК-10", "ДК-11" }, db.All<MLeader>().Where(m => m.GetVertex(0, 0).Y == -20).Select(m => m.MText.Contents).ToArray());
         }
 
         [Fact]
@@ -443,7 +435,7 @@ namespace cs_tests
         public void PSM_TRS_VDS_SET_DIA_COL_marks_the_well_where_an_800_pipe_ends_as_DKSU_4()
         {
             Run("COMM_TRS_VDS_SET_COL_DIA");
-            Circle c = All<Circle>().Single();
+            Circle c = db.All<Circle>().Single();
             Assert.Equal(new[] { 120, 90, 0.75, 5 }, new[] { c.Center.X, c.Center.Y, c.Radius, c.ColorIndex });
             Assert.Equal("ДКСУ-4", Route("Дождевая К2").Trubs[0].dtColRight.typeCol_);
         }

@@ -51,14 +51,6 @@ namespace cs_tests
             var q = new Queue<string>(lines);
             Host.GetField("ReadLine", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, (Func<string>)(() => q.Count > 0 ? q.Dequeue() : null));
         }
-        List<T> All<T>() where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            return r;
-        }
         static psm_Shema Calc()
         {
             Answers("#A1");
@@ -150,7 +142,7 @@ namespace cs_tests
         public void The_command_labels_every_node_and_draws_a_red_arrow_on_every_section()
         {
             psm_Shema sh = Calc();
-            List<MLeader> labels = All<MLeader>();
+            List<MLeader> labels = db.All<MLeader>();
             Assert.Equal(5, labels.Count);
             string head = labels.Single(m => m.MText.Location.X == 5 && m.MText.Location.Y == 5).MText.Contents;
             Assert.Contains("d250х14.8", head);
@@ -160,12 +152,12 @@ namespace cs_tests
             string outlet = labels.Single(m => m.MText.Location.X == 125).MText.Contents;
             Assert.Contains("d280х16.6", outlet);
             Assert.Contains("Hсущ. 1,93", outlet);        // depth 98.80 - 96.87
-            List<Hatch> arrows = All<Hatch>();
+            List<Hatch> arrows = db.All<Hatch>();
             Assert.Equal(4, arrows.Count);
             Assert.All(arrows, h => Assert.Equal(1, h.ColorIndex));
-            Assert.Equal(3 + 4, All<Polyline>().Count);
+            Assert.Equal(3 + 4, db.All<Polyline>().Count);
             // the flow of each polyline is kept in its xdata (the last section written: C1 6 l/s)
-            Polyline c1 = All<Polyline>().Single(p => p.Handle.ToString() == "C1");
+            Polyline c1 = db.All<Polyline>().Single(p => p.Handle.ToString() == "C1");
             TypedValue[] xd = c1.XData.AsArray();
             Assert.Equal(psm_console.XD_NAME_POTOK, xd[0].Value);
             Assert.Equal(6.0, Convert.ToDouble(xd[1].Value));
@@ -180,8 +172,8 @@ namespace cs_tests
             Answers("#D1");                                // a line, not a polyline
             psm_console.COMM_CALC();
             Assert.Empty(psm_console.sh.pts);
-            Assert.Empty(All<MLeader>());
-            Assert.Empty(All<Hatch>());
+            Assert.Empty(db.All<MLeader>());
+            Assert.Empty(db.All<Hatch>());
         }
 
         [Fact]
@@ -203,7 +195,7 @@ namespace cs_tests
                 Assert.Same(Section(sh, 0, 0), c.Nodes[0].Nodes[0].Tag);
             }
             // the outlet is marked in the drawing
-            Assert.Single(All<Ellipse>(), e => e.Center.X == 120 && e.Center.Y == 20);
+            Assert.Single(db.All<Ellipse>(), e => e.Center.X == 120 && e.Center.Y == 20);
         }
         static T Find<T>(Control c) where T : Control
         {
