@@ -1,4 +1,3 @@
-using Autodesk.AutoCAD.ApplicationServices;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 using System;
@@ -29,9 +28,7 @@ namespace psm_cfunc
         }
         public static Entity get_obj_ByID(ObjectId id)
         {
-            Entity ent = null;
-            acad_Func.get_obj_ByID(id, Application.DocumentManager.MdiActiveDocument, ref ent);
-            return ent;
+            return acad_Func.get_entByID(id);
         }
         public static void Remove(ObjectId id)
         {
@@ -46,7 +43,7 @@ namespace psm_cfunc
         }
         public static void move(Entity ent, double dx, double dy, double dz)
         {
-            ent.TransformBy(Matrix3d.Displacement(new Vector3d(dx, dy, dz)));
+            acad_Func.move_ent(ref ent, dx, dy, dz);
         }
         public static BlockReference CREATE_BLOCK_ELEMENTS(Entity[] ents, string BlkName)
         {
