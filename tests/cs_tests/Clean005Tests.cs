@@ -7,6 +7,7 @@ using System.Windows.Forms;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Runtime;
 using Xunit;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -40,9 +41,7 @@ namespace cs_tests
         /// <summary>Types the command, as the runner does; answer handles each dialog it opens.</summary>
         static void Run(string command, Action<Form> answer = null)
         {
-            MethodInfo m = typeof(psm_cfunc.psm_connamds_F).Assembly.GetTypes()
-                .SelectMany(t => t.GetMethods(BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance | BindingFlags.DeclaredOnly))
-                .Single(x => x.GetCustomAttributesData().Any(a => a.AttributeType == typeof(CommandMethodAttribute) && (string)a.ConstructorArguments[0].Value == command));
+            MethodInfo m = Command(command);
             var filter = new DialogFilter { Answer = answer };
             Application.AddMessageFilter(filter);
             try { m.Invoke(m.IsStatic ? null : Activator.CreateInstance(m.DeclaringType, true), null); }

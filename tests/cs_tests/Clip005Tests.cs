@@ -44,9 +44,7 @@ namespace cs_tests
         /// <summary>Types the command, as the runner does; its message boxes are closed at once (as --autoclose does) while it runs.</summary>
         static void Run(string command)
         {
-            MethodInfo m = typeof(psm_cfunc.psm_connamds_F).Assembly.GetTypes()
-                .SelectMany(t => t.GetMethods(BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance | BindingFlags.DeclaredOnly))
-                .Single(x => x.GetCustomAttributesData().Any(a => a.AttributeType == typeof(CommandMethodAttribute) && (string)a.ConstructorArguments[0].Value == command));
+            MethodInfo m = Command(command);
             EventHandler close = (s, e) => { foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal && f.Visible).ToList()) f.Close(); };
             Application.Idle += close;
             try { m.Invoke(m.IsStatic ? null : Activator.CreateInstance(m.DeclaringType, true), null); Application.DoEvents(); }

@@ -11,6 +11,7 @@ using Autodesk.AutoCAD.Runtime;
 using obmevel.psm_knl.psm_Global;
 using obmevel.psm_knl.psm_Kernel;
 using Xunit;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -66,9 +67,7 @@ namespace cs_tests
         /// <summary>Types the command, as the runner does.</summary>
         static void Run(string command)
         {
-            MethodInfo m = typeof(psm_cfunc.psm_connamds_F).Assembly.GetTypes()
-                .SelectMany(t => t.GetMethods(BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance | BindingFlags.DeclaredOnly))
-                .Single(x => x.GetCustomAttributesData().Any(a => a.AttributeType == typeof(CommandMethodAttribute) && (string)a.ConstructorArguments[0].Value == command));
+            MethodInfo m = Command(command);
             m.Invoke(m.IsStatic ? null : Activator.CreateInstance(m.DeclaringType, true), null);
         }
 

@@ -40,11 +40,8 @@ namespace cs_tests
         /// <summary>Types the command with its prompt answers, as the runner does.</summary>
         static void Run(string command, params string[] answers)
         {
-            var q = new Queue<string>(answers);
-            Host.GetField("ReadLine", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, (Func<string>)(() => q.Count > 0 ? q.Dequeue() : null));
-            MethodInfo m = typeof(psm_cfunc.psm_connamds_F).Assembly.GetTypes()
-                .SelectMany(t => t.GetMethods(BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance | BindingFlags.DeclaredOnly))
-                .Single(x => x.GetCustomAttributesData().Any(a => a.AttributeType == typeof(CommandMethodAttribute) && (string)a.ConstructorArguments[0].Value == command));
+            Answers(answers);
+            MethodInfo m = Command(command);
             m.Invoke(m.IsStatic ? null : Activator.CreateInstance(m.DeclaringType, true), null);
         }
 

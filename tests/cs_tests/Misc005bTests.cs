@@ -44,11 +44,8 @@ namespace cs_tests
         /// <summary>Types the command with its prompt answers, as the runner does; a file dialog takes file.</summary>
         static void Run(string command, string file, params string[] answers)
         {
-            var q = new Queue<string>(answers);
-            Host.GetField("ReadLine", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, (Func<string>)(() => q.Count > 0 ? q.Dequeue() : null));
-            MethodInfo m = new[] { typeof(psm_cfunc.psm_connamds_F).Assembly, typeof(ixvadex.Panel_commands).Assembly }.SelectMany(a => a.GetTypes())
-                .SelectMany(t => t.GetMethods(Any | BindingFlags.DeclaredOnly))
-                .Single(x => x.GetCustomAttributesData().Any(a => a.AttributeType == typeof(CommandMethodAttribute) && (string)a.ConstructorArguments[0].Value == command));
+            Answers(answers);
+            MethodInfo m = Command(command, typeof(ixvadex.Panel_commands).Assembly);
             var filter = new FileAnswer { File = file };
             EventHandler close = (s, e) => { foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal && f.Visible).ToList()) f.Close(); };
             Application.AddMessageFilter(filter);

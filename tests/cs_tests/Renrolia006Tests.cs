@@ -8,6 +8,7 @@ using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.Civil.DatabaseServices;
 using Xunit;
 using Entity = Autodesk.AutoCAD.DatabaseServices.Entity;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -64,12 +65,6 @@ namespace cs_tests
             cmds = Activator.CreateInstance(Cmds, true);
         }
 
-        /// <summary>Prompt answers, one a line, as typed in the runner.</summary>
-        void Answers(params string[] lines)
-        {
-            var q = new Queue<string>(lines);
-            Host.GetField("ReadLine", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, (Func<string>)(() => q.Count > 0 ? q.Dequeue() : null));
-        }
         object Call(string name, params object[] args)
         {
             var m = Cmds.GetMethods(BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static)

@@ -12,6 +12,7 @@ using psm_cfunc;
 using Xunit;
 using psm_Vars = obmevel.psm_knl.psm_Global.psm_Vars;
 using Point3d = Autodesk.AutoCAD.Geometry.Point3d;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -74,12 +75,6 @@ namespace cs_tests
             MessageReader.Messages.Clear();
         }
 
-        /// <summary>Prompt answers, one a line, as typed in the runner.</summary>
-        static void Answers(params string[] lines)
-        {
-            var q = new Queue<string>(lines);
-            Host.GetField("ReadLine", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, (Func<string>)(() => q.Count > 0 ? q.Dequeue() : null));
-        }
 
         /// <summary>The command's method run as the runner runs it: an instance of its class made for the drawing.</summary>
         static void Run(string method, params string[] answers)

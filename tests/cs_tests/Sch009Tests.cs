@@ -10,6 +10,7 @@ using obmevel.psm_knl.psm_Kernel;
 using psm_sch;
 using Xunit;
 using psm_Global = obmevel.psm_knl.psm_Global;
+using static cs_tests.Drawings;
 
 namespace cs_tests
 {
@@ -46,11 +47,6 @@ namespace cs_tests
         }
         static piket G(double x, double y) { return new piket(x, y, new descrH(100 - 0.01 * x, "сущ.")); }
 
-        static void Answers(params string[] lines)
-        {
-            var q = new Queue<string>(lines);
-            Host.GetField("ReadLine", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, (Func<string>)(() => q.Count > 0 ? q.Dequeue() : null));
-        }
         static psm_Shema Calc()
         {
             Answers("#A1");
