@@ -17,7 +17,7 @@ namespace cs_tests
 {
     /// <summary>
     /// 005 psm_cfunc: commands that import points, outlines, an image, a well table and survey
-    /// points from files (data/imp005). Those that ask for the file in an open-file dialog run in
+    /// points from files (examples/imp005_*). Those that ask for the file in an open-file dialog run in
     /// the runner (its own process answers the dialog, as examples/imp005.script.txt does); the
     /// others run here as the runner types them, with the code behind their folder dialog or form
     /// buttons.
@@ -26,7 +26,8 @@ namespace cs_tests
     public class Import005Tests
     {
         static readonly string Bin = Path.GetDirectoryName(typeof(Import005Tests).Assembly.Location);
-        static readonly string Data = Path.GetFullPath(Path.Combine(Bin, "..", "tests", "cs_tests", "data", "imp005"));
+        /// <summary>The example inputs examples/imp005_*.</summary>
+        static string Data(string name) { return Path.GetFullPath(Path.Combine(Bin, "..", "examples", "imp005_" + name)); }
         static readonly Type Host = typeof(Database).Assembly.GetType("CadStandIn.Host", true);
         Database db;
 
@@ -81,14 +82,14 @@ namespace cs_tests
             Assert.Equal(new[] {
                 "CIRCLE layer=0 center=100,200.5,0 r=1", "TEXT layer=0 pos=101,201.5,0 h=3.5 text=\"Т1\"",
                 "CIRCLE layer=0 center=120,210.25,0 r=1", "TEXT layer=0 pos=121,211.25,0 h=3.5 text=\"Т2\"" },
-                Runner(null, "PSM_CIRCLE_FROM_FILE", Path.Combine(Data, "circles.txt")));
+                Runner(null, "PSM_CIRCLE_FROM_FILE", Data("circles.txt")));
         }
 
         [Fact]
         public void PSM_POLY_IMPORT_FROM_TEXT_FILE_draws_a_closed_polyline_of_each_line_of_x_y_pairs()
         {
             Assert.Equal(new[] { "LWPOLYLINE layer=0 closed=1 pts=0,0;10,0;10,5;0,5", "LWPOLYLINE layer=0 closed=1 pts=20,0;30,0;25,8" },
-                Runner(null, "PSM_POLY_IMPORT_FROM_TEXT_FILE", Path.Combine(Data, "rects.txt")));
+                Runner(null, "PSM_POLY_IMPORT_FROM_TEXT_FILE", Data("rects.txt")));
         }
 
         [Fact]
@@ -97,7 +98,7 @@ namespace cs_tests
             Assert.Equal(new[] {
                 "TEXT layer=0 pos=100,100,0 h=50 text=\"К1\"", "LWPOLYLINE layer=0 closed=1 pts=100,100;104,100;104,104;100,104",
                 "TEXT layer=0 pos=200,100,0 h=50 text=\"К2\"", "LWPOLYLINE layer=0 closed=1 pts=200,100;203,100;203,103" },
-                Runner(null, "PSM_COLS_TEST", Path.Combine(Data, "cols.txt")));
+                Runner(null, "PSM_COLS_TEST", Data("cols.txt")));
         }
 
         [Fact]
@@ -106,7 +107,7 @@ namespace cs_tests
             // 4 x 3 BMP: black at the top left, (10,100,20) in the middle row, red at the bottom
             // right, pure blue (skipped) and white elsewhere.
             string f = Path.Combine(Path.GetTempPath(), "imp005_" + Guid.NewGuid().ToString("N") + ".dwg.txt");
-            Runner(f, "PSM_FROM_IMAGE", Path.Combine(Data, "image.bmp"));
+            Runner(f, "PSM_FROM_IMAGE", Data("image.bmp"));
             var block = File.ReadAllLines(f).SkipWhile(l => !l.StartsWith("BLOCK name=pridefen")).Skip(1).TakeWhile(l => l != "ENDBLOCK")
                 .Select(l => Regex.Replace(l, @" handle=\w+", ""));
             File.Delete(f);
@@ -124,13 +125,13 @@ namespace cs_tests
             Drawing();
             var cmd = new psm_cfunc.psm_connamds_F();
             // What the command does with each *.txt of the folder picked in its dialog.
-            foreach (string file in Directory.GetFiles(Path.Combine(Data, "pl3d"), "*.txt", SearchOption.AllDirectories))
+            foreach (string file in Directory.GetFiles(Data("pl3d"), "*.txt", SearchOption.AllDirectories))
             {
                 var p3c = cmd.LoadPointFromtxt(File.ReadAllLines(file));
                 if (p3c.Count > 2) cmd.add_polyLine3d(p3c, db, Path.GetFileName(file).ToUpper().Replace(".TXT", ""));
             }
             Polyline3d pl = db.All<Polyline3d>().Single();
-            Assert.Equal("LINE1", pl.Layer);
+            Assert.Equal("IMP005_LINE1", pl.Layer);
             Assert.Equal(new[] { 100, 200, 10.5 }, pl.StartPoint.ToArray());
             Assert.Equal(new[] { 110, 210.5, 11 }, pl.EndPoint.ToArray());
         }
@@ -144,7 +145,7 @@ namespace cs_tests
             try
             {
                 // The Import button on the table opened from the file.
-                Assert.Equal(2, form.Import(File.ReadAllText(Path.Combine(Data, "network.txt"))));
+                Assert.Equal(2, form.Import(File.ReadAllText(Data("network.txt"))));
             }
             finally { form.Close(); }
             var c = db.All<Circle>();
@@ -166,7 +167,7 @@ namespace cs_tests
             try
             {
                 // The Load button on the text file, then Save and Load on a point file.
-                foreach (string s in File.ReadAllLines(Path.Combine(Data, "mggt.txt")))
+                foreach (string s in File.ReadAllLines(Data("mggt.txt")))
                 {
                     piket p = psm_cfunc.FrmMggtConvert.ParseLine(s);
                     if (p != null) psm_Vars.mggtPiketsAll.Add(p);
