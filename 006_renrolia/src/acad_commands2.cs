@@ -91,6 +91,10 @@ namespace renrolia
             for (int i = 1; i < n; i++)
                 pk.Add(new psm_Kernel.piket(pl.GetPoint2dAt(i).X, pl.GetPoint2dAt(i).Y,
                     (psm_Kernel.descrH)null, (psm_Kernel.descrH)null, (psm_Kernel.piket)null, (psm_Kernel.piket)null, ""));
+            // A closed polyline's closing side (its first vertex again) belongs to the outline.
+            if (pl.Closed)
+                pk.Add(new psm_Kernel.piket(pl.GetPoint2dAt(0).X, pl.GetPoint2dAt(0).Y,
+                    (psm_Kernel.descrH)null, (psm_Kernel.descrH)null, (psm_Kernel.piket)null, (psm_Kernel.piket)null, ""));
             pk.ID = pl.Handle.ToString();
             return pk;
         }

@@ -249,8 +249,6 @@ public string get_attr_byName(BlockReference blk,string attName){
    /// </summary>
    public static int point_InPolygone(Point3d p,Polyline pl){
 		obmevel.psm_knl.psm_Kernel.piket pol=acadnet_primitive_LoadCoordPolyLine2D(pl as Polyline);
-		// A closed polyline's closing side (its first vertex again) belongs to the contour.
-		if(pl.Closed)pol.Add(new obmevel.psm_knl.psm_Kernel.piket(pl.GetPoint2dAt(0).X,pl.GetPoint2dAt(0).Y, null, null, null, null, "", false));
 		if(pol.CountSegments()>2)if(pol.InPolygon(p.X,p.Y)==true) return 0;
 		
 		return -1;
@@ -265,6 +263,8 @@ public string get_attr_byName(BlockReference blk,string attName){
 		for(int i=1;i<cnt;i++){
 		begPik.Add(new obmevel.psm_knl.psm_Kernel.piket(pl.GetPoint2dAt(i).X,pl.GetPoint2dAt(i).Y, null, null, null, null, "", false));
 		}
+		// A closed polyline's closing side (its first vertex again) belongs to the outline.
+		if(pl.Closed)begPik.Add(new obmevel.psm_knl.psm_Kernel.piket(pl.GetPoint2dAt(0).X,pl.GetPoint2dAt(0).Y, null, null, null, null, "", false));
 		begPik.ID=pl.Handle.ToString();
 		return begPik;
 	}
