@@ -319,15 +319,15 @@ partial class acad_commands
             public void AddSumm(string type)
             {
                 // The checks are independent. A type matching none of the constants changes no
-                // counter.
+                // counter; the 15 variants count under the 20 names, as in the overall totals.
                 if (type == TYPE_INDIV)
                     indv++;
                 if (type == TYPE_VD_08)
                     vd08++;
-                if (type == TYPE_KL_20)
+                if (type == TYPE_KL_20 || type == TYPE_KL_15)
                     kl20++;
 
-                if (type == TYPE_VG_20)
+                if (type == TYPE_VG_20 || type == TYPE_VG_15)
                     vg20++;
             }
         }

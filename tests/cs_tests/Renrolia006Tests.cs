@@ -102,6 +102,16 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_CIVIL_KAN_COL_TYPE_counts_the_15_wells_under_the_20_names_in_the_section_totals()
+        {
+            Get<Pipe>("Т-4").StartPoint = new Autodesk.AutoCAD.Geometry.Point3d(100, 60, 101.5);   // К1-5 2.7 m deep: ВГ-15
+            Answers("#100");
+            Call("COMM_KAN_CALC_TYPE");
+            Assert.Contains("К1\t\nиндивид.\t2\nКЛ-20\t3\nВГ-20\t1\nВД-8\t0\n", System.Windows.Forms.Clipboard.GetText());
+            Assert.Contains("ВГ-20\t1\nКЛ-20\t3\n", System.Windows.Forms.Clipboard.GetText());   // as the overall totals
+        }
+
+        [Fact]
         public void PSM_CIVIL_VDS_COL_TYPE_PIPE_AXIS_places_the_cover_template_turned_along_the_pipes()
         {
             Answers("#611", "#100", "#501");
