@@ -44,8 +44,9 @@ namespace renrolia
                 foreach (Pipe pipe2 in pipes)
                 {
                     // Each connected pair is visited twice, as (pipe1, pipe2) and as (pipe2,
-                    // pipe1). The angle label is added on both visits. The elbow is inserted only
-                    // once per joint because of the pntlist check below.
+                    // pipe1). An elbow placed on the first visit cuts both pipes back from the
+                    // joint, so the second visit no longer meets it; where none is placed, the
+                    // angle label is added on both visits.
                     if (!pipe1.Equals(pipe2))
                     {
                         Point3d pt = new Point3d(0, 0, 0);
@@ -94,9 +95,9 @@ namespace renrolia
                                 // gives 45.00.
                                 double angGrad = Math.Round(mAng / (Math.PI) * 180, 2);
 
-                                // The pipe's diameter in metres: 0.3 gives the "_Д_300" part of the
-                                // block names below.
-                                double deepPipe = pipe1.InnerDiameterOrWidth;
+                                // The larger pipe's diameter in metres, whichever pipe the joint is
+                                // met with first: 0.3 gives the "_Д_300" part of the block names below.
+                                double deepPipe = Math.Max(pipe1.InnerDiameterOrWidth, pipe2.InnerDiameterOrWidth);
                                 DBText dt = new DBText();
                                 dt.Position = pt;
                                 dt.Height = 2;

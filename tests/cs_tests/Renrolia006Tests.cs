@@ -233,6 +233,17 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_CIVIL_VODA_OTVOD_sizes_a_joint_by_its_larger_pipe()
+        {
+            Get<Pipe>("В-1").StartPoint = new Autodesk.AutoCAD.Geometry.Point3d(100, 90, 98.1);   // Т-5 (200) turns 3° into В-1 (500)
+            Get<Pipe>("В-1").EndPoint = new Autodesk.AutoCAD.Geometry.Point3d(102.6168, 139.9315, 98);
+            Answers("#701");
+            Call("COMM_CIVIL_VODA_OTV");
+            Assert.Single(db.All<BlockReference>(), b => b.Name == "_ИКП_отвод_10_Д_500_ВЧШГ");
+            Assert.Single(db.All<DBText>(), t => t.TextString == "03.00%%d");
+        }
+
+        [Fact]
         public void PSM_CIVIL_VDS_COL_counts_the_joints_a_standard_well_takes()
         {
             Call("COMM_CIVIL_VDS_COL");
