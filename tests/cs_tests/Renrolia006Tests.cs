@@ -102,6 +102,16 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_CIVIL_KAN_COL_TYPE_counts_the_15_wells_under_the_20_names_in_the_section_totals()
+        {
+            Get<Pipe>("Т-4").StartPoint = new Autodesk.AutoCAD.Geometry.Point3d(100, 60, 101.5);   // К1-5 2.7 m deep: ВГ-15
+            Answers("#100");
+            Call("COMM_KAN_CALC_TYPE");
+            Assert.Contains("К1\t\nиндивид.\t2\nКЛ-20\t3\nВГ-20\t1\nВД-8\t0\n", System.Windows.Forms.Clipboard.GetText());
+            Assert.Contains("ВГ-20\t1\nКЛ-20\t3\n", System.Windows.Forms.Clipboard.GetText());   // as the overall totals
+        }
+
+        [Fact]
         public void PSM_CIVIL_VDS_COL_TYPE_PIPE_AXIS_places_the_cover_template_turned_along_the_pipes()
         {
             Answers("#611", "#100", "#501");
@@ -220,6 +230,17 @@ namespace cs_tests
             Assert.EndsWith("Отводов: 5\nПоворотов:3\nУопров: 3", Messages.Single());
             Assert.Equal(2, db.All<BlockReference>().Count(b => b.Name == "_ИКП_отвод_10+45_Д_200_ВЧШГ"));
             Assert.Contains(db.All<DBText>(), t => t.TextString == "146.31%%d" && t.ColorIndex == 1);
+        }
+
+        [Fact]
+        public void PSM_CIVIL_VODA_OTVOD_sizes_a_joint_by_its_larger_pipe()
+        {
+            Get<Pipe>("В-1").StartPoint = new Autodesk.AutoCAD.Geometry.Point3d(100, 90, 98.1);   // Т-5 (200) turns 3° into В-1 (500)
+            Get<Pipe>("В-1").EndPoint = new Autodesk.AutoCAD.Geometry.Point3d(102.6168, 139.9315, 98);
+            Answers("#701");
+            Call("COMM_CIVIL_VODA_OTV");
+            Assert.Single(db.All<BlockReference>(), b => b.Name == "_ИКП_отвод_10_Д_500_ВЧШГ");
+            Assert.Single(db.All<DBText>(), t => t.TextString == "03.00%%d");
         }
 
         [Fact]
