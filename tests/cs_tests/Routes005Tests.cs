@@ -458,11 +458,38 @@ namespace cs_tests
             // Interval, basin area of the section (ha), its end time (min) and the design flow Qр (l/s) of each section.
             Func<string[]> values = () => ManagerData_VDS.shems[0].pots.Select(p => p.Report_TB.Split('\t')).Select(c => c[0] + " " + c[3] + " " + c[11] + " " + c[14]).OrderBy(x => x).ToArray();
             Assert.Equal(new[] { "K1.1-K1.2 0.84 8.14 115.64", "K1.2-K1.3 1.68 10.49 191.07", "K2.1-K1.3 0.48 0.7 418.92" }, values());
-            Form f = Application.OpenForms.Cast<Form>().Single(x => x is FrmQParam);
             // "Расчет" again on the same data gives the same values.
-            typeof(FrmQParam).GetMethod("btnCalc_Click", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { null, EventArgs.Empty });
+            Form f = Recalc();
             Assert.Equal(new[] { "K1.1-K1.2 0.84 8.14 115.64", "K1.2-K1.3 1.68 10.49 191.07", "K2.1-K1.3 0.48 0.7 418.92" }, values());
             Assert.Equal(3, ((TreeView)typeof(FrmQParam).GetField("treeShems", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(f)).Nodes[0].Nodes.Count);
+        }
+
+        [Fact]
+        public void PSM_TRS_VDS_SHEMA_DIA_starts_every_run_from_each_sections_own_area_none_without_a_basin()
+        {
+            // Basin 50 cut back to the first section (0.42 ha): K1.2-K1.3 has no outline of its own.
+            Polyline basin = db.All<Polyline>().Single(p => p.Handle.ToString() == "50");
+            basin.SetPointAt(1, new Point2d(60, -10));
+            basin.SetPointAt(2, new Point2d(60, 50));
+            Run("COMM_TRS_VDS_SHEMA", "#50");
+            // K1.2-K1.3: its own area, the area with the upstream one (ha) and Qр (l/s), after each run.
+            Func<string> k12 = () => ManagerData_VDS.shems[0].pots.Select(p => p.Report_TB.Split('\t')).Where(c => c[0] == "K1.2-K1.3").Select(c => c[2] + " " + c[3] + " " + c[14]).Single();
+            var runs = new List<string>();
+            Run("COMM_TRS_VDS_SHOW");
+            runs.Add(k12());
+            Recalc();
+            runs.Add(k12());
+            Run("COMM_TRS_VDS_SHOW");
+            runs.Add(k12());
+            Assert.Equal(new[] { "0 0.42 47.77", "0 0.42 47.77", "0 0.42 47.77" }, runs.ToArray());
+        }
+
+        /// <summary>"Расчет" clicked in the storm-drain window; the window is returned.</summary>
+        static Form Recalc()
+        {
+            Form f = Application.OpenForms.Cast<Form>().Single(x => x is FrmQParam);
+            typeof(FrmQParam).GetMethod("btnCalc_Click", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { null, EventArgs.Empty });
+            return f;
         }
 
         /// <summary>The rules these jobs rest on: routes loaded from the drawing, wells numbered from multileaders.</summary>

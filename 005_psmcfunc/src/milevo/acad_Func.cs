@@ -648,6 +648,7 @@ namespace milevo
 			foreach (Communic comm in trs.Trubs)
 			{
 				Entity bassseinPoly = null;
+				comm.Bassein_Area=0;
 				get_obj_ByHandle(comm.Bassein_ID,doc,ref bassseinPoly);
 				if (bassseinPoly!=null)
 					if (bassseinPoly is Polyline)
