@@ -137,8 +137,7 @@ public partial class psm_connamds_F
                 MessageBox.Show("Буфер обмена пуст :(");
                 return;
             }
-            // Each 's' in the clipboard text starts a new polyline; a piece with no parseable
-            // coordinate pairs still produces a vertex-less polyline.
+            // Each 's' in the clipboard text starts a new polyline.
             string[] sPolys = s.Split('s');
             foreach (string sp in sPolys)
             {
@@ -184,7 +183,7 @@ public partial class psm_connamds_F
                         catch { }
                     }
                 }
-                if (startInd == 0 || CnVertex > 0) 
+                if (CnVertex > 0) 
                     milevo.acad_Func.add_Ent(Poly);
             }
         }

@@ -58,6 +58,16 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_POLY_FROM_BUFFER_XY_and_YX_add_no_empty_polyline_after_a_closing_s()
+        {
+            Drawing();
+            System.Windows.Forms.Clipboard.SetText("10 20\n30 40\ns\n");
+            Run("PSM_POLY_FROM_BUFFER_XY");
+            Run("PSM_POLY_FROM_BUFFER_YX");
+            Assert.Equal(new[] { "10,20;30,40", "20,10;40,30" }, db.All<Polyline>().Select(Pts));
+        }
+
+        [Fact]
         public void PSM_POLY_FROM_BUFFER_XY_12345_starts_a_polyline_at_each_header_row_and_skips_the_number()
         {
             Drawing();
