@@ -114,15 +114,20 @@ namespace cs_tests
         }
 
         [Fact]
-        public void A_level_pipe_along_X_has_a_reference_direction_across_its_axis()
+        public void A_pipe_along_X_level_or_sloped_has_a_reference_direction_across_its_axis_in_plan()
         {
-            // IfcLocalPlacement($,#a), #a = IfcAxis2Placement3D(#location,#axis,#refDirection)
+            // IfcLocalPlacement($,#a), #a = IfcAxis2Placement3D(#location,#axis,#refDirection); the water's
+            // first pipe is level along X, the sewer's first one (0,10 - 60,10) falls along X. A reference
+            // direction along the axis in plan leaves no local X, or one nearly up (a channel's U on its side).
             Func<string, double[][]> axes = placement => Refs(Refs(placement)[0]).Skip(1).Select(Numbers).ToArray();
-            Assert.Contains(Lines("IFCPIPESEGMENT"), p => axes(PlacementAndBody(p)[0])[0].SequenceEqual(new[] { 1.0, 0, 0 }));
+            List<double[][]> pipes = Lines("IFCPIPESEGMENT").Select(p => axes(PlacementAndBody(p)[0])).ToList();
+            Assert.Contains(pipes, a => a[0].SequenceEqual(new[] { 1.0, 0, 0 }));
+            Assert.Contains(pipes, a => a[0][0] > 0 && a[0][1] == 0 && a[0][2] < 0);
             foreach (double[][] a in Lines("IFCLOCALPLACEMENT").Select(Id).Select(axes).Where(a => a.Length == 2))
             {
                 double[] z = a[0], x = a[1];
-                Assert.NotEqual(0, Math.Abs(z[1] * x[2] - z[2] * x[1]) + Math.Abs(z[2] * x[0] - z[0] * x[2]) + Math.Abs(z[0] * x[1] - z[1] * x[0]));
+                // an upright axis: any reference direction in plan
+                Assert.NotEqual(0, z[0] != 0 || z[1] != 0 ? z[0] * x[1] - z[1] * x[0] : Math.Abs(x[0]) + Math.Abs(x[1]));
             }
         }
     }

@@ -548,9 +548,10 @@ namespace psm_ifc
             obj.Representation = productShape;
             var dir = Model.Instances.New<IfcDirection>();
             dir.SetXYZ((x1 - x0) / length, (y1 - y0) / length, (z1 - z0) / length);
-            // A level axis along (rdX, rdY, 0) leaves no local X: the reference direction is then
-            // turned square to the axis in plan, to its left, so the profile's Y stays up.
-            if (z1 == z0 && (x1 - x0) * rdY == (y1 - y0) * rdX) { rdX = Math.Sign(y0 - y1); rdY = Math.Sign(x1 - x0); }
+            // An axis along (rdX, rdY, 0) in plan, level or sloped, leaves no local X or one nearly
+            // up: the reference direction is then turned square to the axis in plan, to its left, so
+            // the profile's Y stays up.
+            if ((x1 != x0 || y1 != y0) && (x1 - x0) * rdY == (y1 - y0) * rdX) { rdX = Math.Sign(y0 - y1); rdY = Math.Sign(x1 - x0); }
             PutIntoModel(parent, obj, x0, y0, z0, dir, null, rdX, rdY);
             return obj;
         }
