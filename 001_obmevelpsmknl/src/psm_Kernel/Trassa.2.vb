@@ -135,7 +135,8 @@ Partial Public Class Trassa
 
         psm_User.functions.Profil_CorrectH_Zaplatka_(rs)
 
-        ' The unioned profile is appended; earlier relief lines are kept.
+        ' The unioned profile replaces the route's earlier one (readers take RelefLines(0)).
+        Me.RelefLines.Clear()
         Me.RelefLines.Add(rs)
 
     End Sub
