@@ -523,8 +523,9 @@ namespace cs_tests
 
         /// <summary>
         /// The plan index, ground profile and crossings on examples/peres005.dwg.txt (drilling route ГНБ-2 from -5,50 to
-        /// 45,50, the active one; water В1 0,10 - 50,10; sewer К1 25,0 - 25,55 from 98 to 97) with the surface file
-        /// examples/geo005_surface.tsur (plane 100 + 0.02 x), as examples/peres005.script.txt runs them.
+        /// 45,50, the active one; water В1 0,10 - 50,10; sewer К1 25,0 - 25,55 from 98 to 97), as
+        /// examples/peres005.script.txt runs them, on a surface file of 32 triangles (plane 100 + 0.02 x + 0.01 y on a
+        /// 20 m grid from -20,-20, diagonals alternating): each route crosses several of them.
         /// </summary>
         [Collection("drawing")]
         public class Crossings : IDisposable
@@ -535,7 +536,24 @@ namespace cs_tests
             {
                 string f = Path.Combine(Path.GetTempPath(), "peres005_" + Guid.NewGuid().ToString("N") + ".txt"), dir = Path.GetDirectoryName(Example);
                 File.Copy(Path.Combine(dir, "peres005.dwg.txt"), f);
-                File.Copy(Path.Combine(dir, "geo005_surface.tsur"), Path.Combine(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true), "file.tsur"), true);
+                using (var w = new BinaryWriter(File.Create(Path.Combine(obmevel.psm_knl.psm_function_system._sys_GetAppPathWork(true), "file.tsur"))))
+                {
+                    // The header (no points), then each triangle's corners x, y, H, the first with the triangle's ID.
+                    w.Write("PSM_SURFACE"); w.Write(""); w.Write(""); w.Write(false); w.Write(0L); w.Write(0); w.Write(32);
+                    // Corners (dx dy) of a cell's two triangles: diagonal 0,0 - 1,1 where i + j is even, 1,0 - 0,1 where odd.
+                    string[] corners = { "001011", "001101", "001001", "101101" };
+                    for (int k = 0; k < 32; k++)
+                    {
+                        int i = k / 8, j = k / 2 % 4;
+                        string s = corners[(i + j) % 2 * 2 + k % 2], id = "T" + k;
+                        for (int c = 0; c < 6; c += 2)
+                        {
+                            double x = -20 + 20 * (i + s[c] - '0'), y = -20 + 20 * (j + s[c + 1] - '0');
+                            w.Write(x); w.Write(y); w.Write(100 + 0.02 * x + 0.01 * y);
+                            if (c == 0) { w.Write(id.Length); w.Write(System.Text.Encoding.ASCII.GetBytes(id)); }
+                        }
+                    }
+                }
                 db.ReadDwgFile(f, FileShare.Read, false, null);
                 db.OpenDocument(f);
                 Dispose();
@@ -554,31 +572,43 @@ namespace cs_tests
                 psm_connamds_F.app_init();
                 new psm_commands_test().psm_command_load();
             }
-            /// <summary>The ground profile's points "x:H" (x = length × ms.x).</summary>
+            /// <summary>The ground profile's points "x:H" (x = length × ms.x), as its readers take it (the first).</summary>
             static string Ground(Trassa t)
             {
                 string s = "";
-                for (piket p = t.RelefLines.Cast<piket>().Last(); p != null; p = p.GetBase()) s += (s == "" ? "" : ";") + Math.Round(p.x, 3) + ":" + Math.Round(p.H1.H, 3);
+                for (piket p = t.RelefLines[0]; p != null; p = p.GetBase()) s += (s == "" ? "" : ";") + Math.Round(p.x, 3) + ":" + Math.Round(p.H1.H, 3);
                 return s;
             }
 
-            [Fact]
-            public void PSM_TRS_INIT_Установить_sets_the_ticked_routes_and_their_ground_from_the_loaded_surface()
+            /// <summary>"Установить" after the surface is loaded, also when it was pressed once before (no surface yet).</summary>
+            [Theory]
+            [InlineData(false)]
+            [InlineData(true)]
+            public void PSM_TRS_INIT_Установить_sets_the_ticked_routes_and_their_ground_from_the_loaded_surface(bool setBeforeLoad)
             {
-                Load();
-                Run("COMM_TRS_INIT");
-                Form f = Application.OpenForms.Cast<Form>().Last(x => x is FrmStartData);
-                TreeNode[] groups = ((TreeView)f.Controls.Find("TrassaTree", true).Single()).Nodes.Cast<TreeNode>().ToArray();
-                groups.Single(n => n.Text == "Проект ГНБ").Checked = true;
-                TreeNode kan = groups.Single(n => n.Text == "Бытовая канализация");
-                kan.Checked = true;
-                ((SetInitDataCommunic)kan.Tag).Mater = "Трубы ПЭ";
-                ((SetInitDataCommunic)kan.Tag).Dia = "200:11.9";
-                ((Button)f.Controls.Find("bOK", true).Single()).PerformClick();
+                Action set = () =>
+                {
+                    Run("COMM_TRS_INIT");
+                    Form f = Application.OpenForms.Cast<Form>().Last(x => x is FrmStartData);
+                    TreeNode[] groups = ((TreeView)f.Controls.Find("TrassaTree", true).Single()).Nodes.Cast<TreeNode>().ToArray();
+                    groups.Single(n => n.Text == "Проект ГНБ").Checked = true;
+                    TreeNode kan = groups.Single(n => n.Text == "Бытовая канализация");
+                    kan.Checked = true;
+                    ((SetInitDataCommunic)kan.Tag).Mater = "Трубы ПЭ";
+                    ((SetInitDataCommunic)kan.Tag).Dia = "200:11.9";
+                    ((Button)f.Controls.Find("bOK", true).Single()).PerformClick();
+                };
+                psm_connamds_F.app_init();
+                if (setBeforeLoad) set();
+                new psm_commands_test().psm_command_load();
+                set();
                 Communic k1 = Route("Канализация К1").Trubs[0];
                 Assert.Equal(new object[] { "Трубы ПЭ", 200, 11.9, 100 }, new object[] { k1.Mater, k1.Dia_project, k1.sw, k1.Podsypka });
-                // 100 + 0.02 x at x = -5 and 45, kept at length × ms.x (scale 500: 0.2)
-                Assert.Equal("0:99.9;10:100.9", Ground(Route("ГНБ-2")));
+                // The end level: the ground at 25,55 (100 + 0.5 + 0.55) less 1 m and the invert (0.1 + 0.0119)
+                Assert.Equal(99.9381, k1.AXE.GetBase().H1.H, 6);
+                // 100 + 0.02 x + 0.5 at x = -5, at the sides of the 6 triangles crossed (x = 0, 10 … 40) and at 45, kept at
+                // length × ms.x (scale 500: 0.2)
+                Assert.Equal("0:100.4;1:100.5;3:100.7;5:100.9;7:101.1;9:101.3;10:101.4", Ground(Route("ГНБ-2")));
             }
 
             [Fact]
@@ -599,7 +629,7 @@ namespace cs_tests
             public void PSM_GNB_PROTOKOL_gives_the_depth_under_the_ground_at_each_rod_also_after_the_drawing_is_reopened()
             {
                 Load();
-                Run("COMM_TRS_GET_PROFIL", "#70", "0,600", "99.9", "1");
+                Run("COMM_TRS_GET_PROFIL", "#70", "0,600", "100.4", "1");
                 // Reopened: the routes read again, the drill line taken back from the pipes.
                 psm_Vars.PrTrasses = new Trasses(false);
                 psm_Vars.ActiveTrassa = null;
@@ -607,8 +637,8 @@ namespace cs_tests
                 Route("ГНБ-2").CALC_BLACK_ZEM();
                 Run("Add_tabl_GNB_Protokol", "60,-30");
                 Table t = db.All<Table>().Single();
-                // Ground 99.9 + 0.02 L less the drill line (99.9 - 0.3 L to L = 9.578, 96.9 to 40, then up 0.3 a metre):
-                // at L = 2.873 99.957 - 99.038; at 38.56 100.671 - 96.9; at 44.367 100.787 - 98.21.
+                // Ground 100.4 + 0.02 L less the drill line (100.4 - 0.3 L to L = 9.578, 97.4 to 40, then up 0.3 a metre):
+                // at L = 2.873 100.457 - 99.538; at 38.56 101.171 - 97.4; at 44.367 101.287 - 98.71.
                 Assert.Equal(17, t.NumRows);
                 Assert.Equal(new[] { "0", "92", "377", "258" }, new[] { 1, 2, 14, 16 }.Select(r => t.Cells[r, 3].Contents[0].TextString));
             }
