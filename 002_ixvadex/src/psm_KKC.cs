@@ -75,7 +75,7 @@ namespace ixvadex
             Solid3d w0 = acad_lib.Loft3d(p0, p3);
             Poly p10 = acad_lib.createfromArr(arr2);
             p10.Elevation = 0;
-            Poly p30 = acad_lib.createfromArr(arr3);
+            Poly p30 = acad_lib.createfromArr(arr4);
             // The inner loft ends Bt below the outer one, so subtracting it leaves a top plate Bt
             // thick.
             p30.Elevation = H-Bt;
