@@ -206,11 +206,10 @@ namespace ixvadex
             #endregion
             #region merge
             List<Entity> list = new List<Entity>();
-            // With count 1 the loop block is added to the drawing on its own and not to the final
-            // block.
+            // With count 1 the loop block goes into the final block with the ring.
             if (earscount == 1)
                 {
-                acad_lib.Add_Ent(recPets);
+                list.Add(recPets);
                 ring.BooleanOperation(BooleanOperationType.BoolSubtract, bloc1);   //блок на выход
                 ring.BooleanOperation(BooleanOperationType.BoolUnite, t4_1);
                 ring.BooleanOperation(BooleanOperationType.BoolSubtract, blok);
@@ -230,8 +229,8 @@ namespace ixvadex
                     ponr.Rotation = M[i];
                     bloc2.TransformBy(Matrix3d.Rotation(f, Vector3d.ZAxis, Point3d.Origin));
                     ring.BooleanOperation(BooleanOperationType.BoolSubtract, bloc2);           //блок для уменьшения рамки в зонах патрубков
-                    // t4_1 and blok are not rotated, so all three passes unite and cut at the same
-                    // place.
+                    // t4_1 and blok are not turned: the one lug stays at -Y, the quarter the three
+                    // loops leave free; the first pass uses them up.
                     ring.BooleanOperation(BooleanOperationType.BoolUnite, t4_1);               //Додавание патрубка
                     ring.BooleanOperation(BooleanOperationType.BoolSubtract, blok);            // обрезка патрубка
                     list.Add(ponr);
