@@ -282,7 +282,7 @@ namespace syderia
                 if (gnbLen > 300) buf = 100;
             }
 
-            if (dSkv > 200 && dSkv < 600)
+            if (dSkv >= 200 && dSkv <= 600)
             {
                 if (gnbLen > 50 & gnbLen < 100) k = 1.3;
                 if (gnbLen >= 100 && gnbLen < 300) k = 1.4;
@@ -316,7 +316,7 @@ namespace syderia
         private void FINAL_TXT()
         {
             string[] aa = null;
-            this.BtnOK.Content = "Выбрать сечение для трассы: " + GetInfo(ref aa) + "\n" + tMater.SelectedItem.ToString()+" "+tDiam.SelectedItem.ToString();
+            this.BtnOK.Content = "Выбрать сечение для трассы: " + GetInfo(ref aa) + "\n" + tMater.SelectedItem+" "+tDiam.SelectedItem;
         }
 
 
@@ -514,13 +514,13 @@ namespace syderia
                 // Inner diameters are sorted ascending, and the target is 1.2 times the bundle: a
                 // 200 bundle needs 240. Walking down from the largest, the first inner diameter
                 // under the target sits at i, so i + 1 is the smallest at or above it.
-                for (int i = trydia1.Count - 1; i > 0; i--)
+                for (int i = trydia1.Count - 1; i >= 0; i--)
                 {
                     if (trydia1[i] < dpack)
                     {
                         try
                         {
-                            int ii = dfut.Items.IndexOf(trydia1[i + 1] + ":");
+                            int ii = dfut.Items.Cast<string>().ToList().FindIndex(sd => GetDiamInner(sd) == trydia1[i + 1]);
                             dfut.SelectedIndex = ii;
                             break;
                         }
