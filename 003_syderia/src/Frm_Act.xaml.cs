@@ -192,6 +192,7 @@ namespace syderia
         private void Button_Click_1(object sender, RoutedEventArgs e)
         {            
             GenerImges();
+            BtnSend.Content = "Не решено";
         }
 
         private bool isValid(Button b, int Num)
