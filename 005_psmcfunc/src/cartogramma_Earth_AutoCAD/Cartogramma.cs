@@ -97,9 +97,9 @@ namespace cartogramma_Earth_AutoCAD
                                 // where the inserted block sits, not at the definition's origin.
                                 attref.SetAttributeFromBlock(attDef, blk.BlockTransform);
                                 attref.TextString = Text;
-                                // Position is then reset to the definition's untransformed
-                                // position.
-                                attref.Position = attDef.Position;
+                                // Position is then set to the definition's position
+                                // transformed by the block.
+                                attref.Position = attDef.Position.TransformBy(blk.BlockTransform);
 
                                 blk.AttributeCollection.AppendAttribute(attref);
                                 tr.AddNewlyCreatedDBObject(attref, true);
