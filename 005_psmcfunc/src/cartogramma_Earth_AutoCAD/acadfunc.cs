@@ -63,7 +63,6 @@ namespace cartogramma_Earth_AutoCAD
 			Region clone1 = regContur.Clone() as Region;
 			Region clone2 = regQudro.Clone() as Region;
 
-			clone2.BooleanOperation(BooleanOperationType.BoolSubtract, clone1);
 			try
 			{
 				clone2.BooleanOperation(BooleanOperationType.BoolSubtract, clone1);
