@@ -218,7 +218,7 @@ namespace milevo
             bre2.Add(kprim2);
             acad_Func.add_Ents(bre2);
             // две вертикальные в местах выхода имени скважины
-            double yvisve = ustie - psm_knl.acad_Func.Returny_absolut(name.Remove(0, 1).ToDouble());
+            double yvisve = string.IsNullOrEmpty(name) ? ustie : ustie - psm_knl.acad_Func.Returny_absolut(name.Remove(0, 1).ToDouble());
             psm_knl.acad_Func.Line_Ents_ugol(new Point3d(posX, ustie , 0), new Point3d(posX , posf , 0), out Line lnef);
             psm_knl.acad_Func.Line_Ents(new Point3d(posX + w , ustie, 0), new Point3d(posX + w , posf, 0), 131);
             Autodesk.AutoCAD.DatabaseServices.DBText index = new Autodesk.AutoCAD.DatabaseServices.DBText();
