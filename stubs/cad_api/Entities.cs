@@ -186,6 +186,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public double StartParam { get { return PlanSegs().Count == 0 ? 0 : ParamOf(0, 0); } }
         public double EndParam { get { var s = PlanSegs(); return s.Count == 0 ? 0 : ParamOf(s.Count - 1, 1); } }
         public Point3d GetPointAtParameter(double value) { return PointAtParam(value); }
+        public double GetDistanceAtParameter(double value) { return GetDistAtPoint(PointAtParam(value)); }
 
         public virtual DBObjectCollection GetOffsetCurves(double offsetDist) { throw new AcException(ErrorStatus.NotApplicable); }
     }

@@ -86,8 +86,8 @@ namespace milevo
 										  bool withDblPnts)
 		{
 			if (vertex==0) return null;
-			if (vertex>=pl.NumberOfVertices) return null;
-			double leng = pl.GetLineSegmentAt(vertex-1).Length;
+			if (vertex>=pl.NumberOfVertices-1) return null;
+			double leng = pl.GetDistanceAtParameter(vertex);
 			Point3d p1=pl.GetPoint3dAt(vertex-1);
 			Point3d p2=pl.GetPoint3dAt(vertex);
 			Point3d p3=pl.GetPoint3dAt(vertex+1);
@@ -608,7 +608,7 @@ namespace milevo
 					double smalld = Math.Min(d1,d2);
 					Vector3d r = new Vector3d(0,d,0);
 					Vector3d ax = Vector3d.ZAxis;
-					Vector3d majAx = d*Vector3d.YAxis;
+					Vector3d majAx = d1>d2 ? d*Vector3d.XAxis : d*Vector3d.YAxis;
 					double ratio = smalld/d;
 					piket p1 = new piket(currX+d1,curry+d2,null,null,null,null);
 					Ellipse e = new Ellipse(new Point3d(p1.x,p1.y,0),ax,majAx,
@@ -1433,7 +1433,7 @@ namespace milevo
 						while (true)
 						{
 							try {
-								ofSet_b.RemoveLoopAt(KSafe);
+								ofSet_b.RemoveLoopAt(0);
 								KSafe++;
 							}
 							catch{
@@ -1832,9 +1832,9 @@ namespace milevo
 						retStr+="\\Q15;\\W0.7;"+sp[i];
 					else {
 						if (psm_Vars.psmSettings.Oforml_Out_pik_mode!="Надстрочный")
-							retStr+="{\\Q15;\\W0.7\\H"+HSubStr+"x;\\S"+sp[i]+"^;}";
+							retStr+="{\\Q15;\\W0.7;\\H"+HSubStr+"x;\\S"+sp[i]+"^;}";
 						else
-							retStr+="{\\Q15;\\W0.7\\H"+HSubStr+"x;\\S^"+sp[i]+";}";
+							retStr+="{\\Q15;\\W0.7;\\H"+HSubStr+"x;\\S^"+sp[i]+";}";
 					}
 				}
 				return retStr;
@@ -2258,6 +2258,7 @@ namespace milevo
 		public static Extents3d add_Ents_EXT(List<Entity> ents,List<ObjectId> ids)
 		{
 			Extents3d retVal = new Extents3d();
+			bool hasExt = false;
 			try
 			{
 				Document doc = Application.DocumentManager.MdiActiveDocument;
@@ -2281,7 +2282,11 @@ namespace milevo
 								// Aligned dimensions are not merged into the returned extents.
 								// With no other entities, the default Extents3d is returned.
 								if (!(ent is AlignedDimension))
-								retVal.AddExtents(ent.GeometricExtents);
+								{
+									if (hasExt) retVal.AddExtents(ent.GeometricExtents);
+									else retVal = ent.GeometricExtents;
+									hasExt = true;
+								}
 							}
 						}
 						tx.Commit();
