@@ -84,7 +84,7 @@ namespace psm_cfunc {
         }
 
         private void ALC_CheckedChanged(object sender, System.EventArgs e) {
-            psm_Global.psm_Vars.AutoloadClosed = true;
+            psm_Global.psm_Vars.AutoloadClosed = ALC.Checked;
         }
 
         private void PublucSurface_Click(object sender, System.EventArgs e) {
