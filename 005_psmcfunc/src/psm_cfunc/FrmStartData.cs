@@ -158,10 +158,10 @@ namespace psm_cfunc
                             if (Math.Round(p1.x, 1) == Math.Round(last.x, 1) && Math.Round(p1.y, 1) == Math.Round(last.y, 1))
                             {
                               v++;
-                              if (acad_Func.SetVertex_EntByHandle(vvod.AXE.ID, 0, new Point2d(tr.AXE.Current.x, tr.AXE.Current.y))) 
+                              if (acad_Func.SetVertex_EntByHandle(vvod.AXE.ID, 0, new Point2d(last.x, last.y))) 
                               {
-                                  vvod.AXE.x = tr.AXE.Current.x;
-                                  vvod.AXE.y = tr.AXE.Current.y;
+                                  vvod.AXE.x = last.x;
+                                  vvod.AXE.y = last.y;
                                   correctPnt++;
                               }
                               return tr.Trubs[tr.Trubs.Count-1].AXE.GetBase().H1.H;
