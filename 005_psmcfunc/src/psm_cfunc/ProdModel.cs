@@ -103,11 +103,12 @@ namespace psm_cfunc
         {
             // Any failure while reading the file is shown in a message box and not rethrown, so
             // Trasses can stay null or be only partly filled.
+            Database q = null;
             try
             {
                 // The drawing is read into a separate database without being opened in the editor,
                 // and the file stays shareable while it is read.
-                Database q = new Database(false, true);
+                q = new Database(false, true);
                 q.ReadDwgFile(DwgFileName,  FileOpenMode.OpenForReadAndAllShare, false, null);
 
                 List<Entity> xents = new List<Entity>();
@@ -141,6 +142,11 @@ namespace psm_cfunc
             catch (Exception ex)
             {
                 MessageBox.Show(ex.Message);
+            }
+            finally
+            {
+                if (q != null)
+                    q.Dispose();
             }
         }
 
