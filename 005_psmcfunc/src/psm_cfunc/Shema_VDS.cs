@@ -358,9 +358,10 @@ namespace psm_cfunc
                 // An empty return string means no larger diameter is available.
                 string diaUp = pot.Mytrb.Select_And_SetNextDia();
                 //есть выше
-                plusD = d1 < pot.Mytrb.GetProjectDia(false);
-                if (plusD)
+                bool grew = d1 < pot.Mytrb.GetProjectDia(false);
+                if (grew)
                 {
+                    plusD = true;
                     // A new diameter gets the matching standard slope.
                     double uklon = SelectUklon(pot.Mytrb.GetProjectDia(false));
                     pot.Mytrb.SET_UKLON(uklon, false);
