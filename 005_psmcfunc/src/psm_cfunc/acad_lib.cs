@@ -128,7 +128,7 @@ namespace psm_cfunc
             return self;
         }
         /// <summary>
-        /// Builds a ring about the Z axis from z=0 up to h, between radii r1 and r2 in either
+        /// Builds a ring about the Z axis from z=-h/2 up to h/2, between radii r1 and r2 in either
         /// order. If r2 is zero or less, a solid cylinder is built instead. When a1 differs from
         /// a2, the ring is cut back to the sector between those angles in radians.
         /// </summary>
@@ -162,8 +162,8 @@ namespace psm_cfunc
                     }
                 }
             }
-            // The ring is built from z=0 and only moved up afterwards, so offZ does not change its
-            // shape.
+            // The ring is built centred on z=0 and only moved up afterwards, so offZ does not
+            // change its shape.
             if (offZ != 0)
                 so.TransformBy(Matrix3d.Displacement(new Vector3d(0, 0, offZ)));
             return so;
