@@ -266,6 +266,17 @@ namespace psm_cfunc
                 rtd.GetBase().H1.H = rtd.GetBase().H1.H - (DD - DDR) + trb.prFut.RY / 1000.0;
             }
 
+            if (trb.IsHOboyma())
+            {
+                double DD;
+                double DDR;
+                DD = SW1 / 2.0;
+                SW1 = trb.prOboyma.ObSize().y;
+                DDR = SW1 / 2.0;
+                rtd.H1.H = rtd.H1.H - (DD - DDR) + trb.prOboyma.LY / 1000.0;
+                rtd.GetBase().H1.H = rtd.GetBase().H1.H - (DD - DDR) + trb.prOboyma.RY / 1000.0;
+            }
+
             List<psm_knl.psm_Kernel.piket> plist = new List<psm_knl.psm_Kernel.piket>();
             foreach (var V in pers) plist.Add(rtd.pGetCurrentH(V.x,false));
 
