@@ -406,6 +406,23 @@ namespace psm_cfunc
 							}
 						}
 					}
+					else if (XmlR.Name == "F" && XmlR.NodeType == System.Xml.XmlNodeType.Element)
+					{
+						XmlR.Read();
+						XmlR.MoveToContent();
+						if (XmlR.Value != "")
+						{
+							string[] idStr = XmlR.Value.Trim().Split(' ');
+							int i1, i2, i3;
+							if (idStr.Length == 3 && int.TryParse(idStr[0], out i1) && int.TryParse(idStr[1], out i2) && int.TryParse(idStr[2], out i3))
+							{
+								psm_Kernel.piket p3 = new psm_Kernel.piket(0, 0, null, null, null, null, "", false); p3.intID = i3;
+								psm_Kernel.piket p2 = new psm_Kernel.piket(0, 0, null, null, p3, null, "", false); p2.intID = i2;
+								psm_Kernel.piket trg = new psm_Kernel.piket(0, 0, null, null, p2, null, "", false); trg.intID = i1;
+								iPov.trgs.Add(trg);
+							}
+						}
+					}
 				}
 			}
 			MessageBox.Show("Поверхностей = " + cntPov.ToString() + "\n Точек = " + cntPik.ToString());
