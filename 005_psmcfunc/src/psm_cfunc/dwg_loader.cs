@@ -23,6 +23,9 @@ namespace psm_cfunc
         /// </summary>
         public static void acadnet_load_all(string dwgFile)
         {
+#pragma warning disable 618
+            Database prevDb = HostApplicationServices.WorkingDatabase;
+#pragma warning restore 618
             Database db = acadnet_open_dwg_dataBase(dwgFile, FileShare.ReadWrite);
             if (db == null) return;
 
@@ -39,6 +42,7 @@ namespace psm_cfunc
                 while (it.MoveNext())
                 {
                     DBObject obj = tr.GetObject(it.Current, OpenMode.ForWrite);
+                    if (obj is Entity) acadnet_load_piket(obj as Entity);
                 }
 
                 tr.Commit();
@@ -48,6 +52,9 @@ namespace psm_cfunc
             // path.
             db.CloseInput(true);
             db.SaveAs(dwgFile, DwgVersion.AC1027);
+#pragma warning disable 618
+            HostApplicationServices.WorkingDatabase = prevDb;
+#pragma warning restore 618
             db.Dispose();
 
             psm_treangs_get_piket();
@@ -108,6 +115,7 @@ namespace psm_cfunc
             }
             catch { return null; }
 #pragma warning disable 618
+            Database prevDb = HostApplicationServices.WorkingDatabase;
             HostApplicationServices.WorkingDatabase = db;
 #pragma warning restore 618
             try
@@ -116,7 +124,13 @@ namespace psm_cfunc
 
                 return db;
             }
-            catch { db.Dispose(); return null; }
+            catch
+            {
+#pragma warning disable 618
+                HostApplicationServices.WorkingDatabase = prevDb;
+#pragma warning restore 618
+                db.Dispose(); return null;
+            }
 
         }
 
@@ -1115,7 +1129,7 @@ namespace psm_cfunc
                         rec.Data = new ResultBuffer(vals);
 
                         // And add it to our dictionary
-                        storeDict.UpgradeOpen();
+                        if (!storeDict.IsWriteEnabled) storeDict.UpgradeOpen();
                         storeDict.SetAt(keyRec, rec);
                         tr.AddNewlyCreatedDBObject(rec, true);
                     }
@@ -1174,23 +1188,20 @@ namespace psm_cfunc
             {
                 if (a % I == 0)
                 {
-                    bool bAdd = true;
-                    // When cnt is given, a factor found here that also appears in cnt is not added
-                    // to the result, and a matching entry is taken out of cnt instead, so that a
-                    // factor shared by both numbers is counted once across the two lists.
+                    // When cnt is given, a factor found here that also appears in cnt is added to
+                    // the result and a matching entry is taken out of cnt, so that a factor shared
+                    // by both numbers is counted once across the two lists.
                     if (cnt != null)
                         foreach (int k in cnt) if (k == I)
                             {
-                                // RemoveAt takes an index, and k here is the factor value, not its
-                                // position in cnt. The list is changed inside its own foreach, and
-                                // the break right after keeps the enumerator from being advanced
-                                // over the changed list.
-                                cnt.RemoveAt(k);
-                                bAdd = false;
+                                // Remove takes out the first entry equal to the factor value k. The
+                                // list is changed inside its own foreach, and the break right after
+                                // keeps the enumerator from being advanced over the changed list.
+                                cnt.Remove(k);
                                 break;
                             }
 
-                    if (bAdd) d.Add(I);
+                    d.Add(I);
 
                     a /= I;
                 }
