@@ -67,17 +67,19 @@ namespace psm_cfunc
                     itor.Reset();
                     while (itor.MoveNext())
                     {
-                        // Every entity is opened for write although only its extents are read.
-                        DBObject acEnt = acTrans.GetObject(itor.Current, OpenMode.ForWrite) as DBObject;
+                        // Every entity is opened for read; only its extents are read.
+                        DBObject acEnt = acTrans.GetObject(itor.Current, OpenMode.ForRead) as DBObject;
                         {
                             if (acEnt is Entity)
                             {
                                 Entity ent = acEnt as Entity;
                                 if (entities == null) entities = new List<Entity>();
-                                // GeometricExtents can throw for entities that have no extents,
-                                // which aborts the whole scan.
-                                Extents3d r = ent.GeometricExtents;
+                                // GeometricExtents can throw for entities that have no extents;
+                                // such entities do not change the extents.
                                 entities.Add(ent);
+                                Extents3d r;
+                                try { r = ent.GeometricExtents; }
+                                catch { continue; }
                                 minX = Math.Min(r.MinPoint.X, minX);
                                 minY = Math.Min(r.MinPoint.Y, minY);
                                 maxX = Math.Max(r.MaxPoint.X, maxX);
@@ -195,18 +197,29 @@ namespace psm_cfunc
             catch { return null; }
         }
        /// <summary>
-       /// Clones are moved by the centre of the extents and never added to the block or the
-       /// database.
+       /// Clones are moved by the centre of the extents and added to the block, which is made
+       /// in the active document; a block of that name already there is left as it is.
        /// </summary>
        public static  void Create_block_From_Ents(List<Entity> lst, Extents2d ext2d,string BlkName )
         {
             if (lst.Count == 0) return;
-            acadnet_Blocks_AddByName(BlkName);
+            if (!acadnet_Blocks_AddByName(BlkName)) return;
+            Document acDoc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
+            Database db = acDoc.Database;
             Point2d cente = new Point2d(ext2d.MinPoint.X + (ext2d.MaxPoint.X - ext2d.MinPoint.X) / 2, ext2d.MinPoint.Y + (ext2d.MaxPoint.Y - ext2d.MinPoint.Y) / 2);
-            foreach (Entity ent in lst)
+            using (acDoc.LockDocument())
+            using (Transaction acTrans = db.TransactionManager.StartTransaction())
             {
-                Entity ent0 = (Entity)ent.Clone();
-                acadnet_Primitive_move_3D_byEnt(ref ent0, new Point3d(cente.X, cente.Y, 0));
+                BlockTable acBlkTbl = acTrans.GetObject(db.BlockTableId, OpenMode.ForRead) as BlockTable;
+                BlockTableRecord acBlkRec = acTrans.GetObject(acBlkTbl[BlkName], OpenMode.ForWrite) as BlockTableRecord;
+                foreach (Entity ent in lst)
+                {
+                    Entity ent0 = (Entity)ent.Clone();
+                    acadnet_Primitive_move_3D_byEnt(ref ent0, new Point3d(cente.X, cente.Y, 0));
+                    acBlkRec.AppendEntity(ent0);
+                    acTrans.AddNewlyCreatedDBObject(ent0, true);
+                }
+                acTrans.Commit();
             }
         }
     }
