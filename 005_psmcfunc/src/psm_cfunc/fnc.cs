@@ -237,7 +237,8 @@ namespace psm_cfunc
                         BlockTable blkTable = (BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead);
 
                         BlockTableRecord btr = null;
-                        if(BlkName != "") {
+                        if(!string.IsNullOrEmpty(BlkName)) {
+                            btr = (BlockTableRecord)tr.GetObject(blkTable[BlkName], OpenMode.ForWrite);
                         }
                         else
                         {
@@ -353,9 +354,9 @@ namespace psm_cfunc
             }
             else
             {
-                // A four-sided face is split into two triangles that share the 0-3 edge, and their
+                // A four-sided face is split into two triangles that share the 0-2 diagonal, and their
                 // areas are added.
-                return calcArea(pnts[0], pnts[1], pnts[3]) + calcArea(pnts[0], pnts[2], pnts[3]);
+                return calcArea(pnts[0], pnts[1], pnts[2]) + calcArea(pnts[0], pnts[2], pnts[3]);
             }
         }
 
