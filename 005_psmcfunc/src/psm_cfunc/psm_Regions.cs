@@ -29,6 +29,7 @@ namespace psm_cfunc
             pk1.Add(new psm_knl.psm_Kernel.piket(p1.X, p1.Y));
             
             List<index2d> qrdt=line_MD(pk1);
+            if (qrdt == null) return;
 
             List<Entity> ents=new List<Entity>();
             foreach (index2d i in qrdt)
@@ -51,7 +52,11 @@ namespace psm_cfunc
                 if( k * (xg - pStart.x) + pStart.y < kx)
                     qrdt.Add(new index2d(npic.x += vector, npic.y));
                 else
+                {
                     kx += size;
+                    qrdt.Add(new index2d(npic.x, npic.y += vector));
+                    xg -= size;
+                }
             }
 
         }
