@@ -190,6 +190,7 @@ namespace psm_cfunc
             // axes[0] marks the beam end, [1] the manhole edge, [2] the beam axis, [3] the ruler
             // behind the manhole and [4] the joint point; all of them are shifted together further
             // down.
+            piket[] prevAxes = axes;
             axes = new piket[5];
             double tmp_offset = t.IsColVis(false) ? t.dtColLeft.cDia / 2000.0 : 0;
             axes[4] = t.AXE.pGetCurrentH(t.AXE.x + tmp_offset); // для стыковки линейки
@@ -209,9 +210,10 @@ namespace psm_cfunc
             double bcHeigh = axes[1].H1.H + 2 * fDia;
             double hd = zemH - c.cDno;
             double htz = zem - bcHeigh;
-            // CreateBeam can return null when the height falls outside every range, and the next
-            // line then reads temp_beam.Len without a check.
+            // CreateBeam can return null when the height falls outside every range; the caller's
+            // array is then restored and null is returned.
             Beam temp_beam = CreateBeam(hd, htz);// for absolute height
+            if (temp_beam == null) { axes = prevAxes; return null; }
             axes[0] = t.AXE.pGetCurrentH(x0 - cDia - (temp_beam.Len / 1000.0)); //не срезка и не подборка
 
             // The ruler is offset beyond the beam end by 0.15 m plus the beam height. Example:
