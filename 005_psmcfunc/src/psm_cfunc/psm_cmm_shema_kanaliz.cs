@@ -301,10 +301,11 @@ namespace psm_cfunc
             if (trgp2 != null)
                 base2 = trgp2.tGeth(base2);
 
-            piket base3 = base1;
-            // base3 is the same object as base1, so the end of the pipe is appended to the found
-            // start point.
-            base3.Add(base2);
+            piket base3 = new piket(base1.x, base1.y);
+            base3.H1 = base1.H1;
+            // base3 is a new point at the found start, so the end of the pipe is appended to it
+            // without touching the pipe's own axis.
+            base3.Add(new piket(base2.x, base2.y));
             base3.GetBase().H1 = base2.H1;
             return base3;
 
@@ -525,12 +526,12 @@ namespace psm_cfunc
 
             // Получим уровень уходящего первого
 
-            int Llevel1 = p0.Level;
+            int Llevel1 = p0 != null ? p0.Level : 0;
 
 
-            Node n10 = sh.nds[6];
+            Node n10 = sh.nds.FirstOrDefault(x => x.output == -1);
 
-            // Numbers the pipes upstream from a fixed node, counting down from the deepest level
+            // Numbers the pipes upstream from the outfall, counting down from the deepest level
             // found.
             SetMinLevels(n10, Llevel);
 
