@@ -125,7 +125,7 @@ namespace psm_cfunc
             if (s == "К") BlckName = "K1_";
             if (s == "ДК") BlckName = "K2_";
             if (s == "ТС") BlckName = "TPS_";
-            if (s == "РЕШ") BlckName = "DRN_";
+            if (s == "РЕШ") BlckName = "RESH_";
             if (s == "ГТС") BlckName = "GTS_";
             if (s == "Д") BlckName = "DRN_";
             if (s == "В") BlckName = "VDP_";
@@ -521,8 +521,8 @@ namespace psm_cfunc
                 sP.CreateBox(600, movH, movH);
                 // используем функцию копирования
                 var sP4 = acad_lib.SelfCopyAsRotate(sP, c);
-                // This result is overwritten by the next line, so only the rotation by 4c of sP4
-                // is kept in sP.
+                // SelfCopyAsRotate unites the rotated copy into the solid it is given and returns
+                // that solid, so sP4 and sP are one solid and each call keeps the strips before it.
                 sP = acad_lib.SelfCopyAsRotate(sP4, 2 * c);
                 sP = acad_lib.SelfCopyAsRotate(sP4, 4 * c);
 
