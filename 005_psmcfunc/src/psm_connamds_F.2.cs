@@ -105,7 +105,7 @@ public partial class psm_connamds_F
 
                 // The same centre-to-centre span as metrL, built from the Ud diameters. With a
                 // single pipe it stays 0, so that pipe sits exactly at ur.
-                if (Ud.Count > 1) metr2 = sumL1 / 1000.0 + (Ud[0]+Ud[Ud.Count-1])/2000.0;
+                if (Ud.Count > 1) metr2 = (sumL1 + sumdiam) / 1000.0 - (Ud[0]+Ud[Ud.Count-1])/2000.0;
 
 
 
@@ -151,7 +151,7 @@ public partial class psm_connamds_F
             {
                 double metr2 = 0;
 
-                if (Ud.Count > 1) metr2 = sumL1 / 1000.0 + (Ud[0]+Ud[Ud.Count-1])/2000.0;
+                if (Ud.Count > 1) metr2 = (sumL1 + sumdiam) / 1000.0 - (Ud[0]+Ud[Ud.Count-1])/2000.0;
 
 
 
@@ -726,7 +726,9 @@ public partial class psm_connamds_F
             }
             else
             {
-                per.Name = per.StatusPresent() + per.Name;
+                string status = per.StatusPresent();
+                if (per.Name == null || !per.Name.StartsWith(status))
+                    per.Name = status + per.Name;
             }
             string tbl = if1
                 + "\t" + pik
