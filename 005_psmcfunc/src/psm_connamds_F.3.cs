@@ -63,7 +63,8 @@ public partial class psm_connamds_F
 
 	
 		dels.Clear();
-		// Throws when no text was found, since list[0] is read unconditionally.
+		// Nothing to process when no text was found.
+		if (list.Count == 0) return;
 		Point2d center=new Point2d(((DBText)list[0]).Position.X,((DBText)list[0]).Position.Y);
 		foreach (Entity e in list)
 		{
@@ -471,24 +472,24 @@ public void Add_ListTT(Database db,HashSet<TextStyleTableRecord>tss)
     public  int GetNumRight(string txt)
     {
         string ret = "";
-        // Reads trailing digits from right to left. Index 0 is never examined, so an all-digit
-        // string returns -1. A string ending in a non-digit gives Convert.ToInt32("") and throws.
-        for (int i = txt.Length - 1; i > 0; i--)
+        // Reads trailing digits from right to left. Returns -1 when the string has no trailing
+        // digits.
+        for (int i = txt.Length - 1; i >= 0; i--)
         {
             int d = 0;
             if (int.TryParse(txt[i].ToString(), out d))
                 ret = d.ToString() + ret;
-            else return Convert.ToInt32(ret);
+            else return ret == "" ? -1 : Convert.ToInt32(ret);
         }
-        return -1;
+        return ret == "" ? -1 : Convert.ToInt32(ret);
     }
 
     public  string GetSubStrBeforeNumRight(string txt)
     {
         int d = 0;
-        for (int i = txt.Length - 1; i > 0; i--)
+        for (int i = txt.Length - 1; i >= 0; i--)
             if (!int.TryParse(txt[i].ToString(), out d)) return txt.Substring(0, i + 1);
-        return txt;
+        return "";
     }
 
 
