@@ -516,7 +516,9 @@ public partial class psm_connamds_F
         Entity ent, ent2;
         bool fs;
         acad_Func.get_ent("get poly 1", out fs, out ent);
+        if (!fs || !(ent is Polyline)) return;
         acad_Func.get_ent("get poly 2", out fs, out ent2);
+        if (!fs || !(ent2 is Polyline)) return;
 
         Region rg1 = cartogramma_Earth_AutoCAD.acadfunc.Polyline_To_Region(ent as Polyline);
         Region rg2 = cartogramma_Earth_AutoCAD.acadfunc.Polyline_To_Region(ent2 as Polyline);
