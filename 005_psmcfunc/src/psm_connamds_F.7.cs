@@ -725,6 +725,7 @@ public partial class psm_connamds_F
                 double[] vals = null;
                 while (i < lns.Length)
                 {
+                    if (s.IndexOf(EndStr) != -1) break;
                     if (getVals(s.Trim(), out vals, delim))
                     {
                         // Once the outline has three vertices, a row numbered 1 again means the
