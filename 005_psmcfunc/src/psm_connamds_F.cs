@@ -115,7 +115,7 @@ public partial class psm_connamds_F
 				line_ZP.Layer = SLOY_ZEM_EX;
 				htl.Add(line_ZP);
 				piket ep = new piket(startGRID, 0, pl1_Out.H1);
-				ep.Add(new piket(p2x, 0, pl2_Out.H1));
+				ep.Add(new piket(endGRID, 0, pl2_Out.H1));
 				arrGR.Add(ep);
 			}
 			if (p1x < startGRID && p2x > startGRID && p2x < endGRID)
@@ -165,6 +165,7 @@ public partial class psm_connamds_F
 		// рисуем пересечения
 		Extents3d gext = new Extents3d();
 		Extents3d Fgext = new Extents3d();
+		bool hasFgext = false;
 		// Leader landings are stacked 1.2 units apart, so the vertical margin grows with the
 		// number of crossings to leave room for all of them.
 		double step_V = cmm.Count * 1.2;
@@ -280,9 +281,8 @@ public partial class psm_connamds_F
 					if (cm.Shit.w > 0 && cm.Shit.h > 0)
 					{
 						double ppx = cm.ProfPos.x / trs.ms.x;
-						// Unlike the other shapes, the slab's Y is divided by the vertical scale
-						// ms.y.
-						double ppy = cm.ProfPos.H1.H / trs.ms.y;
+						// Like the other shapes, the slab's Y uses the raw elevation.
+						double ppy = cm.ProfPos.H1.H;
 						double w = cm.Shit.w / 2000d;
 						double h = cm.Shit.h / 2000d;
 						double dy = cm.FDY / 1000d;
@@ -358,7 +358,13 @@ public partial class psm_connamds_F
 				htl.Add(leadertstExist);
 				yStart += 1.2;
 				// Fgext accumulates all shapes so the grid encloses every crossing.
-				Fgext.AddExtents(gext);
+				if (hasFgext)
+					Fgext.AddExtents(gext);
+				else
+				{
+					Fgext = gext;
+					hasFgext = true;
+				}
 			}
 		}
 		// рисуем сетку ---------------------------
