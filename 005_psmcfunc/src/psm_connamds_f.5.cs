@@ -316,7 +316,7 @@ public partial class psm_connamds_F
             {
                 try
                 {
-                    MLeader txt = (MLeader)tr.GetObject(id, OpenMode.ForWrite, false, true);
+                    MLeader txt = (MLeader)tr.GetObject(id, OpenMode.ForRead, false, true);
                     // The MText is cloned, edited and assigned back, because editing the returned
                     // MText alone does not update the leader.
                     MText txt2 = (MText)txt.MText.Clone();
@@ -453,8 +453,8 @@ public partial class psm_connamds_F
 					Point3d p = pl.GetPointAtDist(curDL);
 					curDL += work;
 					// Offsets from the base point are scaled. The ground level is added to Y
-					// before scaling, so profile Y becomes an elevation.
-					piket pk = new piket((p.X - bp.X) * sca, (p.Y - bp.Y + OtMetkaZ) * sca);
+					// after scaling, so profile Y becomes an elevation.
+					piket pk = new piket((p.X - bp.X) * sca, (p.Y - bp.Y) * sca + OtMetkaZ);
 					trss.ControlSPnt.Add(pk);
 				}
 				catch
