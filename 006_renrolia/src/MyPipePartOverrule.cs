@@ -13,7 +13,7 @@ namespace renrolia
 {
     /// <summary>
     /// Overrides drawing of profile view parts; marker circles are added to the drawing only on the
-    /// first draw call that reaches the end, after which fl_add blocks further additions.
+    /// first draw call that yields any, after which fl_add blocks further additions.
     /// </summary>
     internal class MyPipePartOverrule : DrawableOverrule
     {
@@ -89,7 +89,8 @@ namespace renrolia
             System.Windows.Forms.MessageBox.Show("Count v = " + i.ToString() + " count p = " + j.ToString());
             
             acad_Func.add_Ents(ents1, "");
-            fl_add = true;
+            if (ents1.Count > 0)
+                fl_add = true;
 
             return true;
         }
