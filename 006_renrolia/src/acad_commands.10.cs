@@ -364,9 +364,9 @@ partial class acad_commands
 
             public void addTruba(Autodesk.Civil.DatabaseServices.Pipe pp)
             {
-                // A pipe is kept only when its NetworkId equals the alignment's ObjectId. Any
+                // A pipe is kept only when its reference alignment is this alignment. Any
                 // other pipe is dropped silently.
-                if (pp.NetworkId == trassa.ObjectId)
+                if (pp.RefAlignmentId == trassa.ObjectId)
                     pipes.Add(pp);
 
             }

@@ -60,6 +60,7 @@ namespace Autodesk.Civil.DatabaseServices
         internal List<long> views = new List<long>();
 
         public string NetworkName { get { return networkName; } }
+        public ObjectId RefAlignmentId { get; set; }
         /// <summary>The network object of this part's database with the part's network name.</summary>
         public ObjectId NetworkId
         {
