@@ -67,10 +67,10 @@ namespace renrolia
             // Without a "D=" token the default of 200 is used, and the caller divides it by 1000.
             if (txt.IndexOf(pattern) == -1) return 200;
 
-            // Every piece after the first '=' is tried in turn, and the first one that starts with
+            // Every piece after the first "D=" is tried in turn, and the first one that starts with
             // digits is returned. For "Ø D = 160 ст" the text becomes "ØD=160СТ", the pieces are
-            // "ØD" and "160СТ", and the result is 160.
-            string[] masd = txt.Split('=');
+            // "D" and "160СТ", and the result is 160.
+            string[] masd = txt.Substring(txt.IndexOf(pattern)).Split('=');
             string str = "";
 
             for (int i = 1; i < masd.Length; i++)
