@@ -72,8 +72,8 @@ namespace renrolia
             MText mt = new MText();
             mt.SetDatabaseDefaults();
             mt.Width = 5;
-            mt.Height = 1.5;
-            mt.SetContentsRtf(txt);
+            mt.TextHeight = 1.5;
+            mt.Contents = txt;
             mt.Location = new Point3d(pos.X + 1, pos.Y - 1, 0);
             ml1.MText = mt;
             ml1.LandingGap = .2;

@@ -126,6 +126,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public Point3d Location { get { return location; } set { location = value; } }
         public string Contents { get { return contents; } set { contents = value ?? ""; } }
         public double Height { get { return height; } set { height = value; } }
+        public double TextHeight { get { return height; } set { height = value; } }
         public double Width { get { return width; } set { width = value; } }
         /// <summary>The contents without formatting codes; paragraph breaks become line breaks.</summary>
         public string Text { get { return string.Concat(Runs().Select(r => r.Item1 == 'P' ? "\r\n" : r.Item2)); } }
