@@ -579,10 +579,10 @@ namespace renrolia
                     s = getText(t);
                    if(norm) s = NormTxt(s,'-');
                     if (s != "") ret.Add(s);
-                    if (addText)
+                    if (addText && (t is MText || t is DBText))
                     {
                         DBText ch = new DBText();
-                    ch.Position = (t as MText).Location;
+                    ch.Position = (t is MText) ? (t as MText).Location : (t as DBText).Position;
                         ch.TextString = s;
                         ch.Height = 1;
                         acad_Func.add_Ent(ch);
