@@ -232,8 +232,8 @@ namespace DataConverter
     }
 
     /// <summary>
-    /// Radii are in model units (metres); the solid's profile centre line is at (rOut+rIn)/2 so the
-    /// hollow spans rIn to rOut, e.g. rIn 0.1 and rOut 0.11 give radius 0.105, wall 0.01.
+    /// Radii are in model units (metres); the solid's profile radius is rOut with the wall inward so the
+    /// hollow spans rIn to rOut, e.g. rIn 0.1 and rOut 0.11 give radius 0.11, wall 0.01.
     /// Coincident end points give zero length and NaN in the axis.
     /// </summary>
     public IfcPipeSegment CreatePipe(double x0, double y0, double z0, double x1, double y1, double z1, double rIn, double rOut, string materialDesc, Color col, string NameObj)
@@ -247,7 +247,7 @@ namespace DataConverter
         pipe.Name = NameObj + String.Format(" #{0}", ++_pipeNo);
 
         var profile = _model.Instances.New<IfcCircleHollowProfileDef>();
-        profile.Radius = (rOut + rIn) / 2.0;
+        profile.Radius = rOut;
         profile.WallThickness = (rOut - rIn);
 
         // Extruded along local Z, which the placement below turns onto the unit vector from start
@@ -283,9 +283,12 @@ namespace DataConverter
         ax2plCenter1.Location = center1;
 
         ax2plCenter1.RefDirection = _model.Instances.New<IfcDirection>();
-        // A fixed (0,1,0) ref direction is parallel to a pipe running along Y; only rotation about
+        // The ref direction is (0,1,0), or (1,0,0) for a pipe running along Y; only rotation about
         // the pipe axis depends on it, which a circular profile hides.
-        ax2plCenter1.RefDirection.SetXYZ(0, 1, 0);
+        if (x1 == x0 && z1 == z0)
+          ax2plCenter1.RefDirection.SetXYZ(1, 0, 0);
+        else
+          ax2plCenter1.RefDirection.SetXYZ(0, 1, 0);
         ax2plCenter1.Axis = _model.Instances.New<IfcDirection>();
         ax2plCenter1.Axis.SetXYZ((x1 - x0 ) / pipeHeight, (y1 - y0 ) / pipeHeight, (z1 - z0 )/ pipeHeight);
         placementRel.RelativePlacement = ax2plCenter1;
