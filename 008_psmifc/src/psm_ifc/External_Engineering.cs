@@ -145,8 +145,9 @@ namespace psm_ifc
             foreach (PropertyDescriptor prop in props)
             {
                 FieldInfo fi = typeof(BrowsableAttribute).GetField("browsable", BindingFlags.Instance | BindingFlags.NonPublic);
-                if (fi != null)
-                    fi.SetValue(prop.Attributes[typeof(BrowsableAttribute)],
+                Attribute ba = prop.Attributes[typeof(BrowsableAttribute)];
+                if (fi != null && !ReferenceEquals(ba, BrowsableAttribute.Default))
+                    fi.SetValue(ba,
                         string.IsNullOrEmpty(filter) || prop.Category.ToUpper().Contains(filter) || prop.Category.ToUpper()[1] == '\\');
             }
             // Without this refresh, cached descriptors keep the old visibility in the grid.
@@ -350,6 +351,7 @@ namespace psm_ifc
         [CategoryAttribute(MGE_CHECK_ELCM)]
         public double MGE_ElementHeightTop { get => UpPiket(); }
 
+        [Browsable(true)]
         [DisplayName("Тип пункта")]
         [Description("Имя параметра для Мосгорэкспетизы MGE_UnitType, Текстовое наименование типа для пункта редуцирования газа")]
         [CategoryAttribute(CAT_GZ + MGE_CHECK_GAZ_NW)]
@@ -555,7 +557,7 @@ namespace psm_ifc
                         return "без крепления";
                     if (h > 3 && h < 3.5)
                         return "крепления деревянными досками";
-                    if (h > 3 && h < 3.5)
+                    if (h >= 3.5)
                         return "забуривание труб с досками";
                 }
                 return "без крепления";
