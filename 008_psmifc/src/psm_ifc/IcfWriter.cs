@@ -526,7 +526,7 @@ namespace psm_ifc
 
                     // Пол
                     var plHpTrubaRight = CreatePolygonalColumn(parent, "Пол поворотного элемента канала ТС", ps.@base.x, ps.@base.y, z10 - hgpol, ps.@base.x, ps.@base.y, z10, lstxbim, ObjectTypeEnum.PolygonalColumn, tColor);
-                    Create_Kanal_Properties(trb, plHpTrubaRight, z10 - hgpol, z10);
+                    Create_Kanal_Properties(trb, plHpTrubaRight, z10, z10 - hgpol);
 
                     // Плита перекрытия
                     var hpop = (double)obj_kanal.kHPER.h1 / 1000;
@@ -549,7 +549,7 @@ namespace psm_ifc
                         }
                         // Стена
                         var plHpTrubaRight_3 = CreatePolygonalColumn(parent, "Cтена поворотного элемента канала ТС", ps.@base.x, ps.@base.y, z10, ps.@base.x, ps.@base.y, z10 + (double)sec_k_nxt.InН / 1000, lstxbim1, ObjectTypeEnum.PolygonalColumn, Color.Gray);
-                        Create_Kanal_Properties(trb, plHpTrubaRight_3, z10, z10 + (double)sec_k_nxt.InН / 1000);
+                        Create_Kanal_Properties(trb, plHpTrubaRight_3, z10 + (double)sec_k_nxt.InН / 1000, z10);
                     }
 
                 }
@@ -608,13 +608,13 @@ namespace psm_ifc
                 // The element's height properties use the mean of the two end levels, lowered by
                 // the floor thickness.
                 var zo = (z1 + z2) / 2 - hgpol;
-                Create_Kanal_Properties(trb, ifcBase2, zo, zo + h00 + hgpol);
+                Create_Kanal_Properties(trb, ifcBase2, zo + h00 + hgpol, zo);
 
 
                 var res1 = CreateRectangularColumn(parent, "плиты перекрытия канала", x1, y1, z1 + h00, x2, y2, z2 + h00, ObjectTypeEnum.SlabElement, hoh1, hoh2, tColor);
 
                 var zo2 = (z1 + z2) / 2 + h00;
-                Create_Kanal_Properties(trb, res1, zo2, zo2 + hoh2);
+                Create_Kanal_Properties(trb, res1, zo2 + hoh2, zo2);
             }
 
         }
@@ -863,7 +863,7 @@ namespace psm_ifc
                     pset1.Description = s;
 
                     var pi1 = CreateVolumeProperty("MGE_WaterFlowDaily", "производительность (сточных вод) суточная тыс.м3", vals[0], IfcSIPrefix.KILO);
-                    var pi2 = CreateVolumeProperty("MGE_WaterFlowAnnual", "производительность (сточных вод) готодовая млн.м3", vals[1], IfcSIPrefix.GIGA);
+                    var pi2 = CreateVolumeProperty("MGE_WaterFlowAnnual", "производительность (сточных вод) готодовая млн.м3", vals[1], IfcSIPrefix.MEGA);
                     var pi3 = CreateLengthKmProperty("MGE_WaterConduitLength", "Протяженность трассы водоводов(коллекторов)", vals[2]);
                     var pi4 = CreateLengthKmProperty("MGE_WaterPipelineCommonLength", "Общая длина трубопроводов", vals[3]);
 
