@@ -58,7 +58,7 @@ namespace psm_ifc
             piket retP1 = new piket(plan.x, plan.y, null, null);
             piket retP2 = new piket(plan.GetBase().x, plan.GetBase().y, null, null);
             retP1.H1 = new descrH(psm_Vars.psmSettings.BAD_VAL,"не определен");
-            retP2.H2 = new descrH(psm_Vars.psmSettings.BAD_VAL,"не определен");
+            retP2.H1 = new descrH(psm_Vars.psmSettings.BAD_VAL,"не определен");
 
             if (trgInComm != null)
             {
