@@ -120,7 +120,7 @@ namespace IS.Hydro.Sewerage
         /// </summary>
         [DisplayName("Гор. расстояние от центра до стенки")]
         [Description("Горизонтальная проекция расстояия от оси, до точки максимального наполнения на стенке трубы, (м)")]
-        public float A { get => Din * 2 / 1000 * Alpha_Sin; }
+        public float A { get => Din / 2 / 1000 * Alpha_Sin; }
         public float Alpha2_deg { get => Alpha_deg * 2; }
         /// <summary>
         /// Alpha2_deg holds twice the angle, and dividing by 360 instead of 180 brings the result
@@ -138,9 +138,9 @@ namespace IS.Hydro.Sewerage
         /// </summary>
         [DisplayName("Площадь сектора")]
         [Description("Я не знаю что это")]
-        public float SecSquare { get => (float)Math.Pow(Din / 1000, 2) / 4 * (float)Math.PI / 360; }
-        public float Omega { get => H_D > 0.5 ? Din - (SecSquare - TrgSquare) : H_D < 0.5 ? SecSquare - TrgSquare : Din / 2; }
-        public float Hi { get => H_D > 0.5 ? Din * (float)Math.PI * (1 - Alpha_deg / 180) : H_D < 0.5 ? Din * (float)Math.PI * Alpha_deg / 180 : Din * (float)Math.PI / 2; }
+        public float SecSquare { get => (float)Math.Pow(Din / 1000, 2) / 4 * (float)Math.PI * Alpha2_deg / 360; }
+        public float Omega { get => H_D > 0.5 ? (float)Math.Pow(Din / 1000, 2) / 4 * (float)Math.PI - (SecSquare - TrgSquare) : H_D < 0.5 ? SecSquare - TrgSquare : (float)Math.Pow(Din / 1000, 2) / 8 * (float)Math.PI; }
+        public float Hi { get => H_D > 0.5 ? Din / 1000 * (float)Math.PI * (1 - Alpha_deg / 180) : H_D < 0.5 ? Din / 1000 * (float)Math.PI * Alpha_deg / 180 : Din / 1000 * (float)Math.PI / 2; }
         public float R { get => Omega / Hi; }
         /// <summary>
         /// Материал трубы
@@ -151,7 +151,7 @@ namespace IS.Hydro.Sewerage
         /// empty one, uses 0.14.
         /// </summary>
         public float K_tr { get => Material == "пп" ? 0.01f : 0.14f; }
-        public float C { get => 1 / K_tr * R * (float)Math.Pow(R, 2.5 * Math.Sqrt(K_tr) - 0.13 - 0.75 * Math.Sqrt(R) * (Math.Sqrt(K_tr) - 0.1)); }
+        public float C { get => 1 / K_tr * (float)Math.Pow(R, 2.5 * Math.Sqrt(K_tr) - 0.13 - 0.75 * Math.Sqrt(R) * (Math.Sqrt(K_tr) - 0.1)); }
         public float V { get => C * (float)Math.Sqrt(R * Skew); }
         public float Q { get => Omega * V * 1000; }
         public float Length { get; private set; } = 0;
@@ -175,7 +175,7 @@ namespace IS.Hydro.Sewerage
         public void CalcDiam()
         {
             // Each pass recomputes Q for the current Dnom, because Q depends on it through Din.
-            while (Q>Qsr_l_per_sec)
+            while (Q<Qmax_l_per_sec)
             {
                 // 1000 is the largest diameter tried. At that size a message box is shown and Dnom
                 // stays at 1000.
