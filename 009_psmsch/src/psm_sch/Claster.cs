@@ -33,7 +33,7 @@ namespace psm_sch
             // A new fraction is applied only when strictly between 0 and 1.
             if (newFrac > 0 && newFrac < 1)
             {
-                double C = (1 - EditPotok.Frac)/(1-newFrac);
+                double C = (1 - newFrac)/(1-EditPotok.Frac);
                 for (int i = 0; i < pots.Count; i++)
                     pots[i].Frac = pots[i].Equals(EditPotok) ? newFrac : pots[i].Frac * C;
                     
@@ -41,7 +41,10 @@ namespace psm_sch
             if (QEditClaster > 0)
                 Qall = QEditClaster;
             if (QEditPotok > 0)
+            {
+                EditPotok.QSource = QEditPotok;
                 CalcFrac();
+            }
             // Always runs last, so every QSource is recomputed from the fractions and Qall.
             CalcQ();
         }
