@@ -46,10 +46,10 @@ namespace psm_sch
         {
 
             // Ratios are compared exactly, so hd must be one of the constants Select_maxHD_HB_V
-            // returns. A ratio of 0.75 with Din below 450, e.g. 400, falls through to 0.7.
+            // returns. A ratio of 0.75 with Din of 400 or below, e.g. 400, falls through to 0.7.
             if (hd == 0.6) return 0.7;
             else if (hd == 0.7 && Din >= 300) return 0.8;
-            else if (hd == 0.75 && Din >= 450 && Din <= 500) return 0.9;
+            else if (hd == 0.75 && Din > 400 && Din <= 500) return 0.9;
             else if (hd == 0.75 && Din >= 500 && Din <= 800) return 1;
             else if (hd == 0.75 && Din > 800) return 1.1;
 
