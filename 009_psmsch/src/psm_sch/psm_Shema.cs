@@ -208,8 +208,8 @@ namespace psm_sch
 
             nAXE = trb.AXE;
 
-            np1 = nAXE;
-            np2 = nAXE.GetBase();
+            np1 = new piket(nAXE.x, nAXE.y);
+            np2 = new piket(nAXE.GetBase().x, nAXE.GetBase().y);
 
             // Levels default to -10 until a triangle holding the point supplies a ground level.
             np1.H1 = new descrH(-10, "не определен");
