@@ -158,6 +158,13 @@ namespace cs_tests
         }
 
         [Fact]
+        public void Ground_lookup_without_design_ground_leaves_each_section_axis_two_points()
+        {
+            psm_Shema sh = Calc();
+            Assert.All(sh.pts, p => Assert.Null(p.Mytrb.AXE.GetBase().GetBase()));
+        }
+
+        [Fact]
         public void Picking_no_polyline_calculates_nothing()
         {
             Answers("*cancel*");
