@@ -266,6 +266,7 @@ namespace cs_tests
         [InlineData(0.7, 250, 0.7)]
         [InlineData(0.75, 400, 0.7)]
         [InlineData(0.75, 450, 0.9)]
+        [InlineData(0.75, 440.6, 0.9)]   // inner diameter of 500x29.7
         [InlineData(0.75, 600, 1.0)]
         [InlineData(0.75, 900, 1.1)]
         [InlineData(0.8, 1100, 1.2)]
