@@ -90,6 +90,16 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_PIKET_EDIT_ML_stacks_the_route_index_after_a_closed_width_code()
+        {
+            if (psm_Vars.psmSettings == null) psm_Vars.psmSettings = obmevel.psm_knl.psm_function_system.sys_Load_Settings("1");
+            psm_cfunc.dwg_loader.acadnet_load_comms(Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument);
+            psm_Vars.ActiveTrassa.INDEX_PIK = "А";
+            Run("PSM_PIKET_EDIT_ML", null, "#A0");
+            Assert.Contains(@"ПК0{\Q15;\W0.7;\H0.6x;\SА^;}", db.All<MLeader>().Single(m => m.Handle.ToString() == "A0").MText.Contents);
+        }
+
+        [Fact]
         public void PSM_ML_COPY_draws_a_leader_with_the_text_of_the_picked_MText()
         {
             Run("PSM_ML_COPY", null, "1100,-30", "1105,-25", "#A2", "*cancel*");
