@@ -98,6 +98,17 @@ namespace cs_tests
             Assert.True(p.All(x => x.Closed));
         }
 
+        [Fact]
+        public void PSM_KADASTR_POLY_BUFFER_2_ends_a_parcel_at_the_end_marker_when_point_1_is_not_repeated()
+        {
+            Open(null, null);
+            var l = File.ReadAllLines(Path.Combine(Examples, "clip005_kadastr.txt"));
+            // The extract without the rows that repeat point 1 before each end marker.
+            Clipboard.SetText(string.Join("\n", l.Where((x, i) => i + 1 == l.Length || !l[i + 1].StartsWith("Государственный"))));
+            Run("PSM_KADASTR_POLY_BUFFER_2");
+            Assert.Equal(new[] { "300.2,530.1;340.2,530.1;340.2,500.1;300.2,500.1", "315,515;315,505;305,505" }, All<Polyline>().Select(Pts));
+        }
+
         // ------------------------------------------------------------------ rules
 
         [Fact]
