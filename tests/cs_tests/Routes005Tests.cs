@@ -229,6 +229,21 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_TRS_GET_PROFIL_adds_the_ground_level_to_the_scaled_height_of_the_drill_line()
+        {
+            Database d = Second();
+            Run("COMM_TRS_GET_PROFIL", "#70", "0,500", "120", "2");
+            Entity ent = null;
+            milevo.acad_Func.get_obj_ByHandle("21", d, ref ent);
+            var t = new Trassa(0, 0, new piket(0, 0) { ID = "21" });
+            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
+            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            // The line starts at the base point (ground 120) and falls 3 in 12 over its first 3 m.
+            Assert.Equal(120, t.Trubs[0].AXE.H1.H, 6);
+            Assert.Equal(120 - 2 * 3 * 3 / Math.Sqrt(12 * 12 + 3 * 3), t.Trubs[0].AXE.GetBase().H1.H, 6);
+        }
+
+        [Fact]
         public void PSM_GNB_PROTOKOL_puts_the_drilling_log_at_the_picked_point_with_its_header()
         {
             Database d = Second();
