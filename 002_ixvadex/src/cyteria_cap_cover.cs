@@ -133,7 +133,7 @@ namespace ixvadex
 				if (Litera == "К") name = "K1_";
 				if (Litera == "ДК") name = "K2_";
 				if (Litera == "ТС") name = "TPS_";
-				if (Litera == "РЕШ") name = "DRN_";
+				if (Litera == "РЕШ") name = "RESH_";
 				if (Litera == "ГТС") name = "GTS_";
 				if (Litera == "Д") name = "DRN_";
 				if (Litera == "В") name = "VDP_";
