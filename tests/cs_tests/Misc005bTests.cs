@@ -215,7 +215,7 @@ namespace cs_tests
             Assert.Equal("IXVADEX_VDS_LOTOK_450", b[0].Name);
             // A row of grating covers, then one row for each of 3 radii x 4 overlaps with the 5 types across.
             Assert.Equal(1 + 4 + 12 * 5, b.Count);
-            Assert.Equal("IXVADEX_COVER_DRN_IMG_RESH_UHO_0_PETL_0", b[1].Name);
+            Assert.Equal("IXVADEX_COVER_RESH_IMG_RESH_UHO_0_PETL_0", b[1].Name);
             Assert.Equal(-9600, b.Last().Position.Y);
         }
 
