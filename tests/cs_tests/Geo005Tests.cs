@@ -122,6 +122,14 @@ namespace cs_tests
             Assert.Contains(new Point3d(3.75, 3, 0), c);
         }
 
+        [Fact]
+        public void PSM_LINE_CROSS_draws_nothing_for_a_vertical_line()
+        {
+            Drawing("LINE layer=0 handle=2A from=0,0 to=10,0");
+            Run("PSM_LINE_CROSS", "0,0", "0,30");
+            Assert.Single(db.All<Entity>());
+        }
+
         /// <summary>The rules the commands above rest on: slope intervals, level labels, volumes and the surface file.</summary>
         [Collection("drawing")]
         public class Rules
