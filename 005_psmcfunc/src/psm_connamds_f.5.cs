@@ -703,8 +703,8 @@ public partial class psm_connamds_F
 	}
 
 	/// <summary>
-	/// Returns the digits that follow the first '=' which starts with a number. For example, "Ø
-	/// D=315 L=20" gives 315. 200 is returned when there is no "D=" or no digits follow.
+	/// Returns the digits that follow the first '=', from "D=" on, which starts with a number. For
+	/// example, "H=2 Ø D=315 L=20" gives 315. 200 is returned when there is no "D=" or no digits follow.
 	/// </summary>
 	public int findDia(string txt)
 	{
@@ -712,7 +712,7 @@ public partial class psm_connamds_F
 		string dShema = "D=";
 		if (txt.IndexOf(dShema) != -1)
 		{
-			string[] mm = txt.Split(new char[] { '=' });
+			string[] mm = txt.Substring(txt.IndexOf(dShema)).Split(new char[] { '=' });
 			foreach (string m in mm.Skip(1))
 			{
 				string m2 = "";
