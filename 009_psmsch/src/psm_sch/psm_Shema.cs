@@ -213,7 +213,7 @@ namespace psm_sch
 
             // Levels default to -10 until a triangle holding the point supplies a ground level.
             np1.H1 = new descrH(-10, "не определен");
-            np2.H2 = new descrH(-10, "не определен");
+            np2.H1 = new descrH(-10, "не определен");
 
 
             if (DT != null)
