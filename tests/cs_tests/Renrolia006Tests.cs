@@ -438,6 +438,7 @@ namespace cs_tests
         [Theory]
         [InlineData("Водопровод D=160 БД", 160), InlineData("Ø D = 315 ст", 315), InlineData("d=110", 110)]
         [InlineData("Газопровод", 200), InlineData("D=", 200), InlineData("D=ст D=225", 225)]
+        [InlineData("К1 L=25 D=160", 160)]   // a field before "D=" is not the diameter
         public void Pipe_diameter_from_the_leader_text(string text, int dia)
         {
             Assert.Equal(dia, Call("findDia", text));
