@@ -162,6 +162,15 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_TRS_COL_RENAME_keeps_a_one_letter_prefix_and_replaces_the_whole_number()
+        {
+            foreach (var m in db.All<MLeader>().Where(m => m.Layer == "_НОМЕРА_КОЛОДЦЕВ")) { var t = m.MText; t.Contents = "К1"; m.MText = t; }
+            Run("COMM_TRS_SET_UGOR", "115");
+            Run("COMM_COL_RENAME", "5", "#40", "#42");
+            Assert.Equal(new[] { "К5", "К6", "К7", "К1" }, db.All<MLeader>().Where(m => m.Layer == "_НОМЕРА_КОЛОДЦЕВ").Select(m => m.MText.Contents).ToArray());
+        }
+
+        [Fact]
         public void PSM_TEST_SEC_draws_the_pipes_of_the_sample_section_row_by_row_at_their_size()
         {
             milevo.acad_Func.COMM_TEST_SEC();
