@@ -28,7 +28,7 @@ namespace psm_ac.PanelCommands
 
         /// <summary>
         /// Adds a ground survey mark of height PZem at the plan point pUr (ground readings of a
-        /// drilling, Trassa.5), to the drawing and to the marks of the project.
+        /// drilling, Trassa.DrillingAndArchives), to the drawing and to the marks of the project.
         /// </summary>
         public void COMM_ADD_SPECIAL_ONE_TRG_BY_PNT(piket pUr, double PZem)
         {
