@@ -88,7 +88,7 @@ namespace cs_tests
 
         static void OpenDrawing(Database db, string name)
         {
-            // The settings the plug-ins load on start (psm_connamds_F.2).
+            // The settings the plug-ins load on start (app_init, psm_connamds_F.CrossingTablesAndInit.cs).
             if (psm_Global.psm_Vars.psmSettings == null) psm_Global.psm_Vars.psmSettings = psm_function_system.sys_Load_Settings("1");
             db.OpenDocument(name);
         }
