@@ -86,13 +86,13 @@ namespace cs_tests
         static Trassa Route(string name) { return psm_Vars.PrTrasses.ToList().Single(t => t.SolutionName == name); }
 
 
-        /// <summary>The route's pipes as they stand in the drawing now (the loader's reading).</summary>
-        Trassa Saved(string axis)
+        /// <summary>The route's pipes as they stand in the drawing now (the loader's reading); by default in the first drawing.</summary>
+        Trassa Saved(string axis, Database d = null)
         {
+            if (d == null) d = db;
             Entity ent = null;
-            milevo.acad_Func.get_obj_ByHandle(axis, db, ref ent);
+            milevo.acad_Func.get_obj_ByHandle(axis, d, ref ent);
             var t = new Trassa(0, 0, new piket(0, 0) { ID = axis });
-            Database d = db;
             Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
             dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
             return t;
@@ -198,11 +198,7 @@ namespace cs_tests
         {
             Database d = Second();
             Run("COMM_TRS_SET_MATER_ALL");
-            Entity ent = null;
-            milevo.acad_Func.get_obj_ByHandle("29", d, ref ent);
-            var t = new Trassa(0, 0, new piket(0, 0) { ID = "29" });
-            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
-            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            var t = Saved("29", d);
             Assert.Equal(new[] { "Трубы ПЭ", "Трубы ПЭ" }, new[] { t.Trubs[0].Mater, t.Trubs[1].Mater });
         }
 
@@ -214,11 +210,7 @@ namespace cs_tests
             string old = psm_Vars.psmSettings.AttColNumColBlk;
             psm_Vars.psmSettings.AttColNumColBlk = "НОМЕР";
             try { Run("COMM_COL_BLK", "#62"); } finally { psm_Vars.psmSettings.AttColNumColBlk = old; }
-            Entity ent = null;
-            milevo.acad_Func.get_obj_ByHandle("29", d, ref ent);
-            var t = new Trassa(0, 0, new piket(0, 0) { ID = "29" });
-            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
-            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            var t = Saved("29", d);
             Assert.True(new[] { "КК-11", "КК-12", "КК-13" }.SequenceEqual(new[] { t.Trubs[0].dtColLeft.Col_Number, t.Trubs[1].dtColLeft.Col_Number, t.Trubs[1].dtColRight.Col_Number }), string.Join("|", MessageReader.Messages));
         }
 
@@ -227,11 +219,7 @@ namespace cs_tests
         {
             Database d = Second();
             Run("COMM_TRS_GET_PROFIL", "#70", "0,500", "120", "1");
-            Entity ent = null;
-            milevo.acad_Func.get_obj_ByHandle("21", d, ref ent);
-            var t = new Trassa(0, 0, new piket(0, 0) { ID = "21" });
-            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
-            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            var t = Saved("21", d);
             Assert.Equal(16, t.Trubs.Count);  // points every 3 m (WorkR) along the 50.7 m line
             Assert.Equal(3 * 12 / Math.Sqrt(12 * 12 + 3 * 3), t.Trubs[0].AXE.GetBase().x - t.Trubs[0].AXE.x, 6);  // x is the drill line's x
             Assert.Equal(120, t.Trubs[0].AXE.H1.H, 6);
@@ -242,11 +230,7 @@ namespace cs_tests
         {
             Database d = Second();
             Run("COMM_TRS_GET_PROFIL", "#70", "0,500", "120", "2");
-            Entity ent = null;
-            milevo.acad_Func.get_obj_ByHandle("21", d, ref ent);
-            var t = new Trassa(0, 0, new piket(0, 0) { ID = "21" });
-            Assert.True(dwg_loader.acadnet_Trassa_GetXdata(ref t, ent, d));
-            dwg_loader.acadnet_Project_XRec_Load(ref t, ref d);
+            var t = Saved("21", d);
             // The line starts at the base point (ground 120) and falls 3 in 12 over its first 3 m.
             Assert.Equal(120, t.Trubs[0].AXE.H1.H, 6);
             Assert.Equal(120 - 2 * 3 * 3 / Math.Sqrt(12 * 12 + 3 * 3), t.Trubs[0].AXE.GetBase().H1.H, 6);
