@@ -193,11 +193,10 @@ Namespace Sec_Clsses
             ObjAcCmd.COMM_STATISTIC_ADD(50)
 
             Try
-                ' Written as Windows-1251. Any failure is swallowed, so a failed save gives no
-                ' signal.
+                ' Written as Windows-1251. Any failure is passed on to the caller.
                 IO.File.WriteAllText(FileName, _ToxmlString(), System.Text.Encoding.GetEncoding(1251))
             Catch ex As Exception
-
+                Throw
             End Try
         End Sub
         Public Shared Function FromXmlString(ByVal xmlStr As String) As Libs
