@@ -101,12 +101,12 @@ Namespace Sec_Clsses
 
                     Else
                         ' Other types give one size, used for both x and y, as type:size:height. A
-                        ' bad line here shows a message, but the item is still added without
-                        ' GabaritCol set.
+                        ' bad line here shows a message and the item is not added.
                         Try
                             col.GabaritCol = New psm_Kernel.piket(CInt(lin(1).Trim), CInt(lin(1).Trim), New descrH(CInt(lin(2).Trim)))
                         Catch ex As Exception
                             MsgBox("Ошибка 652: " & ex.Message & " len = " & lin.Length)
+                            Continue For
                         End Try
                     End If
 
@@ -134,13 +134,22 @@ Namespace Sec_Clsses
 
         ''' <summary>
         ''' Order matters. CreateDefaultTrub_Catalogs clears the whole collection, so when catalog 0
-        ''' has to be defaulted, the insulation catalogs added just before are dropped too.
+        ''' has to be defaulted, the insulation catalogs added just before are put back in front.
         ''' Reservoir catalogs from index 11 are appended last and stay either way.
         ''' </summary>
         Sub New(ByVal DB As psm_db)
 
             If Load_TrubsCatalog_From_psmDB(DB, 1) = False Then CreateDefaultTrub_IZO_Catalogs()
-            If Load_TrubsCatalog_From_psmDB(DB, 0) = False Then CreateDefaultTrub_Catalogs()
+            Dim izo As New List(Of TrubCatalog)
+            For Each c As TrubCatalog In List
+                izo.Add(c)
+            Next
+            If Load_TrubsCatalog_From_psmDB(DB, 0) = False Then
+                CreateDefaultTrub_Catalogs()
+                For k As Integer = 0 To izo.Count - 1
+                    Insert(k, izo(k))
+                Next
+            End If
 
             psm_database_Laod_Reservuar(DB, 11)
 
