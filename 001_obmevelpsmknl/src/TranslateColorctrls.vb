@@ -42,9 +42,9 @@ Module Translate
                 Dim Arr = {"Eng_Val", "Litva_Val", "Ukr_val", "De_Val"}
                 Dict.dict.Add(key, Arr)
                 Save()
-                ' The key is already saved here. With LangIndex 0 this read at index -1 throws,
-                ' the catch returns the key, and the new entry stays in the file.
-                Return Arr(langIndx - 1)
+                ' The key is already saved here with a placeholder for each language; this call
+                ' returns the key itself.
+                Return key
 
             End If
 
@@ -162,7 +162,7 @@ Module Translate
         End If
 
         ' labels
-        If TypeOf cnt Is Label Then
+        If TypeOf cnt Is Label AndAlso Not TypeOf cnt Is LinkLabel Then
             Dim lbl As Label = CType(cnt, Label)
             lbl.Text = psm_Translate(lbl.Text)
             lbl = Nothing
@@ -318,18 +318,39 @@ End Module
 <Serializable()>
 Public Class psm_Dict_Data
 
+    Private _dict As Dictionary(Of String, String())
+    Private _elements As List(Of KeyValueElement)
+
     <XmlIgnore>
     Public Property dict As Dictionary(Of String, String())
+        Get
+            ' Entries read from the file become the dictionary on first use.
+            If _dict Is Nothing AndAlso _elements IsNot Nothing Then
+                _dict = _elements.ToDictionary(Function(x) x.Key, Function(x) x.Other)
+                _elements = Nothing
+            End If
+            Return _dict
+        End Get
+        Set
+            _dict = Value
+            _elements = Nothing
+        End Set
+    End Property
 
     <XmlArray(ElementName:="Elements")>
     <XmlArrayItem(ElementName:="Element")>
     Public Property SerializableDictionary As List(Of KeyValueElement)
         Get
-            ' Each read builds a new list, so changes to that list do not reach dict.
-            Return dict.Select(Function(x) New KeyValueElement() With {.Key = x.Key, .Other = x.Value}).ToList()
+            ' Before dict exists, the reader fills one held list that dict is later built from.
+            ' Otherwise each read builds a new list, so changes to that list do not reach dict.
+            If _dict Is Nothing Then
+                If _elements Is Nothing Then _elements = New List(Of KeyValueElement)
+                Return _elements
+            End If
+            Return _dict.Select(Function(x) New KeyValueElement() With {.Key = x.Key, .Other = x.Value}).ToList()
         End Get
         Set
-            ' Duplicate keys in the file make ToDictionary throw, and Load then returns Nothing.
+            ' Duplicate keys in the list make ToDictionary throw.
             dict = Value.ToDictionary(Function(x) x.Key, Function(x) x.Other)
         End Set
     End Property
