@@ -92,6 +92,7 @@ Public Module psm_History
                             Fmain_.btn_Undo.Enabled = MyEditHistory.Count > 0
                         End If
                         Izm_Show(MyEditHistory, False)
+                        Redo_History = True
                     End If
                     '-------
                 End If
@@ -106,6 +107,7 @@ Public Module psm_History
         If MyStk Is Nothing Then
             MyStk = New Stack()
             psm_Vars.PrEditRedoHistory.Add(MyStk)
+            MyStk.Push(TrsToString(psm_Vars.ActiveTrassa))
         End If
         s = TrsToString(psm_Vars.ActiveTrassa)
         MyStk.Push(s)
