@@ -229,7 +229,7 @@ Namespace psm_Kernel
 
 
                 Return New piket( _
-                                  0, 0, New descrH(cAxe.H1.H + dia, "в.тр."), New descrH(cAxe.base.H1.H + dia, "в.тр."), Nothing, Nothing, "", False)
+                                  0, 0, New descrH(cAxe.H1.H + dia / 1000, "в.тр."), New descrH(cAxe.base.H1.H + dia / 1000, "в.тр."), Nothing, Nothing, "", False)
             ElseIf tr.TypeComm = "Теплосеть" Then
 
 
@@ -725,11 +725,11 @@ Namespace psm_Kernel
             Dim cLef = GET_VALLEVO(False)
             Dim cRight = GET_VALLEVO(True)
             If Not cLef Is Nothing Then
-                If cLef.IS_PU("ПУ") Then Return True
+                If cLef.IS_PU(markerName) Then Return True
             End If
 
             If Not cRight Is Nothing Then
-                If cRight.IS_PU("ПУ") Then Return True
+                If cRight.IS_PU(markerName) Then Return True
             End If
             Return False
         End Function
@@ -750,7 +750,7 @@ Namespace psm_Kernel
             If MyTrassa Is Nothing Then Return Nothing
             If MyTrassa.Pereses Is Nothing Then Return Nothing
             Dim l As New List(Of Communic)
-            Dim Xabs = ActiveTrassa.ms.x
+            Dim Xabs = MyTrassa.ms.x
             For Each c As Communic In MyTrassa.Pereses
                 ' Idle and dismantled crossings are skipped.
                 Dim b = c.CStatus = psm_constants.CStatus.Бездействующая Or _
@@ -844,7 +844,7 @@ Namespace psm_Kernel
                 ' asRight keeps the end level and recomputes the start; otherwise the start is
                 ' kept and the end is recomputed. Example: start 100.000, slope 0.005, Dist 40
                 ' gives end 100.200.
-                AXE.H1.H = AXE.base.H1.H + uklon * Dist(False)
+                AXE.H1.H = AXE.base.H1.H - uklon * Dist(False)
             Else
                 AXE.base.H1.H = AXE.H1.H + uklon * Dist(False)
             End If
