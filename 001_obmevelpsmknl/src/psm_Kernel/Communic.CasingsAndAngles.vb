@@ -44,6 +44,7 @@ Partial Public Class Communic
             If Me.MyTrassa.IsSamotek(False) And Me.MyTrassa.isNVK() Then dia = Me.sw / 1000
         End If
 
+        If p Is Nothing Then Return
         Dim super = p.H1.H
         Dim wZal = (super - h - dia)
         Try
@@ -110,7 +111,7 @@ Partial Public Class Communic
 
                 Dim p As piket = mass(0)
                 For Each pp As piket In mass
-                    p.Add(pp)
+                    If pp IsNot p Then p.Add(pp)
                 Next
                 Return p
             Else
@@ -222,7 +223,7 @@ Partial Public Class Communic
 
         If asRight Then
 
-            c_dia = Me.AXE.base.H1.H
+            c_dia = Me.AXE.base.H1.H + Me.sw / 1000
             Dim next_trb = Me.GetNextTrb(1)
             If next_trb IsNot Nothing Then
                 If next_trb.AXE.H1.H < c_dia Then c_dia = next_trb.AXE.H1.H + next_trb.sw / 1000
@@ -233,7 +234,7 @@ Partial Public Class Communic
 
             Dim prev_trb = Me.GetPrevTrb(1)
             If prev_trb IsNot Nothing Then
-                If prev_trb.AXE.H1.H < c_dia Then c_dia = prev_trb.AXE.H1.H + prev_trb.sw / 1000
+                If prev_trb.AXE.base.H1.H < c_dia Then c_dia = prev_trb.AXE.base.H1.H + prev_trb.sw / 1000
             End If
         End If
 
@@ -366,7 +367,7 @@ Partial Public Class Communic
         Try
 
             Dim DF As String = Me.FDia.Replace(",", " ")
-            DF = Me.Replace2SpaceTo1(FDia).ToUpper
+            DF = Me.Replace2SpaceTo1(DF).ToUpper
 
             Dim c_DIs = GetFutDiams(DF)
 
