@@ -112,7 +112,7 @@ Partial Public Class Communic
     Public Function ProjectSpecif() As String
         ' The diameter text is only a default; a section's own specification text replaces it.
         Dim Str As String = "d=" & GetProjectDia(False).ToString
-        If Me.prSecSt IsNot Nothing Then
+        If Me._prSecSt IsNot Nothing Then
             Str = prSecSt.Get_Sec_Specif("d=")
         ElseIf MyTrassa.prdefSec IsNot Nothing Then
             Str = MyTrassa.prdefSec.Get_Sec_Specif("d=")
@@ -126,7 +126,7 @@ Partial Public Class Communic
 
     Public Function ProjectSpecif_1(ByVal diaSimbol As String) As String
         Dim Str As String = diaSimbol & GetProjectDia(False).ToString
-        If Me.prSecSt IsNot Nothing Then
+        If Me._prSecSt IsNot Nothing Then
             Str = prSecSt.Get_Sec_Specif(diaSimbol)
         ElseIf MyTrassa.prdefSec IsNot Nothing Then
             Str = MyTrassa.prdefSec.Get_Sec_Specif(diaSimbol)
