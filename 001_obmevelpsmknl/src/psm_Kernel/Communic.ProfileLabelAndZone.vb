@@ -373,7 +373,7 @@ Partial Public Class Communic
             Dim prsize As Double = 0
             ' A cable zone runs from the axis upward by the project diameter.
             If IsProject Then prsize = GetProjectDia(False) / 1000
-            rz = New piket(0, 0, ProfPos.H1, New descrH(ProfPos.H1.H + prsize, "не определен"), Nothing, Nothing, "", False)
+            rz = New piket(0, 0, New descrH(ProfPos.H1.H, ProfPos.H1.type), New descrH(ProfPos.H1.H + prsize, "не определен"), Nothing, Nothing, "", False)
         ElseIf isTruba Then
             Dim tmh As Double = ProfPos.H1.H
             Dim prSize As Double = Dia_peres / 2000
