@@ -38,7 +38,7 @@ Partial Public Class Communic
                     res2 = psm_User.functions.MakeLine(New piket(AXE.X, 0, pr3.H2, Nothing, Nothing, Nothing, "", False), New piket(AXE.base.X, 0, pr4.H2, Nothing, Nothing, Nothing, "", False))
                     pr2 = res2.pGetCurrentH(X, False)
                 End If
-                If pr1 IsNot Nothing Then Return New piket(pr1.X, 0, pr1.H1, pr2.H1, Nothing, Nothing, "", False)
+                If pr1 IsNot Nothing And pr2 IsNot Nothing Then Return New piket(pr1.X, 0, pr1.H1, pr2.H1, Nothing, Nothing, "", False)
             End If
             If MyTrassa.prdefSec IsNot Nothing Then
                 Return MyTrassa.prdefSec.Hzone(X, Me)
@@ -113,7 +113,7 @@ Partial Public Class Communic
             If MyTrassa.IsSamotek(False) Then
                 ' DF is how much the casing radius exceeds the pipe radius. A prOboyma casing with
                 ' positive size overrides prFut.
-                DF = prFut.GetDF / 2000 - EDia
+                If prFut IsNot Nothing Then DF = prFut.GetDF / 2000 - EDia
                 If prOboyma IsNot Nothing Then
                     If prOboyma.ObSize.y > 0 Then
                         DF = prOboyma.ObSize.y / 2 - EDia
@@ -121,7 +121,7 @@ Partial Public Class Communic
                 End If
             End If
             Dim ly As Double = 0
-            If prFut.LY <> 0 Then
+            If prFut IsNot Nothing AndAlso prFut.LY <> 0 Then
                 If prFut.GetDF > 0 Then
                     ly = prFut.LY / 1000
                 End If
@@ -131,8 +131,8 @@ Partial Public Class Communic
             If prOboyma IsNot Nothing Then If prOboyma.LY <> 0 Then ly = prOboyma.LY / 2000
             If pr_kanaliz = False Then
                 If MyTrassa.TypeComm = "Сеть электроснабжения от 110 кВ" Then
-                    DF = prFut.GetDF / 2000 - EDia
-                    ' For 110 kV, ly is ignored and DF always comes from prFut.
+                    If prFut IsNot Nothing Then DF = prFut.GetDF / 2000 - EDia
+                    ' For 110 kV, ly is ignored and DF comes from prFut when it is present.
                     p = res1.H1.H - DF
                 Else
                     p = res1.H1.H + ly - DF
@@ -252,7 +252,7 @@ Partial Public Class Communic
             Dim max As Double = System.Math.Max(p_xr, p_lr)
             If max > max_h Then
                 max_R_h = max
-                max_R_h_goriz = H1.H1.H
+                If H1 IsNot Nothing Then max_R_h_goriz = H1.H1.H
                 Dim max_x As Double = _x
                 If p_lr > p_xr Then
                     max_x = _xb
@@ -261,12 +261,11 @@ Partial Public Class Communic
                 ' A value of -1 means no red segment qualified, and the relief result is returned.
                 max_pr_x = max_x / c
             End If
-            ' max_h is overwritten with this segment's value whatever the comparison gave, so the
-            ' next segment is compared with its predecessor rather than with the largest so far.
-            max_h = max
+            ' max_h keeps the largest segment value so far, so the next segment is compared with it.
+            max_h = System.Math.Max(max_h, max)
         Next
         Dim ax As New GLUBstclass
-        ax.cleft = AXE.X * c
+        ax.cleft = AXE.X
         Dim max_h_koef As Double = 0 : Dim max_koef As Double = 0 : Dim max_koef_goriz As Double = 0
         ' Only the first relief line is scanned, keeping points between the axis start and end.
         Dim RL_AXE As piket = Me.MyTrassa.RelefLines(0)
@@ -293,9 +292,8 @@ Partial Public Class Communic
                 max_koef_goriz = H3.H1.H
                 ax.cleft = prRedKoef.x / c
             End If
-            ' As in the red-profile loop, max_h_koef holds the previous relief point's value, not
-            ' the running maximum.
-            max_h_koef = p_max_r
+            ' As in the red-profile loop, max_h_koef holds the running maximum.
+            max_h_koef = System.Math.Max(max_h_koef, p_max_r)
         Next
         If max_pr_x <> -1 Then
             Dim Lred As List(Of piket) = AXE.RedProfLines.FindAll(AddressOf ax.find)
