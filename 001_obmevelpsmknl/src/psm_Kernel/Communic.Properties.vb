@@ -100,8 +100,9 @@ Inherits sys_filter_propertyBase
             Dim textWriter As New System.IO.StringWriter(builder, System.Globalization.CultureInfo.InvariantCulture)
 
             xmlSerializer.Serialize(textWriter, Me)
+            source = builder.ToString
 
-            Dim stringreader As New System.IO.StringReader(builder.ToString)
+            Dim stringreader As New System.IO.StringReader(source)
             Dim novyy As Communic = xmlSerializer.Deserialize(stringreader)
             novyy.typeOtm1 = Me.typeOtm1
             novyy.typeOtm2 = Me.typeOtm2
@@ -111,6 +112,7 @@ Inherits sys_filter_propertyBase
             Return novyy
         Catch ex As Exception
             psm_function_system.psm_Msg_Box("error copy communic " + vbCr + ex.Message, MsgBoxStyle.OkOnly, "ПС Профиль")
+            If source = "" Then source = ex.ToString()
             InputBox("", "", source)
             Return Nothing
         End Try
