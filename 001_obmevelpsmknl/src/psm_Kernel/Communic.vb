@@ -290,9 +290,9 @@ Namespace psm_Kernel
                     End If
 
 
-                    ' Sign of KranCount as ±1. Example: KranCount = -3 gives Wk = -0.25 and nLast
+                    ' Sign of KranCount as ±1, or 0 when it is zero. Example: KranCount = -3 gives Wk = -0.25 and nLast
                     ' = 2, so valves sit at start_p, start_p-0.25 and start_p-0.5.
-                    Dim Kr As Integer = CInt(KranCount / Abs(KranCount))
+                    Dim Kr As Integer = Sign(KranCount)
                     Dim Wk = Kr * 0.25
                     Dim wt = 0.1
                     Dim nLast As Integer = Abs(KranCount) - 1
