@@ -151,7 +151,7 @@ Namespace psm_Kernel
                         If r(9) = "1" Then
                             If t.MyTrassa.TypeComm = "Газопровод" Then
                                 If t.TrbControl IsNot Nothing Then
-                                    lst_communics = lst_communics.FindAll(Function(x) x.TrbControl.ShowObj = "Да")
+                                    lst_communics = lst_communics.FindAll(Function(x) x.TrbControl IsNot Nothing AndAlso x.TrbControl.ShowObj = t.TrbControl.ShowObj)
                                 End If
                             End If
                         End If
@@ -171,7 +171,7 @@ Namespace psm_Kernel
                 If s IsNot Nothing Then
                     lst_communics = lst_communics.FindAll(Function(x) x.GetSecObj IsNot Nothing)
                     lst_communics = lst_communics.FindAll(Function(x) x.GetSecObj.Log_AnyKanal IsNot Nothing)
-                    If r(11) = "1" Then lst_communics = lst_communics.FindAll(Function(x) x.GetSecObj.sec.Log_KanOp = s.Log_KanOp Or
+                    If r(11) = "1" Then lst_communics = lst_communics.FindAll(Function(x) x.GetSecObj.Log_KanOp = s.Log_KanOp Or
                                                                                            x.GetSecObj.Log_KanZap = s.Log_KanZap)
                 End If
             End If
