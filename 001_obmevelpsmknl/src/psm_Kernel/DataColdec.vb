@@ -504,7 +504,7 @@ Public Class DataColdec
                 Else
                     ' Square slab with a side equal to the top form 0 width: four faces plus the
                     ' top. Example: 1000 wide and 150 high gives 1.6 m².
-                    Dim R = p_up.Gabarit.X / 1000
+                    Dim R = If(p_up IsNot Nothing, p_up.Gabarit.X / 1000, 0.0)
                     Dim s = 4 * R * pu_.Gabarit.Y / 1000
                     Dim s_ = R * R
                     res_ = s_ + s
@@ -705,7 +705,7 @@ Public Class DataColdec
         If Materials Is Nothing Then Return 0
         Dim cd As Boolean = False
         Dim d As Boolean = False
-        Dim sbor As Boolean = True
+        Dim sbor As Boolean = False
         Dim btn As Boolean = False
         Dim luk As Boolean = False
         For Each item As Vallevo_Izdelie In Materials
@@ -959,7 +959,7 @@ Public Class DataColdec
 
         Else
             If _RightTrb IsNot Nothing Then result = _RightTrb.AXE.H1.H + _RightTrb.Dia_project / 1000
-            If _LeftTrb IsNot Nothing Then result = _LeftTrb.AXE.H1.H + _LeftTrb.Dia_project / 1000
+            If _LeftTrb IsNot Nothing Then result = _LeftTrb.AXE.base.H1.H + _LeftTrb.Dia_project / 1000
         End If
         Dim YCon = GetYConnect()
         If YCon <> psm_function_system.HErrVAl() Then
