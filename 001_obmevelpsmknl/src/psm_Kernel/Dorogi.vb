@@ -91,7 +91,6 @@ Public Class descrH
     Public Function FH(Optional ByVal asProjectPiket As Boolean = True, Optional ByVal Frmt As String = "#.00") As String
 
 
-        Frmt = psmSettings.format_otmetka
         Dim val As Double = mH
         ' Double.MinValue marks an unset height and is printed as HErrVAl().
         If mH = Double.MinValue Then val = HErrVAl()
