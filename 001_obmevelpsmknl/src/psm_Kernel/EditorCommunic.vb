@@ -16,6 +16,8 @@ Namespace psm_Kernel
         ''' </summary>
         Public Sub New(ByRef Obj As Communic)
             EditObj = Obj
+            _PRSEC = GetNameSec()
+            _PRSEC_ALL = GetNameSec()
         End Sub
 
 
@@ -94,9 +96,11 @@ Namespace psm_Kernel
                 Return EditObj.sDists
             End Get
             Set(ByVal value As String)
-                ' isValidVals rebuilds EditObj.dists itself before this check. sDists only changes
+                ' The text is checked on a scratch list first. dists and sDists only change
                 ' when at least one integer was found.
-                If isValidVals(value, " ", EditObj.dists) Then
+                Dim parsedDists As List(Of Integer) = Nothing
+                If isValidVals(value, " ", parsedDists) Then
+                    isValidVals(value, " ", EditObj.dists)
                     EditObj.sDists = value
                 End If
             End Set
@@ -658,7 +662,7 @@ Namespace psm_Kernel
                         pLeft = _MyTrassa.RelefLines(0).pGetCurrentH(aXelf * msx - 0.01, False)
                     End If
                     If pLeftRed Is Nothing Then
-                        _MyTrassa.GetRedZemPiket(aXelf * msx - 0.01)
+                        pLeftRed = _MyTrassa.GetRedZemPiket(aXelf * msx - 0.01)
                     End If
 
                     ' Planned ground takes priority over the existing relief line.
@@ -747,7 +751,7 @@ Namespace psm_Kernel
                         pLeft = _MyTrassa.RelefLines(0).pGetCurrentH(aXelf * msx - 0.01, False)
                     End If
                     If pLeftRed Is Nothing Then
-                        _MyTrassa.GetRedZemPiket(aXelf * msx - 0.01)
+                        pLeftRed = _MyTrassa.GetRedZemPiket(aXelf * msx - 0.01)
                     End If
 
                     If Not (pLeftRed Is Nothing) Then
@@ -1168,7 +1172,7 @@ Namespace psm_Kernel
         End Property
         ''' <summary>
         ''' These initializers run before the constructor body assigns EditObj, so GetNameSec sees
-        ''' Nothing and both section fields start as empty strings.
+        ''' Nothing here; the constructor then fills both section fields from the segment.
         ''' </summary>
         Private _PRSEC As String = GetNameSec()
         Private _PRSEC_ALL As String = GetNameSec()
