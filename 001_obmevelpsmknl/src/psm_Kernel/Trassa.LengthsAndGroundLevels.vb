@@ -32,6 +32,7 @@ Partial Public Class Trassa
                 LenPr = LenPr + LEN_T1_T2(Trubs.Item(I), Trubs.Item(I))
 
             Next
+            Return True
         Catch ex As Exception
 
             Return 0
@@ -302,7 +303,7 @@ Partial Public Class Trassa
         If lastRighCol = False And trb.L_SelectZemValForVallevo > HErrVAl() Then
 
             If Not init Then Return trb.L_SelectZemValForVallevo
-        Else
+        ElseIf lastRighCol Then
 
             If trb.R_SelectZemValForVallevo > HErrVAl() Then
                 If Not init Then Return trb.R_SelectZemValForVallevo
