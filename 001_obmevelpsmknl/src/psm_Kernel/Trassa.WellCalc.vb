@@ -65,7 +65,7 @@ Namespace psm_Kernel
                 End If
                 ' The lookup exactly at x may return Nothing. Retrying 0.01 to the left picks the
                 ' line ending there.
-                If Hzem0 Is Nothing Then Hzem0 = RelefLines(0).pGetCurrentH(x * kf - 0.01, False)
+                If Hzem0 Is Nothing AndAlso RelefLines(0) IsNot Nothing Then Hzem0 = RelefLines(0).pGetCurrentH(x * kf - 0.01, False)
 
             End If
 
@@ -89,7 +89,7 @@ Namespace psm_Kernel
             Dim gorloviA As Double = COL_DATA.Wgorlovina / 1000#
 
             ' Cable duct manholes take ground at the neck edges, not at the chamber walls.
-            If isBlockKabKanaliz() Then
+            If isBlockKabKanaliz() AndAlso RelefLines IsNot Nothing AndAlso RelefLines(0) IsNot Nothing Then
 
                 Hl1 = RelefLines(0).pGetCurrentH((x - gorloviA / 2) * kf, False)
                 Hr1 = RelefLines(0).pGetCurrentH((x + gorloviA / 2) * kf, False)
@@ -319,7 +319,7 @@ Namespace psm_Kernel
                             Dim MinZ2 = Math.Min(Trb.AXE.pGetCurrentH(nleft, False).H1.H, MinZ)
                             If ndno > psm_function_system.HErrVAl And MinZ2 <> 0 Then
                                 ndno = Math.Min(MinZ2, ndno)
-                            Else
+                            ElseIf ndno <= psm_function_system.HErrVAl Then
                                 ndno = MinZ2
                             End If
 
@@ -369,7 +369,7 @@ Namespace psm_Kernel
                         ' derived. The left value is for a non-last manhole.
                         If Not flLastCol And Trb.L_SelectZemValForVallevo > psm_function_system.HErrVAl Then
                             Hzem0.H1.H = Trb.L_SelectZemValForVallevo
-                        ElseIf Trb.R_SelectZemValForVallevo > psm_function_system.HErrVAl Then
+                        ElseIf flLastCol AndAlso Trb.R_SelectZemValForVallevo > psm_function_system.HErrVAl Then
                             Hzem0.H1.H = Trb.R_SelectZemValForVallevo
                         End If
 
