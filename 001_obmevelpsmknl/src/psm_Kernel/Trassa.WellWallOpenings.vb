@@ -44,6 +44,7 @@ Partial Public Class Trassa
                 End If
 
             Next
+            P.Dispose()
         End If
 
 
