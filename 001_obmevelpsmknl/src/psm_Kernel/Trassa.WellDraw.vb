@@ -39,18 +39,18 @@ Partial Public Class Trassa
 
         'Если выбрана отметка заложения колодца - отрисовываем на этом уровне
         If Not flLastCol And trb.L_SelectZemValForVallevo > HErrVAl() Then
-            Hzem0.H1.H = trb.L_SelectZemValForVallevo
-            Hzem1.H1.H = trb.L_SelectZemValForVallevo
-            Hzem2.H1.H = trb.L_SelectZemValForVallevo
+            Hzem0 = LevelCopy(Hzem0, trb.L_SelectZemValForVallevo)
+            Hzem1 = LevelCopy(Hzem1, trb.L_SelectZemValForVallevo)
+            Hzem2 = LevelCopy(Hzem2, trb.L_SelectZemValForVallevo)
         Else
-            If trb.R_SelectZemValForVallevo > HErrVAl() Then
-                Hzem0.H1.H = trb.R_SelectZemValForVallevo
-                Hzem1.H1.H = trb.R_SelectZemValForVallevo
-                Hzem2.H1.H = trb.R_SelectZemValForVallevo
+            If flLastCol And trb.R_SelectZemValForVallevo > HErrVAl() Then
+                Hzem0 = LevelCopy(Hzem0, trb.R_SelectZemValForVallevo)
+                Hzem1 = LevelCopy(Hzem1, trb.R_SelectZemValForVallevo)
+                Hzem2 = LevelCopy(Hzem2, trb.R_SelectZemValForVallevo)
             End If
         End If
 
-        Dim sgZem As Double = c1.TopZem()
+        Dim sgZem As Double = IIf(Hzem0 Is c1.Hzem0, c1.TopZem(), Hzem0.H1.H)
 
         ' Only x coordinates are multiplied by the scale k; heights are passed unchanged.
         Dim k As Double = ms.x
@@ -261,11 +261,11 @@ Partial Public Class Trassa
 
                 End Try
 
-                ' For a heating network the stored bottom of c1 is overwritten with the section
-                ' start (the end for a right manhole) minus cZazor in mm. Example: 98.40 with
+                ' For a heating network the stored bottom of c1, unless it is fixed, is overwritten with
+                ' the section start (the end for a right manhole) minus cZazor in mm. Example: 98.40 with
                 ' cZazor 200 gives 98.20.
                 Try
-                    If sam Then
+                    If sam And c1.FixedDno <> "Да" Then
                         c1.cDno = trb.AXE.H1.H
                         If flLastCol Then
                             c1.cDno = trb.AXE.base.H1.H
@@ -450,6 +450,11 @@ Partial Public Class Trassa
         End If
 
     End Sub
+
+    Private Shared Function LevelCopy(ByVal src As piket, ByVal h As Double) As piket
+        If src Is Nothing Then Return Nothing
+        Return New piket(src.x, src.y, New descrH(h), Nothing, Nothing, Nothing, "", False)
+    End Function
 
 End Class
 End Namespace
