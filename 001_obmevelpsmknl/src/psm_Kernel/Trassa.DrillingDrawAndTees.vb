@@ -27,7 +27,7 @@ Namespace psm_Kernel
                 Try
                     fnd = Me.GNB_GetDistantion_Pikets(tP, kx)
                     tP.x = tP.x / kx
-                    tP.y = tP.y / ky
+                    tP.y = tP.y / kx
 
                 Catch ex As Exception
 
