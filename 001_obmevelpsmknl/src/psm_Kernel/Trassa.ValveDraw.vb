@@ -119,7 +119,7 @@ Partial Public Class Trassa
             Dim kranBalkaOBJ As piket()
             Dim TopHKranBalk As Double = HKranBalku + shpHk.y
 
-            kranBalkaOBJ = Nothing
+            kranBalkaOBJ = New piket() {}
 
             ' Stack of blocks under the saddles, built from shpHk.y = 0.3. "300" gives one block
             ' 0.3 high, "600" one of 0.6, "900" 0.6 plus 0.3, and "1200" two of 0.6. TopHKranBalk
