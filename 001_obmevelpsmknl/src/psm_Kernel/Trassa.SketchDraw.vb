@@ -44,13 +44,13 @@ Partial Public Class Trassa
 
                     If comm.LV_Trb IsNot Nothing Then
                         pt.StartFigure()
-                        ' The neighbour riser heights here are scaled by m alone, while the bottom
-                        ' line uses dy.
-                        pt.AddLine(New Drawing.Point(px, basePnt.Y - comm.LV_Trb.AXE.H1.H * m), New Drawing.Point(px, basePnt.Y - comm.LV_Trb.AXE.base.H1.H * m))
+                        ' The neighbour riser heights here are scaled by dy, as the bottom
+                        ' line is.
+                        pt.AddLine(New Drawing.Point(px, basePnt.Y - comm.LV_Trb.AXE.H1.H * dy), New Drawing.Point(px, basePnt.Y - comm.LV_Trb.AXE.base.H1.H * dy))
                     End If
                     If comm.RV_Trb IsNot Nothing Then
                         pt.StartFigure()
-                        pt.AddLine(New Drawing.Point(px2, basePnt.Y - comm.RV_Trb.AXE.H1.H * m), New Drawing.Point(px2, basePnt.Y - comm.RV_Trb.AXE.base.H1.H * m))
+                        pt.AddLine(New Drawing.Point(px2, basePnt.Y - comm.RV_Trb.AXE.H1.H * dy), New Drawing.Point(px2, basePnt.Y - comm.RV_Trb.AXE.base.H1.H * dy))
                     End If
                 End If
 
