@@ -23,6 +23,8 @@ Partial Public Class Trassa
         Dim pColor = acad_convert_color(color)
         Dim pnz = New Pen(pColor, 2)
         Dim pnz2 = New Pen(pColor, 1)
+        Dim loGrPathL As GraphicsPath = Nothing
+        Try
 
         'Предварительная покраска
         Dim F_Color = color
@@ -60,7 +62,7 @@ Partial Public Class Trassa
 
                         End If
                     End If
-                    If t.TrbControl.ShowObj = "Да" And t.prFut.GetDF > 0 Then
+                    If t.TrbControl.ShowObj = "Да" AndAlso Not (t.prFut Is Nothing) AndAlso t.prFut.GetDF > 0 Then
                         t.TrbControl.Ctrb_Draw(gr, Trubs(i))
                     End If
                     'ПОКАЗ ТРОЙНИКОВ
@@ -97,7 +99,7 @@ Partial Public Class Trassa
                 t = Nothing
             Next
         End If
-        Dim loGrPathL As New GraphicsPath ' Для футляров
+        loGrPathL = New GraphicsPath ' Для футляров
 
         For i = 0 To Trubs.Count - 1
             Dim t As Communic = Trubs(i)
@@ -340,9 +342,9 @@ Partial Public Class Trassa
                 Dim rghP1 As New Point(CInt(rgh), CInt(H2))
 
                 loGrPathL.AddLine(lftP, rghP)
-                loGrPathL.AddLine(lftP, rghP)
-                loGrPathL.AddLine(lftP, rghP)
                 loGrPathL.AddLine(rghP, rghP1)
+                loGrPathL.AddLine(rghP1, lftP1)
+                loGrPathL.AddLine(lftP1, lftP)
                 SetPen(Fore_BW_Color, ProjectWithPen)
                 Draw_futlar(Trubs(i), _3dm, ZoomXM, SW, m, gr, basePnt, lft, rgh, RghColW, LftColW, global_BlackPen, False)
                 SetPen(pColorF, 1)
@@ -599,9 +601,11 @@ Partial Public Class Trassa
         ' Every segment's pipe outline collected in loGrPathL is stroked here in one call with
         ' pnz, so pnz must be solid again by this point.
         gr.DrawPath(pnz, loGrPathL)
-        loGrPathL.Dispose()
-        pnz.Dispose()
-        pnz2.Dispose()
+        Finally
+            If loGrPathL IsNot Nothing Then loGrPathL.Dispose()
+            pnz.Dispose()
+            pnz2.Dispose()
+        End Try
 
     End Sub
 
