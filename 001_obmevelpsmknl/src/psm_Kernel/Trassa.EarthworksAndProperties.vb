@@ -21,7 +21,7 @@ Partial Public Class Trassa
         Dim V1 As Double = pos._pos_vkreplenie.SR_H * LN * (pos.KREPL.Transh_Width / 1000) 'объем  в м3
 
         'объем всего песка, включая условный
-        Dim VPund As Integer = 0
+        Dim VPund As Double = 0.0
 
         Dim V2 As Double = 0.0 'объем грунта,кроме песка
 
@@ -85,8 +85,7 @@ Partial Public Class Trassa
         End If
         'среди высота
         If iCount > 0 Then
-            Dim v_d = pos.V_LOC
-            pos.SetV_LOC(v_d)
+            pos.KREPL.SetHsr(H_sum / iCount)
 
         End If
     End Sub
@@ -650,7 +649,7 @@ Partial Public Class Trassa
 
 
     ''' <summary>
-    ''' Начальная длина пикетирования
+    ''' Производительность сети газопровода
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
@@ -661,12 +660,13 @@ Partial Public Class Trassa
     <Description("Производительность сети газапровода, м.")>
     Public Property GasFlowHourly As Double
         Get
-            Return _dobavkaLEN
+            Return _gasFlowHourlyVal
         End Get
         Set(ByVal value As Double)
-            _dobavkaLEN = value
+            _gasFlowHourlyVal = value
         End Set
     End Property
+    Private _gasFlowHourlyVal As Double
     <Browsable(True)>
     <DisplayName("07 Начать пикет (указать в метрах)")>
     <Category(" Общие")>
@@ -688,7 +688,7 @@ Partial Public Class Trassa
                 If myTrassa IsNot Nothing Then
                     ' Reading this property rebuilds the "[length] name" text that the
                     ' Edit_DobavkaLEN setter parses back.
-                    _Edit_dobavkaLEN = "[" & Format(myTrassa.Get_Len_Full, 0.0) & "]" & " " & myTrassa.SolutionName
+                    _Edit_dobavkaLEN = "[" & Format(myTrassa.Get_Len_Full, "0.0") & "]" & " " & myTrassa.SolutionName
                 End If
             End If
             Return _startID

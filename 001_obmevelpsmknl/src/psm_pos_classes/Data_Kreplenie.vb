@@ -436,6 +436,13 @@ Namespace psm_pos_classes
             End Get
         End Property
 
+        ''' <summary>
+        ''' SR_H is read-only, so the mean depth is replaced only through this method.
+        ''' </summary>
+        Public Sub SetHsr(ByVal Hsr As Double)
+            _hsr = Hsr
+        End Sub
+
         <System.ComponentModel.DisplayName("14 Ширина, мм"),
             Description("Ширина траншеи, мм"),
             CategoryAttribute("Размеры")>
