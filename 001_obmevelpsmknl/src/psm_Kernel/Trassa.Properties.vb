@@ -69,9 +69,10 @@ Namespace psm_Kernel
                           ByVal activeDWGFile As String, ByVal index As String) As String
 
             Dim file As String
-            file = Format(Now.Year, "0000") & "_" & Format(Now.Month, "00") & _
-        "_" & Format(Now.Day, "00") & "_" & Format(Now.Hour, "00") & _
-        "_" & Format(Now.Minute, "00") & "_" & Format(Now.Second, "00")
+            Dim _dt As Date = Now
+            file = Format(_dt.Year, "0000") & "_" & Format(_dt.Month, "00") & _
+        "_" & Format(_dt.Day, "00") & "_" & Format(_dt.Hour, "00") & _
+        "_" & Format(_dt.Minute, "00") & "_" & Format(_dt.Second, "00")
             Dim PPATH As String
 
             PPATH = sys_SetPublicPath(LOCAL_ZAK, activeDWGFile)
@@ -612,6 +613,9 @@ Namespace psm_Kernel
                     Else
                         Dim _no = 1
                         SolName = "Ось сети " & _no
+                        Dim _found = True
+                        Do While _found
+                        _found = False
                         For Each aTrs As Trassa In PrTrasses
                             ' The trassa itself is skipped by axis ID, and names are compared
                             ' trimmed and case-insensitive.
@@ -619,11 +623,13 @@ Namespace psm_Kernel
                                 If SolName.Trim.ToUpper = aTrs.SolName.Trim.ToUpper Then
                                     _no += 1
                                     SolName = "Ось сети " & _no
+                                    _found = True
 
                                 End If
 
                             End If
                         Next
+                        Loop
                         Return SolName
                     End If
 
