@@ -590,6 +590,9 @@ DynamicPropertyFilter("IsGNB", "True"),
         ' exists.
         If Trubs.Count > 0 And index = -1 Then
             GNB_SET_CONTROLPNTS_FROM_TRUBS(True)
+            If Not Fmain_ Is Nothing Then
+                Fmain_.L_Spec.Visible = False
+            End If
         Else
 
             Dim ss As New arrPikets
