@@ -30,6 +30,7 @@ Partial Public Class Trassa
         If Not autocalc Then
             If Trubs.Count > 0 And index = -1 Then
                 GNB_SET_CONTROLPNTS_FROM_TRUBS(False)
+                If psm_acad_Global.Fmain_ IsNot Nothing Then psm_acad_Global.Fmain_.L_Spec.Visible = False
                 Return
             End If
         End If
@@ -57,7 +58,7 @@ Partial Public Class Trassa
             pnts.Add(startPik)
         End If
         isUp = False
-        If index <> -1 Then
+        If index >= 1 Then
             isUp = ControlSPnt(index).y > ControlSPnt(index - 1).y
         End If
         Trubs.Clear()
@@ -93,7 +94,7 @@ Partial Public Class Trassa
                 uklon -= direction * stepU
             End If
             startPik = cur
-            If cur.y >= endPik.y Or cur.x > fullLen Then
+            If cur.y >= endPik.y Or cur.x > endPik.x Then
                 Exit Do
             End If
         Loop
@@ -101,7 +102,7 @@ Partial Public Class Trassa
             Dim gbCount As Integer = CInt(CLng(fullLen - passed) \ CLng(WorkR))
             If isUp Then gbCount = 0
             Dim dHsum As Double = 0
-            Dim shiftX As Integer
+            Dim shiftX As Double
             If gbCount > 0 Then
                 If turnPik Is Nothing Then
                     Try
@@ -122,7 +123,7 @@ Partial Public Class Trassa
                 Next
             End If
             shiftX = 0
-            If gbCount > 0 Then shiftX = CInt(gbCount * WorkR)
+            If gbCount > 0 Then shiftX = gbCount * WorkR
             For j As Integer = 0 To backPnts.Count - 1
                 pnts.Add(New piket(backPnts(j).x + shiftX, backPnts(j).y + dHsum, Nothing, Nothing, Nothing, Nothing, "", False))
             Next
@@ -338,7 +339,7 @@ Partial Public Class Trassa
                 If i = Trubs.Count - 1 Then
                     Trubs(i).RColVis = Vis(i + 1)
                 Else
-                    Trubs(i).RColVis = Vis(i)
+                    Trubs(i).RColVis = Vis(i + 1)
                 End If
             Catch ex As Exception
             End Try
@@ -372,10 +373,11 @@ Partial Public Class Trassa
     Public Sub Trassa_To_Bin(fn As String)
         Try
             Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            Using fs As New FileStream(fn, FileMode.OpenOrCreate)
+            Using fs As New FileStream(fn, FileMode.Create)
                 formatter.Serialize(fs, Me)
             End Using
         Catch ex As Exception
+            MsgBox("Сериализация объекта трассы " & vbCrLf & ex.Message, MsgBoxStyle.OkOnly)
         End Try
     End Sub
 
@@ -553,7 +555,7 @@ Partial Public Class Trassa
                                 End If
                             End If
                         Next
-                        If connected Then result.Add(trs)
+                        If connected And Not result.Contains(trs) Then result.Add(trs)
                     End If
                 End If
             Next
