@@ -140,9 +140,9 @@ Namespace psm_Kernel
                     IO.File.WriteAllText(xmlFileName, XmlToString_Trassa(), System.Text.Encoding.GetEncoding(1251))
                 End If
             Catch ex As Exception
-                ' Write errors are swallowed. A message appears only when ForTets is "Да", so
-                ' callers cannot tell that a save failed.
-                If psmSettings.ForTets = "Да" Then psm_Msg_Box("Ошибка записи данных в файл " & xmlFileName & "." & vbCrLf & ex.Message, vbOKOnly, "ПС Профиль")
+                ' Write errors are reported to the user with a message and are not passed on to
+                ' callers.
+                psm_Msg_Box("Ошибка записи данных в файл " & xmlFileName & "." & vbCrLf & ex.Message, vbOKOnly, "ПС Профиль")
             End Try
         End Sub
 
@@ -390,7 +390,7 @@ Namespace psm_Kernel
                 For Each hsStk As Stack In psm_Global.psm_Vars.PrEditHistoryTrubs
                     Dim r As IEnumerator = hsStk.GetEnumerator
                     r.Reset()
-                    r.MoveNext()
+                    If Not r.MoveNext() Then Continue For
                     Dim tr1 As Trassa = StringToTrs(r.Current)
                     If tr1.AXE.ID = AXE.ID Then Return hsStk
                 Next
@@ -408,7 +408,7 @@ Namespace psm_Kernel
                     For ind As Integer = 0 To .Count - 1
                         Dim r As IEnumerator = .Item(ind).GetEnumerator
                         r.Reset()
-                        r.MoveNext()
+                        If Not r.MoveNext() Then Continue For
                         Dim tr1 As Trassa = StringToTrs(r.Current)
                         If tr1.AXE.ID = AXE.ID Then
                             .Item(ind).Clear()
@@ -424,7 +424,7 @@ Namespace psm_Kernel
                 For Each hsStk As Stack In psm_Global.psm_Vars.PrEditRedoHistory
                     Dim r As IEnumerator = hsStk.GetEnumerator
                     r.Reset()
-                    r.MoveNext()
+                    If Not r.MoveNext() Then Continue For
                     Dim tr1 As Trassa = StringToTrs(r.Current)
                     If tr1.AXE.ID = AXE.ID Then
                         hsStk.Clear()
@@ -441,7 +441,7 @@ Namespace psm_Kernel
                 For Each hsStk As Stack In psm_Global.psm_Vars.PrEditRedoHistory
                     Dim r As IEnumerator = hsStk.GetEnumerator
                     r.Reset()
-                    r.MoveNext()
+                    If Not r.MoveNext() Then Continue For
                     Dim tr1 As Trassa = StringToTrs(r.Current)
                     If tr1.AXE.ID = AXE.ID Then Return hsStk
                 Next
