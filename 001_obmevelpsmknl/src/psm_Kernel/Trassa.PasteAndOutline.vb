@@ -66,7 +66,7 @@ Namespace psm_Kernel
                         With Trubs(i)
                             If TypeComm = "Теплосеть" Then
                                 .prSecSt = c11.prSecSt
-                                .prSecEn = c11.prSecSt
+                                .prSecEn = c11.prSecEn
                             End If
                             If Me.isBlockKabKanaliz() Then
 
