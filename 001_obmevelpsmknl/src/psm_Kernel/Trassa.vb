@@ -321,7 +321,7 @@ Namespace psm_Kernel
                                                             ' Only project networks get a red-profile line.
                                                             ' Segment i is paired with Trubs(i), the same index
                                                             ' pairing used in COMM_COPY_RED_ZEM_TO_TRUBS.
-                                                            If Comm2.CStatus = psm_constants.CStatus.Проектируемая Then
+                                                            If Comm2.CStatus = psm_constants.CStatus.Проектируемая AndAlso i < Trubs.Count Then
                                                                 Dim Trs_ = Trubs(i)
                                                                 If Not Trs_ Is Nothing Then
                                                                     If Not Trs_.AXE.RedProfLines Is Nothing Then
