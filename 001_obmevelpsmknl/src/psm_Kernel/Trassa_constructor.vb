@@ -135,7 +135,7 @@ Namespace psm_Kernel
             For Each Element As Vallevo_Izdelie In cd.Materials
                 n_iter += 1
                 'åñëè ýòî ïåðèôåðèéíàÿ ïëèòà, òî âû÷åìñÿ åå øèðèíó
-                If Element.Forma = 5 AndAlso nachaloMetPerekr Then z -= Element.Gabarit.Y / 1000
+                If Element.Forma = 5 AndAlso nachaloMetPerekr Then z -= Element.Gabarit.Y / 1000 * kf_y
 
                 ' Forma 6 and 8 are drawn as a U with a 0.2 floor. z is lowered by the floor
                 ' first, so the net rise is the height minus 0.2.
