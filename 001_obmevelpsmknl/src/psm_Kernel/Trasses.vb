@@ -199,6 +199,7 @@ Public Class Trasses
 
     Public Function Send_To_Loacal_Server(ByVal fn As String) As Boolean
         Dim strzip = To_ZIP()
+        If strzip Is Nothing Then Return False
         Try
             IO.File.WriteAllText(fn, strzip)
         Catch ex As Exception
@@ -278,7 +279,7 @@ Public Class Trasses
     ''' Returns the first route with that axis id, or Nothing when none matches.
     ''' </summary>
     Public Function FindById(ByVal id As String) As Trassa
-        Dim query = From Trassa In Me Where Trassa.AXE.ID = id
+        Dim query = From Trassa In Me Where Trassa.AXE IsNot Nothing AndAlso Trassa.AXE.ID = id
         Try
             Return query(0)
         Catch ex As Exception
