@@ -724,7 +724,7 @@ Namespace psm_Kernel
             Set(ByVal value As Boolean)
                 ' Setting, even to False, creates a default projected manhole when none exists.
                 If (dtColLeft Is Nothing) Then
-                    dtColLeft = New DataColdec(-1, "Проектируемый", 0, 1500, Me, Nothing, AXE.base.Name, "")
+                    dtColLeft = New DataColdec(-1, "Проектируемый", 0, 1500, GetPrevTrb(1), Me, AXE.Name, "")
                 End If
                 _LeftColVisible = value
             End Set
@@ -760,7 +760,7 @@ Namespace psm_Kernel
             End Get
             Set(ByVal value As Boolean)
                 If (dtColRight Is Nothing) Then
-                    dtColRight = New DataColdec(-1, "Проектируемый", 0, 1500, GetPrevTrb(1), Me, AXE.Name, "")
+                    dtColRight = New DataColdec(-1, "Проектируемый", 0, 1500, Me, Nothing, AXE.base.Name, "")
                 End If
                 ' The setter writes the flag to both this segment and the next one to keep the two
                 ' views in step.
