@@ -630,6 +630,7 @@ DynamicPropertyFilter("isRECT_OR_TEL", "True")>
             If index = 0 Then Return 0
             Dim DY As Double = Me.Item(index).y - Me.Item(index - 1).y
             Dim DX As Double = Me.Item(index).x - Me.Item(index - 1).x
+            If DX = 0 Then Return 0
             Try
                 Return DY / DX * 100
             Catch ex As Exception
