@@ -125,7 +125,8 @@ Namespace psm_Kernel
             End Get
         End Property
         ''' <summary>
-        ''' The walk never makes the last point Current, so that point is moved through Lastbase.
+        ''' MoveNext returns False on the last point, so that point is moved after the walk, through
+        ''' Current.
         ''' </summary>
         Sub piketDY(ByVal DY As Double)
             Me.Reset()
@@ -134,8 +135,8 @@ Namespace psm_Kernel
                 PrevP = Me.Current
                 PrevP.y += DY
             End While
-            If Me.Lastbase IsNot Nothing Then
-                PrevP = Me.Lastbase
+            If Me.Current IsNot Nothing Then
+                PrevP = Me.Current
                 PrevP.y += DY
             End If
         End Sub
@@ -1100,8 +1101,8 @@ Namespace psm_Kernel
 
 
         Function Intersect_Rect(ByVal rect As piket) As Boolean
-            Dim rect1 As Drawing.Rectangle = New Drawing.Rectangle(Me.x, Me.y, Me.base.x, Me.base.y)
-            Dim rect2 As Drawing.Rectangle = New Drawing.Rectangle(rect.x, rect.y, rect.base.x, rect.base.y)
+            Dim rect1 As Drawing.RectangleF = New Drawing.RectangleF(CSng(Me.x), CSng(Me.y), CSng(Me.base.x - Me.x), CSng(Me.base.y - Me.y))
+            Dim rect2 As Drawing.RectangleF = New Drawing.RectangleF(CSng(rect.x), CSng(rect.y), CSng(rect.base.x - rect.x), CSng(rect.base.y - rect.y))
             Intersect_Rect = rect1.IntersectsWith(rect2)
         End Function
         Function Rect_UnionLine(ByVal Ln As piket) As Boolean
@@ -1182,7 +1183,7 @@ Namespace psm_Kernel
             Dim p1 As piket = Nothing
             Dim p2 As piket = Nothing
             Dim p3 As piket = Nothing
-            Me.Set3Pnt(p1, p2, p3)
+            Me.Set3Pnt(p1, p2, p3, True)
             If Not Me.isLine Then
                 Dim p12Check As Boolean = ((p.x - p1.x) * (p2.y - p1.y) - (p.y - p1.y) * (p2.x - p1.x) > 0)
                 Dim p23Check As Boolean = ((p.x - p2.x) * (p3.y - p2.y) - (p.y - p2.y) * (p3.x - p2.x) > 0)
@@ -1254,6 +1255,7 @@ Namespace psm_Kernel
             l.Add(New piket(x + w * Math.Cos(alfa - Math.PI / 2), y + w * Math.Sin(alfa - Math.PI / 2)))
             l.Add(New piket(base.x + w * Math.Cos(alfa - Math.PI / 2), base.y + w * Math.Sin(alfa - Math.PI / 2)))
             l.Add(New piket(base.x + w * Math.Cos(alfa + Math.PI / 2), base.y + w * Math.Sin(alfa + Math.PI / 2)))
+            l.Add(New piket(l.x, l.y))
             If l.InPolygon(p.x, p.y) Then
                 retv = l
                 Return True
@@ -1451,7 +1453,7 @@ Namespace psm_Kernel
 
         End Function
         ''' <summary>
-        ''' Returns Nothing if serialising or the file write fails.
+        ''' Returns Nothing if serialising fails.
         ''' </summary>
         Function XmlToString_Piket() As String
             Try
@@ -1462,7 +1464,10 @@ Namespace psm_Kernel
 
                 writer.Serialize(stringWriter, Me)
 
-                System.IO.File.WriteAllText("c:\work\pitet_example.txt", sb.ToString, System.Text.Encoding.GetEncoding(1251))
+                Try
+                    System.IO.File.WriteAllText("c:\work\pitet_example.txt", sb.ToString, System.Text.Encoding.GetEncoding(1251))
+                Catch
+                End Try
 
                 Return sb.ToString
             Catch ex As Exception
