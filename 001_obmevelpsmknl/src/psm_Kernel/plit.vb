@@ -60,6 +60,7 @@ Namespace psm_Kernel
                 Return StdVal_ToString(_LX, "##0.00")
             End Get
             Set(ByVal Value As String)
+                Dim hh As Double = _LX
                 ' LZ is the same field as _LX, so this briefly stores the sign -1 or 1 in _LX.
                 ' CDbl throws on text that is not a number before anything is stored.
                 If CDbl(Value) < 0 Then LZ = -1 Else LZ = 1
@@ -68,7 +69,6 @@ Namespace psm_Kernel
                 If INIT_LOAD Then
                     StdVal_SetHval(Value, _LX, True, True)
                 Else
-                    Dim hh As Double = _LX
                     StdVal_SetHval(Value, _LX, True, True)
                     ' A negative left offset reaches back into the previous section. It is kept
                     ' only if that section exists, its slope matches this one when both are
@@ -101,11 +101,11 @@ Namespace psm_Kernel
                 Return StdVal_ToString(_RX, "##0.00")
             End Get
             Set(ByVal Value As String)
+                Dim hh As Double = _RX
                 If CDbl(Value) < 0 Then RZ = -1 Else RZ = 1
                 If INIT_LOAD Then
                     StdVal_SetHval(Value, _RX, True, True)
                 Else
-                    Dim hh As Double = _RX
                     StdVal_SetHval(Value, _RX, True, True)
                     ' This mirrors the left edge. A negative right offset reaches into the next
                     ' section under the same slope and length rules.
