@@ -86,10 +86,12 @@ Public Class ESKD_LIST
 
             ' The outer frame is the sheet size scaled by m; Rectangle takes integers, so scaled
             ' sizes are rounded.
-            gr.DrawRectangle(New Pen(Brushes.Black, 2), New Rectangle(pos.x, pos.y, forsize.x * m, forsize.y * m))
-            ' The title block is 185 × 55 sheet units, placed so its right and bottom edges meet
-            ' the frame's. With the 297 × 210 sheet and m = 1 it starts at offset (112, 155).
-            gr.DrawRectangle(New Pen(Brushes.Black, 2), New Rectangle(pos.x + (forsize.x - 185) * m, pos.y + (forsize.y - 55) * m, 185 * m, 55 * m))
+            Using framePen As New Pen(Brushes.Black, 2)
+                gr.DrawRectangle(framePen, New Rectangle(pos.x, pos.y, forsize.x * m, forsize.y * m))
+                ' The title block is 185 × 55 sheet units, placed so its right and bottom edges meet
+                ' the frame's. With the 297 × 210 sheet and m = 1 it starts at offset (112, 155).
+                gr.DrawRectangle(framePen, New Rectangle(pos.x + (forsize.x - 185) * m, pos.y + (forsize.y - 55) * m, 185 * m, 55 * m))
+            End Using
         Catch ex As Exception
 
         End Try
