@@ -148,8 +148,8 @@ Namespace psm_Kernel
         ''' Создает новый объект согласно заданному типу
         ''' </summary>
         Public Sub New(ByVal _Name As String, ByVal aopH As Integer, ByVal aopL As Integer, _subType As String)
-            ' AXE and MyTruba stay Nothing with this constructor, so FindById stops with Nothing
-            ' on reaching such an item.
+            ' AXE and MyTruba stay Nothing with this constructor, so FindById skips such an
+            ' item.
             _opH = aopH
             _opL = aopL
             _TypeObj = _Name
@@ -449,9 +449,8 @@ Namespace psm_Kernel
         End Property
         Public Function FindById(ByVal id As String) As ObjPoverh
             ' The query is late-bound and lazy, so it only runs inside ElementAt. An item whose
-            ' AXE is Nothing throws there, and the catch returns Nothing even if a later item
-            ' matches. With several matches, the first in list order wins.
-            Dim resultQ = From ObjPoverh In Me.Cast(Of Object)() Where ObjPoverh.AXE.ID = id
+            ' AXE is Nothing is skipped. With several matches, the first in list order wins.
+            Dim resultQ = From ObjPoverh In Me.Cast(Of Object)() Where ObjPoverh.AXE IsNot Nothing AndAlso ObjPoverh.AXE.ID = id
             Try
                 Return resultQ.ElementAt(0)
             Catch ex As Exception
