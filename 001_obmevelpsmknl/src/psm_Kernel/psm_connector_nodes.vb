@@ -10,14 +10,14 @@ Public Module psm_connector_nodes
             fl = True
         Else
             ' Elevation is h1 plus sw/1000, e.g. 102.35 + 250/1000 = 102.6.
-            Dim oh As Double = Math.Round(t.AXE.h1.H + t.sw / 1000, rnd_I)
+            Dim oh As Double = Math.Round(t.AXE.h1.H + t.sw / 1000, 2)
             Dim ic As New InfoConn(oh, t.GetProjectDia(False), rnd_I)
             info.Add(ic)
         End If
         Dim ot As Communic = col._LeftTrb
         If Not ot Is Nothing Then
             ' The left pipe reaches the node at its end, so its base height is used.
-            Dim bl As Double = Math.Round(ot.AXE.base.h1.H + ot.sw / 1000, rnd_I)
+            Dim bl As Double = Math.Round(ot.AXE.base.h1.H + ot.sw / 1000, 2)
             Dim ic As New InfoConn(bl, ot.GetProjectDia(False), rnd_I)
             info.Add(ic)
         End If
