@@ -280,14 +280,14 @@ Namespace psm_Kernel
                     If psm_function_system.StdVal_SetHval(value, EditObj.cVerh, True, True) Then
                         ' For a custom well the bottom stays put and the height follows the new
                         ' top. For a catalogue well the height is kept and the bottom moves with
-                        ' the top. Example: top 100.50 with cH 2000 gives bottom 98.50.
+                        ' the top. Example: top 100.50 with cH 2000 and slab 200 gives bottom 98.30.
                         If EditObj.IsCustomVallevo() Then
                             EditObj.cH = CInt(CDbl((value - EditObj.cDno)) * 1000)
                             ' Neck depth is ground level minus top, in mm. Example: ground 101.00,
                             ' top 100.50 gives 500.
                             EditObj.Hgorlovina = CInt((EditObj.Hzem0.H1.H - value) * CDbl(1000))
                         Else
-                            EditObj.cDno = value - EditObj.cH / 1000
+                            EditObj.cDno = value - (EditObj.cH + EditObj.HPlit) / 1000
                             EditObj.cZazor = CInt(((EditObj.Ymin() - EditObj.cDno) * 1000))
                             EditObj.Hgorlovina = CInt((EditObj.Hzem0.H1.H - value) * CDbl(1000))
                         End If
