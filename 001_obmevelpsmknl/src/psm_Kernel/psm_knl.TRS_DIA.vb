@@ -149,7 +149,7 @@ Public Class CustomCollection
                 ' Each term is rounded to two decimals before the addition, for example 10.004 +
                 ' 5.004 gives 15, not 15.01. The result has no fixed decimals, so it shows "15"
                 ' and not "15.00".
-                Return (CDbl((Format(LEN_001, "#.00"))) + CDbl(Format(LEN_002, "#.00"))).ToString
+                Return (CDbl((Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll(""), "#.00"))) + CDbl(Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll(""), "#.00"))).ToString
 
             Catch
                 Return "Ошибка"
