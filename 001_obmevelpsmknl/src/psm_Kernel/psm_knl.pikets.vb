@@ -124,7 +124,7 @@ Namespace psm_Kernel
     ''' <returns>Строка данных в формате XML</returns>
     ''' <remarks></remarks>
     Public Function XmlToString() As String
-        Dim ser As New XmlSerializer(GetType(arrPikets))
+        Dim ser As New XmlSerializer(GetType(Pikets))
         Dim sb As New StringBuilder
         ' Invariant culture keeps numbers in the XML independent of the user's regional settings.
         Dim writer As New IO.StringWriter(sb, System.Globalization.CultureInfo.InvariantCulture)
