@@ -653,7 +653,7 @@ Namespace psm_Kernel
 
             ' Loc_X is in metres and the bounds are in mm. With LX = RX = 500, LR = RR = 0 and DX
             ' = 50, only 0.5 < Loc_X < 49.5 is true. Both ends are exclusive.
-            Return Loc_X > (Me.LX + LR) / 1000 And Loc_X < DX - (Me.RX - RR) / 1000
+            Return Loc_X > (Me.LX + LR) / 1000 And Loc_X < DX - (Me.RX + RR) / 1000
         End Function
 
         Public Function StdTrubaString() As String
