@@ -154,6 +154,9 @@ Partial Public Class functions
                 End If
             End If
         Next
+        If be_stroka_2 <> "" Then
+            psm_function_system.psm_Msg_Box(STR_FIND + be_stroka + be_stroka_2, MsgBoxStyle.OkOnly, "ПС Профиль")
+        End If
     End Sub
     ''' <summary>
     ''' Returns False without allocating when the max corner lies below the min corner, which is
