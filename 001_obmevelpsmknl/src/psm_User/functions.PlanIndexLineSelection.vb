@@ -143,7 +143,7 @@ Public Shared Function SelectAnyCommForLine(ByVal Line As piket,
                             If (targcmm.Item(k).FL_IS_REMOTE Or ResComm(l).FL_IS_REMOTE) Then Exit For
 
                             Dim cmmID As String = ResComm(l).AXE.ID
-                            flAddCmm = (CommId <> cmmID And psm_acad_Global.ObjAcCmd.COMM_ACAD_PRIMITIVE_ISEXIST(cmmID))
+                            flAddCmm = (CommId <> cmmID Or Not psm_acad_Global.ObjAcCmd.COMM_ACAD_PRIMITIVE_ISEXIST(cmmID))
                             If Not flAddCmm Then Exit For
                         Next
                     Else
@@ -248,7 +248,7 @@ Public Shared Function SelectTrgsForLine(ByVal Line As piket,
                                 flAddTrg = (trgID <> ResTrgs(l).ID_trg)
 
                             Else
-                                flAddTrg = (trgID <> ResTrgs(l).ID_trg) And psm_acad_Global.ObjAcCmd.COMM_ACAD_PRIMITIVE_ISEXIST(ResTrgs(l).ID_trg)
+                                flAddTrg = (trgID <> ResTrgs(l).ID_trg) Or Not psm_acad_Global.ObjAcCmd.COMM_ACAD_PRIMITIVE_ISEXIST(ResTrgs(l).ID_trg)
 
                             End If
                             If Not flAddTrg Then Exit For
@@ -356,6 +356,11 @@ Public Shared Function GetTrgsSosedTrg(ByVal Trg As piket) As arrPikets
                                            iEnd.y - psm_Vars.indexRange.y,
                                            Nothing, Nothing, Nothing, Nothing, "", False),
                                  Nothing, "", False)
+
+    TrgStartRect.x = Math.Max(TrgStartRect.x, 0)
+    TrgStartRect.y = Math.Max(TrgStartRect.y, 0)
+    TrgStartRect.base.x = Math.Min(TrgStartRect.base.x, UBound(psm_Vars.LocalRange, 1))
+    TrgStartRect.base.y = Math.Min(TrgStartRect.base.y, UBound(psm_Vars.LocalRange, 2))
 
     For i As Integer = TrgStartRect.x To TrgStartRect.base.x
         For j As Integer = TrgStartRect.y To TrgStartRect.base.y
