@@ -19,7 +19,7 @@ Namespace psm_User
             Dim p As New piket(p1.x - psm_Vars.indexRange.x, p1.y - psm_Vars.indexRange.y, , , New piket(p2.x - psm_Vars.indexRange.x, p2.y - psm_Vars.indexRange.y))
 
             For i As Integer = p.x - 1 To p.base.x + 1
-                For j As Integer = p.y + 1 To p.base.y + 1
+                For j As Integer = p.y - 1 To p.base.y + 1
                     ' Cells outside LocalRange throw and are skipped. A triangle stored in several
                     ' cells is added once per cell.
                     Try
@@ -163,11 +163,11 @@ Namespace psm_User
             ' Each edge is tied to a shared vertex index: edge trg-base to c, base-base.base to a,
             ' and base.base-trg to b. The vertex paired with the chosen crossing is flagged
             ' FlRemove.
-            If Not crPnt1 Is Nothing And Not crPnt2 Is Nothing Then
+            If Not crPnt1(0) Is Nothing And Not crPnt2(0) Is Nothing Then
                 RemovePnt(SelectPntFrom2Pnt(ln, crPnt1(0), crPnt2(0), Res, c, a))
-            ElseIf Not crPnt2 Is Nothing And Not crPnt3 Is Nothing Then
+            ElseIf Not crPnt2(0) Is Nothing And Not crPnt3(0) Is Nothing Then
                 RemovePnt(SelectPntFrom2Pnt(ln, crPnt2(0), crPnt3(0), Res, a, b))
-            ElseIf Not crPnt3 Is Nothing And Not crPnt1 Is Nothing Then
+            ElseIf Not crPnt3(0) Is Nothing And Not crPnt1(0) Is Nothing Then
                 RemovePnt(SelectPntFrom2Pnt(ln, crPnt3(0), crPnt1(0), Res, b, c))
             Else
                 If Res Is Nothing Then
@@ -369,6 +369,7 @@ Namespace psm_User
                             Is_replaceFromEnd_16 += 1
                             Is_Strt = False
                             f = -1
+                            s = -1
                         End If
 
                     Next
@@ -494,7 +495,7 @@ Namespace psm_User
 
             For i = 0 To col.Count - 1
                 If i = 0 Then
-                    pnts(2 * i + 1) = New piket(col(i).AXE.x, 0, col(i).AXE.base.H1)
+                    pnts(2 * i + 1) = New piket(col(i).AXE.base.x, 0, col(i).AXE.base.H1)
                 End If
 
                 ' For a middle pipe, a missing start borrows the previous pipe's end and a missing
