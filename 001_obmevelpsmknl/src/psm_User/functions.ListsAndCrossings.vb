@@ -113,7 +113,7 @@ Namespace psm_User
                 Catch ex As Exception
                 End Try
             End If
-            str = _default
+            str.InsertRange(0, _default)
         End Sub
 
         Public Shared Sub LOAD_MASY(ByRef str As List(Of String))
@@ -268,7 +268,7 @@ Namespace psm_User
             ' filled.
             For k As Integer = 0 To hist_val1.Length - 1
                 Dim v1 As Double = hist_val1(k)
-                Dim v2 As Double = hist_val2(k)
+                Dim v2 As Double = hist_val2(Math.Min(k, hist_val2.Length - 1))
                 If p IsNot Nothing Then
                     For i As Integer = 0 To p.Count - 1
                         Dim lens As Kernel.piket = getLens(p1, p2, p, i) ' розподіляємо відстань й нанесеням на неї значення попереднього й нового угыл поля
