@@ -185,6 +185,7 @@ Partial Public Class functions
                             ' If the angle cannot be computed, angG stays 0 and the markers are
                             ' drawn as for a segment along X.
                             angG = PSM_COMM_GET_ANGEL(pk1, pk2)
+                            If planG.base.y > planG.y Then angG = -angG
                         Catch ex As Exception
 
                         End Try
@@ -415,7 +416,7 @@ Partial Public Class functions
             End While
 
 
-            If lastpik IsNot Nothing Then pks.Add(.AXE.Current)
+            If lastpik IsNot Nothing Then pks.Add(lastpik)
         End With
         Return pks
     End Function
@@ -624,7 +625,7 @@ Partial Public Class functions
                 End If
 
                 Dim NewRes As String = pkBuv & CType(pk, String) & pointString & txMetr
-                If psm_Vars.psmSettings.Oforml_piket_index = "Перед выражением ПК" Then
+                If psm_Vars.psmSettings IsNot Nothing AndAlso psm_Vars.psmSettings.Oforml_piket_index = "Перед выражением ПК" Then
                     NewRes = pointString & pkBuv & CType(pk, String) & txMetr
                 End If
 
