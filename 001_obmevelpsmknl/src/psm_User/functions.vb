@@ -317,7 +317,7 @@ Namespace psm_User
                 Dim CorectInd As Integer = 0
                 If count Mod 2 <> 0 Then
                     centerCpx = 0
-                    arr(centrind + 1).x = trs.FreeRects(indFree).x
+                    If indFree <> -1 Then arr(centrind + 1).x = trs.FreeRects(indFree).x
                     indStart = centrind + 2
                     CorectInd = 1
                 End If
@@ -577,7 +577,7 @@ Namespace psm_User
                                             End If
                                             If Kind2 = locus.Length - 2 And StBokInd = LRSel.Count - 1 Then
                                                 '=================
-                                                If (Numblock + 1 < Locs.Count - 1) Then
+                                                If (Numblock + 1 < Locs.Count) Then
 
                                                     Try
                                                         Dim NextLocus As piket() = Locs(Numblock + 1)
@@ -590,8 +590,8 @@ Namespace psm_User
                                                                 Dim lt1 As Double = GetLenText(rightnextLine, g)
                                                                 Dim lt2 As Double = GetLenText(rightLine, g)
 
-                                                                If lt1 < lt1 Or (lt1 + LeftLine.offData.offY > lt2) Then
-                                                                    rightnextLine.offData.offY = (lt1 + rightLine.offData.offY - lt2)
+                                                                If lt1 < lt2 Or (lt2 + rightLine.offData.offY > lt1) Then
+                                                                    rightnextLine.offData.offY = (lt2 + rightLine.offData.offY - lt1)
                                                                 End If
                                                             End If
                                                         End If
