@@ -54,8 +54,8 @@ Namespace psm_pos_classes
         ''' </summary>
         Private Const MIN_DX As Integer = 700
         Private _WT As Integer
-        Private _LDX As Integer
-        Private _RDX As Integer
+        Private _LDX As Integer = -1
+        Private _RDX As Integer = -1
         Private _H_dob As Double
         Private _kT_izvl As Integer
 
