@@ -41,6 +41,7 @@ Namespace psm_pos_classes
 
         Public Sub New(ByVal _data_uch As Data_Kreplenie)
             Me.data_uch = _data_uch
+            Me._data = _data_uch
         End Sub
 
         <Browsable(False)>
