@@ -15,6 +15,7 @@ Public Class psm_pos_function
         If Not CreateLocalUsh(trs, 2, res_addlen) Then Return False
         ' An empty list makes this index throw.
         Dim cpos = res_addlen(0)
+        If res_addlen.Count = 1 Then us.Add(cpos)
 
         For i As Integer = 1 To res_addlen.Count - 1
             If cpos.CriteriaPOS(res_addlen(i), trs) Then
@@ -78,12 +79,13 @@ Public Class psm_pos_function
 
                     ' A cross-section change closes the section at tt.AXE.base.x, and sampling
                     ' resumes past that point.
-                    If Not secTmp.Equals(sec) Then
+                    If num > 0 AndAlso Not secTmp.Equals(sec) Then
                         x2 = tt.AXE.base.x
                         res.Add(New LocalPOS(summ / num, tt, x1, x2))
                         i = x2 + Ls
                         num = 0
                         tr = tt
+                        secTmp = sec
                         summ = 0
                         Flag = False
                         x1 = x2
