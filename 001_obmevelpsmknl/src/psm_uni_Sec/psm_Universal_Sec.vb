@@ -67,22 +67,23 @@ Public Class psm_Universal_Sec
         Dim d2 As String = strb(0).EDIT_DIAMETR
         Dim CountTrb As Integer = 1
 
-        ' Equal consecutive diameters are grouped. Reading past the last pipe throws, and that
-        ' exception ends the loop.
+        ' Equal consecutive diameters are grouped, and the last group is added after the loop.
         For i = 1 To uTCount - 1
             If d1 = strb(i).EDIT_DIAMETR And d2 = strb(i).EDIT_DIAMETR Then
                 CountTrb += 1
             Else
-                s = s & CountTrb.ToString & "Дн" & d1 & strb(i).EDIT_DIAMETR & "; "
-                CountTrb = 0
+                s = s & CountTrb.ToString & "Дн" & d1 & "; "
+                CountTrb = 1
 
                 Try
-                    d1 = strb(i + 1).EDIT_DIAMETR
+                    d1 = strb(i).EDIT_DIAMETR
+                    d2 = strb(i).EDIT_DIAMETR
                 Catch ex As Exception
                     Exit For
                 End Try
             End If
         Next
+        s = s & CountTrb.ToString & "Дн" & d1 & "; "
         Return s
     End Function
     ''' <summary>
@@ -117,9 +118,9 @@ Public Class psm_Universal_Sec
             Dim strb = .GetArrayTrub
             Dim dmax As Double = 0
             Dim SsredTrb As Double = 0
-            ' This starts at index 1, so the pipe at index 0 adds nothing to SsredTrb or dmax.
+            ' Every pipe adds to SsredTrb and dmax.
             ' Despite its name, dmax holds the largest radius in metres.
-            For i = 1 To .uTCount - 1
+            For i = 0 To .uTCount - 1
                 Dim rtr = strb(i).trbD() / 2000
                 SsredTrb += Math.PI * rtr * rtr
                 dmax = Math.Max(dmax, rtr)
@@ -450,7 +451,7 @@ Public Class psm_Universal_Sec
             yvpr = yvpr / 1000
         ElseIf Log_AnyKanal And (Not GKanal.isVisInW) Then
             Try
-                xvpr = strb(uTCount - 1).gCentr.x + strb(uTCount - 1).DIST_AXE.Right / 1000 + xniz
+                xvpr = strb(uTCount - 1).gCentr.x / 1000 + strb(uTCount - 1).DIST_AXE.Right / 1000 + xniz
             Catch
                 For i = 0 To strb.Length - 1
                     xvpr += strb(i).DIST_AXE.Right / 1000
@@ -470,7 +471,7 @@ Public Class psm_Universal_Sec
             Dim alf = Math.PI * StenUgol / 180
             xniz = yvpr * Math.Cos(alf)
             Try
-                xvpr = strb(uTCount - 1).gCentr.x + strb(uTCount - 1).DIST_AXE.Right / 1000 + xniz
+                xvpr = strb(uTCount - 1).gCentr.x / 1000 + strb(uTCount - 1).DIST_AXE.Right / 1000 + xniz
             Catch
                 For i = 0 To strb.Length - 1
                     xvpr += strb(i).DIST_AXE.Right / 1000
@@ -752,10 +753,9 @@ Public Class psm_Universal_Sec
             Return _secType
         End Get
         Set(ByVal Value As String)
-            ' Every pipe's DIST is reset here, so anything that assigns SecType after the pipes
-            ' have been set loses their custom distances. That includes property-by-property
-            ' loading. Exceptions are swallowed, and the type stays changed even if the pipe
-            ' update fails.
+            ' The defaults written into each pipe's DIST below do not stay: UpdateDist rebuilds
+            ' DIST from DIST_AXE at once, so the pipes keep the distances their axis values hold.
+            ' Exceptions are swallowed, and the type stays changed even if the pipe update fails.
             _secType = Value
             Try
                 If Value = "на поверхности на ФБС." Then
@@ -859,14 +859,14 @@ Public Class psm_Universal_Sec
         Return lins
     End Function
     ''' <summary>
-    ''' MaxD stores the array index of the widest pipe, and _Tcount - index turns it back into a
+    ''' MaxD stores the array index of the widest pipe, and uTCount - index turns it back into a
     ''' pipe number. For example, with 3 pipes and the widest at index 0 (Truba3), the result is 3.
-    ''' If _Tcount is empty, CInt throws and the result is 1.
+    ''' If _Tcount is empty, uTCount reads as 1 and the result is 1.
     ''' </summary>
     Public Function Get_DEFAULT_NumberTrubMAXD() As Integer
         Me.MaxD()
         Try
-            Return CInt(Me._Tcount) - TrubIndexMaxD
+            Return CInt(Me.uTCount) - TrubIndexMaxD
         Catch ex As Exception
             Return 1
         End Try
@@ -1194,7 +1194,7 @@ Public Class psm_Universal_Sec
         ' A monolithic base lowers the bottom by its own height. In soil it also lowers the bottom
         ' by the bedding Fniz.
         Dim mnh = Me.Osnovanie.hmonolit / 1000
-        If mnh > 0 Then
+        If mnh > 0 AndAlso Not result Is Nothing Then
             If psm_function_system.Str_FindSubStr(Me.SecType, "в грунте", True) Then
                 result.H1.H -= Me.Fniz / 1000
             End If
