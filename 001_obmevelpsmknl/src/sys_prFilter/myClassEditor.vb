@@ -100,7 +100,8 @@ Public Class myClassEditor
                     If Fmain_ IsNot Nothing Then Fmain_.PropObj.SelectedObject = psm_Vars.psm_lib.Secs(psm_Vars.ActiveSecIndex)
                 End If
 
-                ' The dialog text is returned in "@" form even when isOK is not set.
+                ' The dialog text is returned in "@" form only when isOK is set; otherwise the value passed in is returned.
+                If Not Frm2.isOK Then Return value
                 ValueReturn = Frm2.MT.Text
                 ValueReturn = ValueReturn.Replace(vbNewLine, "@")
                 Return ValueReturn
