@@ -106,13 +106,13 @@ Namespace userStat
         End Sub
 
         ''' <summary>
-        ''' Month and day are compared first. The year is checked only when the current month is
-        ''' earlier than the month of dt.
+        ''' Month and day are compared first. The year is checked when the current month is
+        ''' the same as or earlier than the month of dt.
         ''' </summary>
         Public Function IsNextDAY(ByVal dt As DateTime) As Boolean
             Dim res As Boolean
             If Now.Month = dt.Month Then
-                res = (Now.Day > dt.Day)
+                res = (Now.Day > dt.Day) OrElse (Now.Year > dt.Year)
             ElseIf Now.Month > dt.Month Then
                 res = True
             Else
