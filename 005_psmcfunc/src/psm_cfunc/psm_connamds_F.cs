@@ -348,13 +348,13 @@ namespace psm_cfunc
             nRTran = string.Format("{0:000.00}", minRed);
         }
       }
-      // When no design-ground level comes from the well, the pipe's selected value is used, but
-      // only if it is above the HErrVAl error marker.
+      // When no design-ground level comes from the well, the pipe's selected value for the well's
+      // side is used, but only if it is above the HErrVAl error marker.
       if (nRTran == "нет данных")
       {
         if (!AsRight && trb.L_SelectZemValForVallevo > obmevel.psm_knl.psm_function_system.HErrVAl())
           nRTran = string.Format("{0:000.00}", trb.L_SelectZemValForVallevo);
-        else if (trb.R_SelectZemValForVallevo > obmevel.psm_knl.psm_function_system.HErrVAl())
+        else if (AsRight && trb.R_SelectZemValForVallevo > obmevel.psm_knl.psm_function_system.HErrVAl())
           nRTran = string.Format("{0:000.00}", trb.R_SelectZemValForVallevo);
       }
       double ddoub1 = 0;
