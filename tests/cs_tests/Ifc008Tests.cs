@@ -104,12 +104,12 @@ namespace cs_tests
             Assert.Equal(new[] { "0.045 0.0025", "0.125 0.015", "0.15 0" },
                 Lines("IFCPIPESEGMENT").Select(p => string.Join(" ", Numbers(Profile(p)))).Distinct().OrderBy(x => x));
             List<string> wells = Lines("IFCBUILDINGELEMENTPROXY").Where(l => l.Contains("'Колодец")).ToList();
-            Assert.Equal(2, wells.Count);
+            Assert.Equal(4, wells.Count);
             Assert.All(wells, w => Assert.Equal(new[] { int.Parse(Regex.Match(w, "\\(Д(\\d+)\\)").Groups[1].Value) / 2000.0, 0.08 }, Numbers(Profile(w))));
             Assert.All(Lines("IFCCIRCLEHOLLOWPROFILEDEF"), h => Assert.True(Numbers(Id(h))[1] < Numbers(Id(h))[0], h));
             // bottoms, hatches and covers are discs
             List<string> discs = Lines("IFCBUILDINGELEMENTPROXY").Where(l => Regex.IsMatch(l, "'(Дно|Люк|ОУЭ) ")).ToList();
-            Assert.Equal(7, discs.Count);
+            Assert.Equal(11, discs.Count);
             Assert.All(discs, d => Assert.StartsWith("IFCCIRCLEPROFILEDEF(", Line(Profile(d))));
         }
 
