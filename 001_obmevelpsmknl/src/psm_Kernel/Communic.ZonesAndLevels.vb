@@ -21,7 +21,7 @@ Partial Public Class Communic
         ' In MaxMode a zone interpolated between the start and end sections comes first, then the
         ' route's default section. The zone computed below is used only when neither returns.
         If MaxMode Then
-            If prSecEn IsNot Nothing And prSecSt IsNot Nothing Then
+            If _prSecEn IsNot Nothing And _prSecSt IsNot Nothing Then
                 Dim pr1, pr2, pr3, pr4, res, res2 As piket
                 pr1 = Nothing : pr2 = Nothing
                 pr3 = prSecSt.Hzone(AXE.x, Me)
@@ -552,7 +552,7 @@ Partial Public Class Communic
                 Me.GETSEC = pr
                 Return pr
             Else
-                If Me.prSecSt IsNot Nothing Then
+                If Me._prSecSt IsNot Nothing Then
                     Me.GETSEC = Me.prSecSt
                     Return Me.prSecSt
                 Else
@@ -568,7 +568,7 @@ Partial Public Class Communic
     ''' exists.
     ''' </summary>
     Public Function trnW() As Double
-        If Me.prSecSt IsNot Nothing Then
+        If Me._prSecSt IsNot Nothing Then
             Return Me.prsecSt.PLAN_W(False) / 1000
         Else
             With Me.MyTrassa
@@ -585,7 +585,7 @@ Partial Public Class Communic
     Public Function GabaritW() As Integer
         With Me.MyTrassa
             If .TypeComm = "Теплосеть" Then
-                If Me.prSecSt IsNot Nothing Then
+                If Me._prSecSt IsNot Nothing Then
                     Return Me.prsecSt.PLAN_W(False)
                 Else
                     If .prdefSec IsNot Nothing Then Return .prdefSec.PLAN_W(False)
