@@ -516,7 +516,7 @@ Namespace psm_Kernel
                 End If
                 ' prSecSt, when set, takes precedence over the route's prdefSec. Without MyTrassa
                 ' the result is Nothing.
-                If (Not prSecSt Is Nothing) Then
+                If (Not _prSecSt Is Nothing) Then
                     sec = prSecSt
                 End If
                 If Not sec Is Nothing Then
