@@ -306,7 +306,7 @@ Inherits sys_filter_propertyBase
 
         End If
 
-        If Not prSecSt Is Nothing Then
+        If Not _prSecSt Is Nothing Then
             Get_project_Ppu_Dia = prSecSt.GetMainDIA(False, 0, -1)
         End If
 
