@@ -43,7 +43,7 @@ namespace cs_tests
         {
             Clipboard.SetText("-");
             new psm_connamds_F().comm_pasword_ts_project();
-            Assert.Equal("Прокладка  в монолитном канале с засыпкой песком внутренним разм. 0.8х1 м (наружный размер 1.05х1.4м) (1-1, 2-2) Трубы: (0)\r\n",
+            Assert.Equal("Прокладка  в монолитном канале с засыпкой песком внутренним разм. 0.8х1 м (наружный размер 1.05х1.4м) (1-1, 2-2) Трубы: 1Дн; (0)\r\n",
                 System.Text.RegularExpressions.Regex.Replace(Clipboard.GetText(), @"(\d),(\d)", "$1.$2"));
         }
 
