@@ -1,0 +1,45 @@
+Imports obmevel.psm_knl
+Imports obmevel.psm_knl.psm_Kernel
+Imports obmevel.psm_knl.psm_User
+Imports Xunit
+
+''' <summary>
+''' Plan helpers of psm_User.functions: the casing markers of a gas pipe and the list of
+''' horizontal scales offered by the settings.
+''' </summary>
+Public Class PlanFunctionsTests
+
+    <Fact>
+    Public Sub Casing_markers_stand_square_to_a_pipe_running_up_and_to_the_right()
+        Dim t As New Trassa(0, 0, functions.MakeLine(New piket(0, 0), New piket(30, 40)))
+        t.TypeComm = "Газопровод"
+        Dim trb As New Communic(functions.MakeLine(New piket(0, 0, New descrH(100.0, "о.тр.")), New piket(30, 40, New descrH(99.0, "о.тр."))))
+        trb.AXE.PlanSegment = functions.MakeLine(New piket(0, 0), New piket(30, 40))
+        trb.prFut = New psmFutlar("530")
+        t.Trubs.Add(trb)
+        Dim cmms As New Communics
+
+        functions.psm_peres_add_autoPeresForFutlar(t, cmms, 0)
+
+        Assert.Equal(2, cmms.Count)
+        For Each m As Communic In cmms
+            Assert.Equal(0.0, (m.AXE.base.x - m.AXE.x) * 30 + (m.AXE.base.y - m.AXE.y) * 40, 6)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Scales_of_the_settings_are_offered_besides_the_standard_ones()
+        Dim keep As Settings = psm_Global.psm_Vars.psmSettings
+        Try
+            psm_Global.psm_Vars.psmSettings = New Settings()
+            psm_Global.psm_Vars.psmSettings.LIST_MX.Add(750)
+            Dim s As New List(Of String)
+
+            functions.LOAD_MASX(s)
+
+            Assert.Equal({"100", "200", "250", "500", "1000", "2000", "5000", "10000", "750"}, s.ToArray())
+        Finally
+            psm_Global.psm_Vars.psmSettings = keep
+        End Try
+    End Sub
+End Class
