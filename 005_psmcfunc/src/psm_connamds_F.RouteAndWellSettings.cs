@@ -289,7 +289,8 @@ public partial class psm_connamds_F
 
         // Folder name takes the form year_month_day, zero-padded, for example 2024_03_07, so one
         // folder collects all exports of one day.
-        string idData = string.Format("{0:0000}", DateTime.Now.Year) + "_" + string.Format("{0:00}", DateTime.Now.Month) + "_" + string.Format("{0:00}", DateTime.Now.Day);
+        DateTime now = DateTime.Now;
+        string idData = string.Format("{0:0000}", now.Year) + "_" + string.Format("{0:00}", now.Month) + "_" + string.Format("{0:00}", now.Day);
 
         string path1 = path + @"\" + idData;
 

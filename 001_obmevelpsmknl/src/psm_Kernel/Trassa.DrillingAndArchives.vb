@@ -452,22 +452,24 @@ DynamicPropertyFilter("IsGNB", "True"),
     ''' counting therefore only see today's copies.
     ''' </summary>
     Public Function Arch_GetPath() As String
-        Dim sM As String = Format(Now.Month, "00")
-        Dim sD As String = Format(Now.Day, "00")
-        Dim sY As String = Format(Now.Year, "0000")
+        Dim _dt As Date = Now
+        Dim sM As String = Format(_dt.Month, "00")
+        Dim sD As String = Format(_dt.Day, "00")
+        Dim sY As String = Format(_dt.Year, "0000")
 
         Dim aa As String = sY & "\" & sM & "\" & sD & "\" & SolutionName
         Return _sys_GetAppPathWork(True) & "\ARCHIVES\" & aa
     End Function
 
     Public Function Arch_NewFileName() As String
-        Dim sM As String = Format(Now.Month, "00")
-        Dim sD As String = Format(Now.Day, "00")
-        Dim sY As String = Format(Now.Year, "0000")
-        Dim sH As String = Format(Now.Hour, "00")
-        Dim sMm As String = Format(Now.Minute, "00")
-        Dim sS As String = Format(Now.Second, "00")
-        Dim sMs As String = Format(Now.Millisecond, "000")
+        Dim _dt As Date = Now
+        Dim sM As String = Format(_dt.Month, "00")
+        Dim sD As String = Format(_dt.Day, "00")
+        Dim sY As String = Format(_dt.Year, "0000")
+        Dim sH As String = Format(_dt.Hour, "00")
+        Dim sMm As String = Format(_dt.Minute, "00")
+        Dim sS As String = Format(_dt.Second, "00")
+        Dim sMs As String = Format(_dt.Millisecond, "000")
         ' Zero-padded parts down to milliseconds give names of the form
         ' yyyy_MM_dd_HH_mm_ss_fff.xml, which sort by time.
         Dim aa As String = sY & "_" & sM & "_" & sD & "_" & sH & "_" & sMm & "_" & sS & "_" & sMs & ".xml"

@@ -111,12 +111,13 @@ Namespace userStat
         ''' </summary>
         Public Function IsNextDAY(ByVal dt As DateTime) As Boolean
             Dim res As Boolean
-            If Now.Month = dt.Month Then
-                res = (Now.Day > dt.Day) OrElse (Now.Year > dt.Year)
-            ElseIf Now.Month > dt.Month Then
+            Dim _dt As Date = Now
+            If _dt.Month = dt.Month Then
+                res = (_dt.Day > dt.Day) OrElse (_dt.Year > dt.Year)
+            ElseIf _dt.Month > dt.Month Then
                 res = True
             Else
-                If Now.Year > dt.Year Then
+                If _dt.Year > dt.Year Then
                     res = True
                 End If
             End If
