@@ -656,8 +656,8 @@ namespace cs_tests
                 Answers("0,-30");
                 psm_connamds_F.COMM_CreateTabl_Pereses();
                 Table t = db.All<Table>().Single();
-                // К1 crossed at 25,50, 50 of its 55 m: 98 - 1 × 50 / 55
-                Assert.Equal(new[] { "Пр.К1", "∅150", "097,09лот." }, Enumerable.Range(2, 3).Select(c => t.Cells[1, c].Contents[0].TextString));
+                // К1 crossed at 25,50, 50 of its 55 m: 98 - 1 × 50 / 55, in the format "#.00" that the table asks for
+                Assert.Equal(new[] { "Пр.К1", "∅150", "97,09лот." }, Enumerable.Range(2, 3).Select(c => t.Cells[1, c].Contents[0].TextString));
             }
 
             [Fact]
