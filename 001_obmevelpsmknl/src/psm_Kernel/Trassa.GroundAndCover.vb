@@ -679,7 +679,7 @@ Partial Public Class Trassa
             End While
 
             ' Segments add only their start points, so the final end point is added here.
-            temp.Add(New piket(pz.Lastbase.x, pz.Lastbase.H1.H - Hd, Nothing, Nothing, Nothing, Nothing, "", False))
+            temp.Add(New piket(pz.Current.x, pz.Current.H1.H - Hd, Nothing, Nothing, Nothing, Nothing, "", False))
             rs.Add(temp)
         Next
         ' Every pipe gets the same rs list instance.
