@@ -101,7 +101,7 @@ Namespace psm_User
                 End If
             End While
             If res Is Nothing Then Return Nothing
-            res.Add(New piket(pz.Lastbase.x, pz.Lastbase.H1.H - dH, Nothing, Nothing, Nothing, Nothing, "", False))
+            res.Add(New piket(pz.Current.x, pz.Current.H1.H - dH, Nothing, Nothing, Nothing, Nothing, "", False))
             If i < lines.Count - 1 Then
                 Dim nx As piket = lines(i + 1)
                 If nx IsNot Nothing Then res.Add(New piket(nx.x, nx.H1.H - dH, Nothing, Nothing, Nothing, Nothing, "", False))
