@@ -35,7 +35,7 @@ public partial class psm_connamds_F
 	{
 		// Only pipes whose crossing lock is not "Да" take part in the storm-drain calculation; the
 		// whole list is handed to ManagerData_VDS below.
-		Trasses todosCollctr = (Trasses)psm_Vars.PrTrasses;
+		Trasses todosCollctr = psm_Vars.PrTrasses;
 		List<Trassa> todosTrss = 
 			todosCollctr.FindByType("Дождевая канализация");
 		todosTrss = todosTrss.FindAll(x => x.peresLock != "Да");
@@ -156,7 +156,7 @@ public partial class psm_connamds_F
 		// a basin outline.
 		acad_Func.get_Ents_criteria_type_layer(pline.GetRXClass().DxfName, pline.Layer, ref lisen);
 		if (lisen.Count == 0) return;
-		Trasses todosCollctr = (Trasses)psm_Vars.PrTrasses;
+		Trasses todosCollctr = psm_Vars.PrTrasses;
 		List<Trassa> todosTrss =
 			todosCollctr.FindByType("Дождевая канализация");
 		int dko = 0;
@@ -335,7 +335,7 @@ public partial class psm_connamds_F
 	public void COMM_PEREPAD_CONTROL()
 	{
 		string resS = "";
-		foreach (Trassa trs in (Trasses)psm_Vars.PrTrasses)
+		foreach (Trassa trs in psm_Vars.PrTrasses)
 		{
 			if (trs.IsSamotek(false))
 			{
@@ -371,7 +371,7 @@ public partial class psm_connamds_F
 	{
 		if (!CONTROL_TRASSA(true))
 			return;
-		foreach (Trassa trs in (Trasses)psm_Vars.PrTrasses)
+		foreach (Trassa trs in psm_Vars.PrTrasses)
 		{
 			Document doc = acadApp.DocumentManager.MdiActiveDocument;
 			Entity pl = null;

@@ -201,7 +201,7 @@ public partial class psm_connamds_F
     public void PSM_COL_DRAW_TEBLE(Boolean isDk, Boolean isMg)
     {
         // A null project route list is not checked here and would fail on the first call.
-        Trasses trss = (Trasses)psm_Vars.PrTrasses;
+        Trasses trss = psm_Vars.PrTrasses;
 
         trss.GET_DATABASE_VALLEVO_ALL();
 
@@ -234,7 +234,7 @@ public partial class psm_connamds_F
     [CommandMethod("PSM_TRS_SET_HORIZ")]
     public void COMM_TRS_SET_UGOR()
     {
-        Trasses trs = (Trasses)psm_Vars.PrTrasses;
+        Trasses trs = psm_Vars.PrTrasses;
         if (trs == null) return;
 
         double val = 0;
@@ -254,7 +254,7 @@ public partial class psm_connamds_F
     [CommandMethod("PSM_TRS_SET_MATER_ALL")]
     public void COMM_TRS_SET_MATER_ALL()
     {
-        Trasses trs = (Trasses)psm_Vars.PrTrasses;
+        Trasses trs = psm_Vars.PrTrasses;
         if (trs == null)  return;
 
 
@@ -298,7 +298,7 @@ public partial class psm_connamds_F
 
         if (!Directory.Exists(path1)) { MessageBox.Show("Нет досутпа или нет папки \n" + path1); return; }
 
-        Trasses trss = (Trasses)psm_Vars.PrTrasses;
+        Trasses trss = psm_Vars.PrTrasses;
 
         string filesNames= "";
 
@@ -359,7 +359,7 @@ public partial class psm_connamds_F
     [CommandMethod("PSM_TRS_SET_SCALE_X")]
     public void COMM_TRS_SET_SACLE_X_ALL()
     {
-        Trasses trs = (Trasses)psm_Vars.PrTrasses;
+        Trasses trs = psm_Vars.PrTrasses;
         if (trs == null) return;
 
         double val = 0;
@@ -396,7 +396,7 @@ public partial class psm_connamds_F
 
         string ot = "линейка" + "\tбетон, м3" + "\tщебень, м3" + "\tсух. смесь, м3" + "\tгидроизол., м2\r\n";
 
-        Trasses trs = (Trasses)psm_Vars.PrTrasses;
+        Trasses trs = psm_Vars.PrTrasses;
         if (trs == null) return;
         DataMareialLotok masAll = new DataMareialLotok();
 
@@ -655,7 +655,7 @@ public partial class psm_connamds_F
     [CommandMethod("PSM_TRS_VDS_SET_DIA_COL")]
     public void COMM_TRS_VDS_SET_COL_DIA()
     {
-        Trasses trs = (Trasses)psm_Vars.PrTrasses;
+        Trasses trs = psm_Vars.PrTrasses;
         if (trs == null) return;
         List<Trassa> trss = trs.FindByType("Дождевая канализация");
         // Routes with peresLock equal to "Да" are excluded from well marking.

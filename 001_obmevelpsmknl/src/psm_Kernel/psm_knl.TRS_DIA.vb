@@ -118,7 +118,7 @@ Public Class CustomCollection
             ' 1234.5 becomes "1234.50" and 0.5 becomes "0.50". Any error, including a route set
             ' that is Nothing, shows "Ошибка" instead of breaking the panel.
             Try
-                Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll(""), "##0.00")
+                Return Format(psm_Vars.PrTrasses.Get_LenAll(""), "##0.00")
             Catch ex As Exception
                 Return "Ошибка"
             End Try
@@ -132,7 +132,7 @@ Public Class CustomCollection
     Public ReadOnly Property SrvenTrs As String
         Get
             Try
-                Return Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll(""), "##0.00")
+                Return Format(psm_Vars.SvTrasses.Get_LenAll(""), "##0.00")
             Catch ex As Exception
                 Return "Ошибка"
             End Try
@@ -149,7 +149,7 @@ Public Class CustomCollection
                 ' Each term is rounded to two decimals before the addition, for example 10.004 +
                 ' 5.004 gives 15, not 15.01. The result has no fixed decimals, so it shows "15"
                 ' and not "15.00".
-                Return (CDbl((Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll(""), "#.00"))) + CDbl(Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll(""), "#.00"))).ToString
+                Return (CDbl((Format(psm_Vars.PrTrasses.Get_LenAll(""), "#.00"))) + CDbl(Format(psm_Vars.SvTrasses.Get_LenAll(""), "#.00"))).ToString
 
             Catch
                 Return "Ошибка"
@@ -181,126 +181,126 @@ Public Class CustomCollection
         Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_ELE As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Сеть электроснабжения от 110 кВ"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Сеть электроснабжения от 110 кВ"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Сеть электроснабжения от 110 кВ"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Сеть электроснабжения от 110 кВ"), "##0.00")
         End Get
     End Property
     <DisplayName("Газопровод, м."),
          Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_GAZ As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Газопровод"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Газопровод"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Газопровод"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Газопровод"), "##0.00")
         End Get
     End Property
     <DisplayName("Бытовая канализация, м."),
          Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_KSM As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Бытовая канализация"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Бытовая канализация"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Бытовая канализация"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Бытовая канализация"), "##0.00")
         End Get
     End Property
     <DisplayName("Телефонная канализация, м."),
          Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_TEL As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Телефонная канализация"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Телефонная канализация"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Телефонная канализация"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Телефонная канализация"), "##0.00")
         End Get
     End Property
     <DisplayName("Теплосеть, м."),
      Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_TPS As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Теплосеть"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Теплосеть"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Теплосеть"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Теплосеть"), "##0.00")
         End Get
     End Property
     <DisplayName("Водопровод, м."),
  Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_VDP As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Водопровод"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Водопровод"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Водопровод"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Водопровод"), "##0.00")
         End Get
     End Property
     <DisplayName("Дождевая канализация, м."),
 Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_VDS As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Дождевая канализация"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Дождевая канализация"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Дождевая канализация"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Дождевая канализация"), "##0.00")
         End Get
     End Property
     <DisplayName("Дренаж, м."),
 Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_VDS_D As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Дренаж"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Дренаж"), "##0.00") &
             "/" &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Дренаж"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Дренаж"), "##0.00")
         End Get
     End Property
     <DisplayName("Напорная канализация, м."),
 Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_KNP As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Напорная канализация"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Напорная канализация"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Напорная канализация"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Напорная канализация"), "##0.00")
         End Get
     End Property
     <DisplayName("Проект ГНБ (кабель), м."),
 Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_GNB_KAB As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Проект ГНБ (кабель)"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Проект ГНБ (кабель)"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Проект ГНБ (кабель)"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Проект ГНБ (кабель)"), "##0.00")
         End Get
     End Property
     <DisplayName("Проект ГНБ (НК), м."),
 Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_GNB_NK As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Проект ГНБ (НК)"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Проект ГНБ (НК)"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Проект ГНБ (НК)"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Проект ГНБ (НК)"), "##0.00")
         End Get
     End Property
     <DisplayName("Проект ГНБ (В1), м."),
 Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_GNB_V1 As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Проект ГНБ (В1)"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Проект ГНБ (В1)"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Проект ГНБ (В1)"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Проект ГНБ (В1)"), "##0.00")
         End Get
     End Property
     <DisplayName("Проект ГНБ (газопровод), м."),
 Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_GNB_GAZ As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Проект ГНБ (газопровод)"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Проект ГНБ (газопровод)"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Проект ГНБ (газопровод)"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Проект ГНБ (газопровод)"), "##0.00")
         End Get
     End Property
     <DisplayName("Кабельная канализация, м."),
 Category("Суммы длин по типам сетей")>
     Public ReadOnly Property LENS_TC_KKN As String
         Get
-            Return Format(DirectCast(psm_Vars.PrTrasses, Trasses).Get_LenAll("Кабельная канализация"), "##0.00") &
+            Return Format(psm_Vars.PrTrasses.Get_LenAll("Кабельная канализация"), "##0.00") &
             " / " &
-            Format(DirectCast(psm_Vars.SvTrasses, Trasses).Get_LenAll("Кабельная канализация"), "##0.00")
+            Format(psm_Vars.SvTrasses.Get_LenAll("Кабельная канализация"), "##0.00")
         End Get
     End Property
 End Class

@@ -103,7 +103,7 @@ Namespace psm_User
 
             ' The range covers every index of psm_Vars.PrTrasses, so Trss must hold at least that
             ' many items. When PrTrasses is empty the range is 0 to -1 and the loop does not run.
-            Dim s_between As String = "1," & CType(psm_Vars.PrTrasses, Trasses).Count.ToString
+            Dim s_between As String = "1," & psm_Vars.PrTrasses.Count.ToString
             Dim dt() As String = s_between.Split(",")
             Dim s_Start As Integer = 0
             Dim s_Finish As Integer = Trss.Count - 1
