@@ -100,7 +100,7 @@ Namespace psm_Kernel
                 ' when at least one integer was found.
                 Dim parsedDists As List(Of Integer) = Nothing
                 If isValidVals(value, " ", parsedDists) Then
-                    isValidVals(value, " ", EditObj.dists)
+                    EditObj.dists = parsedDists
                     EditObj.sDists = value
                 End If
             End Set
