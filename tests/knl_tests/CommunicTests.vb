@@ -8,18 +8,8 @@ Imports Xunit
 Public Class CommunicTests
 
     Private Shared Function Segment(ParamArray ground() As Double) As Communic
-        Dim axe As New piket(0, 0)
-        axe.Add(New piket(50, 0))
-        Dim t As New Trassa(0, 0, axe)
-        t.ms = New piket(1, 1)
-        t.TypeComm = "Водопровод"
-        t.TrassaPiket.x = 120
-        t.TrassaPiket.y = 120
-        Dim g As New piket(ground(0), 0, New descrH(ground(1), "не определен"))
-        For i = 2 To ground.Length - 1 Step 2
-            g.Add(New piket(ground(i), 0, New descrH(ground(i + 1), "не определен")))
-        Next
-        t.RelefLines.Add(g)
+        Dim t As Trassa = NewRoute("Водопровод", 120, 120, 0, 0, 50, 0)
+        t.RelefLines.Add(Routes.Ground(ground))
         t.ESKIZ_CALC(True, False)
         t.SetVisVallevo(True)
         Dim c As Communic = t.Trubs(0)

@@ -11,18 +11,10 @@ Public Class ProfileTests
 
     <Fact>
     Public Sub Levels_slopes_and_depths_along_a_route()
-        Dim axe As New piket(0, 0)
-        axe.Add(New piket(30, 40))
-        axe.Add(New piket(30, 100))
-        Dim t As New Trassa(0, 0, axe)
-        t.ms = New piket(1, 1)
-        t.TypeComm = "Водопровод"
+        ' levels 120 at the start and 118 at the end
+        Dim t As Trassa = NewRoute("Водопровод", 120, 118, 0, 0, 30, 40, 30, 100)
         t.Type_Otm = "верх"
-        t.TrassaPiket.x = 120       ' level at the start
-        t.TrassaPiket.y = 118       ' level at the end
-        Dim ground As New piket(0, 0, New descrH(122.0, "не определен"))
-        ground.Add(New piket(110, 0, New descrH(121.0, "не определен")))
-        t.RelefLines.Add(ground)
+        t.RelefLines.Add(Ground(0, 122.0, 110, 121.0))
 
         t.ESKIZ_CALC(True, False)
 

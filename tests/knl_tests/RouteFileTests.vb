@@ -13,14 +13,7 @@ Public Class RouteFileTests
 
     Private Shared Function NewRoute() As Trassa
         ' plan: 0,0 -> 30,40 (50 m) -> 30,100 (60 m)
-        Dim axe As New piket(0, 0)
-        axe.Add(New piket(30, 40))
-        axe.Add(New piket(30, 100))
-        Dim t As New Trassa(0, 0, axe)
-        t.ms = New piket(1, 1)
-        t.TypeComm = "Водопровод"
-        t.TrassaPiket.x = 120
-        t.TrassaPiket.y = 118
+        Dim t As Trassa = Routes.NewRoute("Водопровод", 120, 118, 0, 0, 30, 40, 30, 100)
         t.ESKIZ_CALC(True, False)
         Return t
     End Function

@@ -12,17 +12,8 @@ Public Class WellLevelsTests
     <Fact>
     Public Sub A_duct_well_takes_its_own_chosen_ground_only()
         If psm_Global.psm_Vars.psmSettings Is Nothing Then psm_Global.psm_Vars.psmSettings = psm_function_system.sys_Load_Settings("1")
-        Dim axe As New piket(0, 0)
-        axe.Add(New piket(30, 40))
-        axe.Add(New piket(30, 100))
-        Dim t As New Trassa(0, 0, axe)
-        t.ms = New piket(1, 1)
-        t.TypeComm = "Кабельная канализация"
-        t.TrassaPiket.x = 120
-        t.TrassaPiket.y = 118
-        Dim ground As New piket(0, 0, New descrH(122.0, "не определен"))
-        ground.Add(New piket(110, 0, New descrH(122.0, "не определен")))
-        t.RelefLines.Add(ground)
+        Dim t As Trassa = NewRoute("Кабельная канализация", 120, 118, 0, 0, 30, 40, 30, 100)
+        t.RelefLines.Add(Ground(0, 122.0, 110, 122.0))
         t.ESKIZ_CALC(True, False)
         Dim last As Communic = t.Trubs(1)
         last.LColVis = True
