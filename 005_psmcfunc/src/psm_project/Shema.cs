@@ -72,9 +72,10 @@ namespace psm_project
         /// </summary>
         public static double Angel(obmevel.psm_knl.psm_Kernel.piket p1, obmevel.psm_knl.psm_Kernel.piket p2, ref obmevel.psm_knl.psm_Kernel.piket Vector )
         {
-            // pPnts is [p1 end, p1 base, p2 end, p2 base]; the branches below reorder pa, pb, pc
+            // pPnts is [p1 end, p1 base, p2 end, p2 base], copied so that the chain built below
+            // leaves the callers' segments as they are; the branches below reorder pa, pb, pc
             // so that pb is the shared point when the segments meet end to end.
-            var pPnts = new[] { p1,p1.GetBase(),p2,p2.GetBase() };
+            var pPnts = new[] { p1.Copy(true),p1.GetBase().Copy(true),p2.Copy(true),p2.GetBase().Copy(true) };
             var pa = pPnts[0];
             var pb = pPnts[1];
             var pc = pPnts[3];
@@ -94,8 +95,6 @@ namespace psm_project
                 pb = pPnts[0];
                 pc = pPnts[2];
             }
-            // pb, pa and Vector are the same objects as the input points, so the Add calls alter
-            // the callers' segment points.
             pb.Add(pc);
             Vector = pa;
             Vector.Add( pb );
