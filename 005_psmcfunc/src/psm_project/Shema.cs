@@ -25,9 +25,9 @@ namespace psm_project
         /// </summary>
         public static obmevel.psm_knl.psm_Kernel.piket RotatePnt(double rad, obmevel.psm_knl.psm_Kernel.piket PntBase, obmevel.psm_knl.psm_Kernel.piket pnt)
         {
-            // pnt's coordinates are shifted in place, so the caller's point ends up moved by
-            // -PntBase; only the returned point is rotated back. Positive rad turns clockwise in a
-            // y-up frame: rotating (1,0) by pi/2 about the origin gives (0,-1).
+            // A copy of pnt is shifted, so the caller's point stays where it is. Positive rad turns
+            // clockwise in a y-up frame: rotating (1,0) by pi/2 about the origin gives (0,-1).
+            pnt = pnt.Copy(true);
             pnt.x -= PntBase.x;
             pnt.y -= PntBase.y;
             double x = pnt.x * Math.Cos(rad) + pnt.y * Math.Sin(rad);
