@@ -199,9 +199,7 @@ namespace renrolia
 				Point3d point3d = new Point3d(c.Position.X + 3, c.Position.Y + 2, 0);
 
 				double min_a = double.MaxValue;
-				// The loop stops at ConnectedPipesCount-1, so the last connected pipe takes no
-				// part in min_a.
-				for (k = 0; k < c.ConnectedPipesCount-1; k++)
+				for (k = 0; k < c.ConnectedPipesCount; k++)
 				{
 					Autodesk.AutoCAD.DatabaseServices.Entity e = acad_Func.get_entByID(c.get_ConnectedPipe(k));
 					if (e != null)

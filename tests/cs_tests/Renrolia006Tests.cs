@@ -282,6 +282,14 @@ namespace cs_tests
         // ------------------------------------------------------------------ labels
 
         [Fact]
+        public void Level_labels_give_a_well_with_one_pipe_the_angle_of_that_pipe()
+        {
+            Answers("#100");
+            Call("draw_otmetky", true, new HashSet<string> { "К1" });
+            Assert.StartsWith("К1\tК1-1\t180.00\nК1\tК1-2\t00.00\n", System.Windows.Forms.Clipboard.GetText());   // К1-1 has only Т-1, turned 180° from east
+        }
+
+        [Fact]
         public void PSM_CIVIL_FIND_METKA_shows_the_label_of_the_well()
         {
             Answers("#302", "#502");
