@@ -4,8 +4,8 @@ Imports obmevel.psm_knl.psm_User
 Imports Xunit
 
 ''' <summary>
-''' Plan helpers of psm_User.functions: the casing markers of a gas pipe and the list of
-''' horizontal scales offered by the settings.
+''' Plan helpers of psm_User.functions: the casing markers of a gas pipe, the list of
+''' horizontal scales offered by the settings and the diameter lists of a pipe catalogue.
 ''' </summary>
 Public Class PlanFunctionsTests
 
@@ -40,6 +40,24 @@ Public Class PlanFunctionsTests
             Assert.Equal({"100", "200", "250", "500", "1000", "2000", "5000", "10000", "750"}, s.ToArray())
         Finally
             psm_Global.psm_Vars.psmSettings = keep
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub A_full_diameter_list_loaded_twice_leaves_the_catalogue_whole()
+        Dim keep As psm_db = psm_Global.psm_Vars.GlobalDB_
+        Try
+            psm_Global.psm_Vars.GlobalDB_ = New psm_db()
+            psm_Global.psm_Vars.GlobalDB_.TrbCatalogs = New Sec_Clsses.TrubCtalogs(psm_Global.psm_Vars.GlobalDB_)
+            psm_Global.psm_Vars.GlobalDB_.TrbCatalogs.Add(New Sec_Clsses.TrubCatalog("Т", New List(Of String) From {"57:3", "76:3.5"}))
+            Dim s As New List(Of String)
+
+            functions.LOAD_LIST_TRUB_DIAMETRS_BYCATOLOGNAME(s, "Т", True)
+            functions.LOAD_LIST_TRUB_DIAMETRS_BYCATOLOGNAME(s, "Т", True)
+
+            Assert.Equal({"57:3", "76:3.5"}, s.ToArray())
+        Finally
+            psm_Global.psm_Vars.GlobalDB_ = keep
         End Try
     End Sub
 End Class

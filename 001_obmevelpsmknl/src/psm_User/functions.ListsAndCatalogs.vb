@@ -531,9 +531,8 @@ Namespace psm_User
                 Dim TrubCatalogExist As TrubCatalog = psm_Vars.GlobalDB_.TrbCatalogs.FindByName(catName)
 
                 If Full Then
-                    ' With Full set, str is replaced by the catalogue's own Dias rather than
-                    ' filled.
-                    str = TrubCatalogExist.Dias
+                    ' With Full set, str is filled with the catalogue's entries as they are.
+                    str.AddRange(TrubCatalogExist.Dias)
                 Else
                     For Each dia As String In TrubCatalogExist.Dias
                         Dim mass() As String = dia.Trim.Split(":")
