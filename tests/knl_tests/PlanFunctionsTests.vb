@@ -56,6 +56,11 @@ Public Class PlanFunctionsTests
             functions.LOAD_LIST_TRUB_DIAMETRS_BYCATOLOGNAME(s, "Т", True)
 
             Assert.Equal({"57:3", "76:3.5"}, s.ToArray())
+
+            functions.LOAD_LIST_TELEPHONE_VALLEVO(s, "Т", True)
+            functions.LOAD_LIST_TELEPHONE_VALLEVO(s, "Т", True)
+
+            Assert.Equal({"57:3", "76:3.5"}, s.ToArray())
         Finally
             psm_Global.psm_Vars.GlobalDB_ = keep
         End Try

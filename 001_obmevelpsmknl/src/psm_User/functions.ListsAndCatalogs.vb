@@ -590,7 +590,7 @@ Namespace psm_User
                 Dim TrubCatalogExist As TrubCatalog = psm_Vars.GlobalDB_.TrbCatalogs.FindByName(catName)
 
                 If Full Then
-                    str = TrubCatalogExist.Dias
+                    str.AddRange(TrubCatalogExist.Dias)
                 Else
                     For i As Integer = 0 To TrubCatalogExist.Dias.Count - 1
                         Dim mass() As String = TrubCatalogExist.Dias(i).Split(":")
