@@ -336,6 +336,15 @@ namespace cs_tests
         }
 
         [Fact]
+        public void Sewer_pipe_grows_through_the_sizes_of_its_series()
+        {
+            var p = new IS.Hydro.Sewerage.SewerPipe(432, 160, 0.005f, psm_console.SDR_17, 40, "пп") { H_D = 0.6f };
+            p.CalcDiam();   // 23 l/s at its peak: 160, 180, 200, 225, 250
+            Assert.Equal(250, p.Dnom);
+            Assert.True(p.Q >= p.Qmax_l_per_sec);
+        }
+
+        [Fact]
         public void Design_ground_takes_priority_over_existing_ground()
         {
             var n = new Node(new psm_cfunc.point2d(0, 0));

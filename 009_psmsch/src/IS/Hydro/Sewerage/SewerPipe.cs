@@ -2,6 +2,7 @@ using IS.Hydro.Common;
 using psm_sch;
 using System;
 using System.ComponentModel;
+using System.Linq;
 using System.Windows.Forms;
 
 namespace IS.Hydro.Sewerage
@@ -177,24 +178,16 @@ namespace IS.Hydro.Sewerage
             // Each pass recomputes Q for the current Dnom, because Q depends on it through Din.
             while (Q<Qmax_l_per_sec)
             {
-                // 1000 is the largest diameter tried. At that size a message box is shown and Dnom
-                // stays at 1000.
-                if (Dnom == 1000)
+                // The largest size of the SDR series in the catalog is the last one tried. At that
+                // size a message box is shown and Dnom stays there.
+                if (Dnom >= PipesAssortment.Catalog[SDR].Keys.Max())
                 {
                     MessageBox.Show("Не возможно подобрать трубу", "Ошибка", MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return;
                 }
-                // From 200 the step goes to 260 and then 300. All other sizes grow by 50, so the
-                // catalog needs entries for each size reached this way.
-                switch (Dnom)
-                {
-                    case 200:
-                        Dnom = 260; break;
-                    case 260:
-                        Dnom = 300; break;
-                    default:
-                        Dnom =(short)(Dnom + 50);break;
-                }
+                // The step goes to the next larger size of the SDR series in the catalog, e.g.
+                // 160, 180, 200, 225 in SDR 17.
+                Dnom = PipesAssortment.Catalog[SDR].Keys.Where(d => d > Dnom).Min();
             }
         }
         public void CalkV()
