@@ -336,6 +336,21 @@ namespace cs_tests
         }
 
         [Fact]
+        public void A_section_grows_from_the_pipe_it_starts_with()
+        {
+            Potok head = Pipe(3), down = Pipe(0);
+            head.n1 = new Node(new psm_cfunc.point2d(0, 0));
+            head.Set_Start_Diam();                          // a head starts from the smallest size
+            Assert.True(head.NextPipe());
+            Assert.Equal(225, head.SelectPipe.DiamOuter);
+            down.n1 = new Node(new psm_cfunc.point2d(40, 0));
+            down.n1.Input.Add(Pipe(3));
+            down.Set_Start_Diam();                          // takes on the upstream 280
+            Assert.True(down.NextPipe());
+            Assert.Equal(315, down.SelectPipe.DiamOuter);
+        }
+
+        [Fact]
         public void Sewer_pipe_grows_through_the_sizes_of_its_series()
         {
             var p = new IS.Hydro.Sewerage.SewerPipe(432, 160, 0.005f, psm_console.SDR_17, 40, "пп") { H_D = 0.6f };

@@ -549,6 +549,7 @@ namespace psm_sch
             if (n1.Input.Count == 0)
             {
                 SelectPipe = psmCatalog.SDR17[0];
+                SelectIndex = 0;
                 Mytrb.sw = SelectPipe.s;
                 Mytrb.Dia_project = (int)SelectPipe.DiamOuter;
 
@@ -564,6 +565,7 @@ namespace psm_sch
 
 
                 SelectPipe = mx;
+                SelectIndex = Array.IndexOf(psmCatalog.SDR17, mx);
                 Mytrb.sw = mx.s;
                 Mytrb.Dia_project = (int)mx.DiamOuter;
             }
