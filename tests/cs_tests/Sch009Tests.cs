@@ -158,6 +158,15 @@ namespace cs_tests
         }
 
         [Fact]
+        public void The_flow_kept_in_the_xdata_is_read_back()
+        {
+            psm_Shema sh = Calc();
+            object[] args = { 0.0, Section(sh, 70, 20) };
+            typeof(psm_console).GetMethod("acadnet_Potok_Xdata_Read").Invoke(null, args);
+            Assert.Equal(6.0, args[0]);
+        }
+
+        [Fact]
         public void Ground_lookup_without_design_ground_leaves_each_section_axis_two_points()
         {
             psm_Shema sh = Calc();

@@ -72,7 +72,7 @@ namespace psm_sch
         /// </summary>
         /// <param name="Q"></param>
         /// <param name="pot"></param>
-        public static void acadnet_Potok_Xdata_Read(double Q, Potok pot)
+        public static void acadnet_Potok_Xdata_Read(ref double Q, Potok pot)
         {
             
             object[] val = null;
