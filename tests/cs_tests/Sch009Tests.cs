@@ -369,6 +369,14 @@ namespace cs_tests
         }
 
         [Fact]
+        public void Cast_iron_sewer_pipe_has_the_roughness_of_the_section_sizing()
+        {
+            var p = new IS.Hydro.Sewerage.SewerPipe(432, 200, 0.005f, psm_console.SDR_17, 40, psm_console.MAT_HI_C_STELL) { H_D = 0.5f };
+            double omega = 0;
+            Assert.Equal(Pipe(0).CalcV(0.5, 0.005, 0.014, ref omega), p.V, 4);   // 0.637 m/s
+        }
+
+        [Fact]
         public void Design_ground_takes_priority_over_existing_ground()
         {
             var n = new Node(new psm_cfunc.point2d(0, 0));

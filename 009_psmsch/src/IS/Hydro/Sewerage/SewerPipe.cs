@@ -149,9 +149,9 @@ namespace IS.Hydro.Sewerage
         public string Material { get; private set; } = eMater.Чугун.ToString();
         /// <summary>
         /// Only the exact string "пп" selects the 0.01 roughness. Any other material, including an
-        /// empty one, uses 0.14.
+        /// empty one, uses 0.014.
         /// </summary>
-        public float K_tr { get => Material == "пп" ? 0.01f : 0.14f; }
+        public float K_tr { get => Material == "пп" ? 0.01f : 0.014f; }
         public float C { get => 1 / K_tr * (float)Math.Pow(R, 2.5 * Math.Sqrt(K_tr) - 0.13 - 0.75 * Math.Sqrt(R) * (Math.Sqrt(K_tr) - 0.1)); }
         public float V { get => C * (float)Math.Sqrt(R * Skew); }
         public float Q { get => Omega * V * 1000; }
