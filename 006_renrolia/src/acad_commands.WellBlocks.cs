@@ -280,8 +280,10 @@ namespace renrolia
                             if (TypeObj.ToUpper() == PSM_BRF)
                                 if(entity is BlockReference)
                                     if (NameBlk != "")
+                                    {
                                         if (NameBlk == (entity as BlockReference).Name)
                                             ents.Add(entity);
+                                    }
                                     else
                                         ents.Add(entity);
                             if (TypeObj.ToUpper() == PSM_LIN)

@@ -207,6 +207,17 @@ namespace cs_tests
             Assert.Contains(db.All<Circle>(), c => c.Layer == "К1@К1-3" && c.Center.X == 80);
         }
 
+        [Fact]
+        public void Block_selection_takes_the_blocks_of_the_name_asked_or_every_block()
+        {
+            var ents = new List<Entity>();
+            Call("acadnet_select", db, "", "BLK_REF", "ARROW", ents);
+            Assert.Equal(new[] { "ARROW" }, ents.Select(e => ((BlockReference)e).Name));
+            ents.Clear();
+            Call("acadnet_select", db, "", "BLK_REF", "", ents);
+            Assert.Equal(db.All<BlockReference>().Count, ents.Count);
+        }
+
         // ------------------------------------------------------------------ pipes
 
         [Fact]
