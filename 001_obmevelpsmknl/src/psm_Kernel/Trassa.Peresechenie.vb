@@ -277,7 +277,7 @@ ee:
                         ' Spacers are centred in the casing. For example, df_X = 100 px and dxx =
                         ' 30 px give 3 spacers spanning 60 px, starting 20 px in: at 20, 50 and
                         ' 80.
-                        Dim LNewStart As Double = xt1 + (df_X - l1) / 2
+                        Dim LNewStart As Double = x1 + (df_X - l1) / 2
                         Dim LNewStart_m = (df_X_m - l2) / 2
 
                         Dim I As Integer
