@@ -269,9 +269,8 @@ public partial class psm_connamds_F
 					foreach (ObjectId textStyleId in textStyleTablePr)
 				{
                     TextStyleTableRecord tsr = tr.GetObject(textStyleId, OpenMode.ForRead) as TextStyleTableRecord;
-                    // tsr comes from this same table, so Has is always true for it and nothing is
-                    // added to tss.
-                    if (!textStyleTablePr.Has(tsr.Name))
+                    // A style already in tss (by name) is not added again.
+                    if (!tss.Exists(t => t.Name == tsr.Name))
                     {
                         MessageBox.Show("tsr.Name = " + tsr.Name);
 

@@ -219,5 +219,17 @@ namespace cs_tests
             Assert.Equal(-9600, b.Last().Position.Y);
         }
 
+        [Fact]
+        public void The_text_style_reader_lists_the_styles_of_the_drawing()
+        {
+            var tss = new List<TextStyleTableRecord>();
+            EventHandler close = (s, e) => { foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal && f.Visible).ToList()) f.Close(); };
+            Application.Idle += close;
+            try { new psm_cfunc.psm_connamds_F().acadnet_getList_TT(db, ref tss); }
+            finally { Application.Idle -= close; }
+            Assert.Equal(new[] { "Standard" }, tss.Select(t => t.Name));
+            Assert.Equal("текстовые стилиStandard\n", Routes005Tests.MessageReader.Messages.Last());
+        }
+
     }
 }
