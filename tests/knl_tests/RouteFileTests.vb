@@ -69,4 +69,17 @@ Public Class RouteFileTests
             Directory.Delete(dir, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub An_inverted_heat_route_keeps_each_pipe_s_own_section()
+        If psm_Global.psm_Vars.psmSettings Is Nothing Then psm_Global.psm_Vars.psmSettings = psm_function_system.sys_Load_Settings("1")
+        Dim t As Trassa = Routes.NewRoute("Теплосеть", 120, 118, 0, 0, 30, 40, 30, 100)
+        t.ESKIZ_CALC(True, False)
+        t.Trubs(0).prSecSt = New psm_uni_Sec.psm_Universal_Sec With {.Name = "КЛ 60-45"}
+        t.Trubs(1).prSecSt = New psm_uni_Sec.psm_Universal_Sec With {.Name = "КЛ 90-60"}
+        t.PipeInvert()
+        Assert.Equal(60.0, t.Trubs(0).PlanLen, 6)
+        Assert.Equal("КЛ 90-60", t.Trubs(0).prSecSt.Name)
+        Assert.Equal("КЛ 60-45", t.Trubs(1).prSecSt.Name)
+    End Sub
 End Class

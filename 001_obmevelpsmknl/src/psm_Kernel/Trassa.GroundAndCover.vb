@@ -359,7 +359,7 @@ Partial Public Class Trassa
                 Me.Trubs(cnt).RColVis = trs.Trubs(i).LColVis
 
                 If Me.TypeComm = "Теплосеть" Then
-                    Me.Trubs(i).prSecSt = trs.Trubs(i).prSecSt
+                    Me.Trubs(cnt).prSecSt = trs.Trubs(i).prSecSt
                 End If
                 cnt += 1
             Next
