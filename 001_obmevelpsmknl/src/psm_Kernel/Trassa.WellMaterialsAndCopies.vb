@@ -384,6 +384,7 @@ Partial Public Class Trassa
     Public Function Bin_To_Trassa(fn As String) As Trassa
         Try
             Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            formatter.Binder = New TrassaBinder
             Dim trs As Trassa = Nothing
             Using fs As New FileStream(fn, FileMode.Open)
                 trs = CType(formatter.Deserialize(fs), Trassa)
@@ -394,6 +395,36 @@ Partial Public Class Trassa
             Return Nothing
         End Try
     End Function
+
+    ''' <summary>
+    ''' Lets Bin_To_Trassa read only the types a route holds: those of the kernel and of obmevel,
+    ''' plain values, lists and arrays of them, colours, points, brushes and tree nodes. Any other
+    ''' type stops the reading.
+    ''' </summary>
+    Private Class TrassaBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim t As Type = System.Reflection.Assembly.Load(assemblyName).GetType(typeName)
+            If IsTrassaType(t) Then Return t
+            Throw New System.Runtime.Serialization.SerializationException("Тип " & typeName & " не входит в данные трассы")
+        End Function
+
+        Private Shared Function IsTrassaType(t As Type) As Boolean
+            If t Is Nothing Then Return False
+            If t.IsArray Then Return IsTrassaType(t.GetElementType())
+            If t.IsGenericType Then
+                For Each a As Type In t.GetGenericArguments()
+                    If Not IsTrassaType(a) Then Return False
+                Next
+                t = t.GetGenericTypeDefinition()
+                If t Is GetType(List(Of )) Then Return True
+            End If
+            If t.Assembly Is GetType(Trassa).Assembly Or t.Assembly Is GetType(psm_cfunc.PipePos).Assembly Then Return True
+            Return t.IsPrimitive Or t.IsEnum Or t Is GetType(String) Or t Is GetType(Decimal) Or t Is GetType(DateTime) Or t Is GetType(ArrayList) Or
+                t Is GetType(Color) Or t Is GetType(Point) Or t Is GetType(PointF) Or t Is GetType(Brush) Or t Is GetType(TreeNode)
+        End Function
+    End Class
 
     Public Function FromXmlString(xmlStr As String) As Trassa
         Try
