@@ -82,4 +82,13 @@ Public Class RouteFileTests
         Assert.Equal("КЛ 90-60", t.Trubs(0).prSecSt.Name)
         Assert.Equal("КЛ 60-45", t.Trubs(1).prSecSt.Name)
     End Sub
+
+    <Fact>
+    Public Sub An_inverted_route_starts_at_its_old_end_level()
+        If psm_Global.psm_Vars.psmSettings Is Nothing Then psm_Global.psm_Vars.psmSettings = psm_function_system.sys_Load_Settings("1")
+        Dim t As Trassa = NewRoute()
+        t.PipeInvert()
+        Assert.Equal(118.0, t.TrassaPiket.x, 6)
+        Assert.Equal(120.0, t.TrassaPiket.y, 6)
+    End Sub
 End Class

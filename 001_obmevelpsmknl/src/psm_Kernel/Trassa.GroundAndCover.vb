@@ -365,8 +365,8 @@ Partial Public Class Trassa
             Next
 
             ' The route's end heights are swapped from the snapshot's first and last pipes.
-            Me.TrassaPiket.H2 = trs.Trubs(0).AXE.H1
-            Me.TrassaPiket.H1 = trs.Trubs(Me.Trubs.Count - 1).AXE.H1
+            Me.TrassaPiket.y = trs.Trubs(0).AXE.H1.H
+            Me.TrassaPiket.x = trs.Trubs(Me.Trubs.Count - 1).AXE.base.H1.H
 
             Me.SaveLocal_MainData()
 
