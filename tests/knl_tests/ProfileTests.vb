@@ -5,7 +5,8 @@ Imports Xunit
 ''' <summary>
 ''' The profile calculation of a route: ESKIZ_CALC puts the design levels on the segments between
 ''' the start and end levels of the route by chainage; each segment gives its slope and its cover
-''' depth under the ground line (RelefLines) at both ends.
+''' depth under the ground line (RelefLines) at both ends, and Calc_Zalojenie marks the stretches
+''' of ground with too little cover.
 ''' </summary>
 Public Class ProfileTests
 
@@ -44,5 +45,21 @@ Public Class ProfileTests
         Assert.Equal(121.0 - 118.0 - 0.15, s2.ZAL_R(), 6)
         Assert.Equal(s2.ZAL_R(), s2.MaxZaL(), 6)
         Assert.Equal(s1.ZAL_L(), s1.MinZal(), 6)
+    End Sub
+
+    <Fact>
+    Public Sub Only_the_segments_with_too_little_cover_are_marked()
+        ' a pipe d 300 at 120; ground 121 over the first 10 m, then 125: 1.5 m of cover wanted
+        Dim t As Trassa = NewRoute("Водопровод", 120, 120, 0, 0, 50, 0)
+        t.RelefLines.Add(Ground(0, 121.0, 10, 121.0, 10.5, 125.0, 50, 125.0))
+        t.ESKIZ_CALC(True, False)
+        t.Trubs(0).Dia_project = 300
+        t.HZalojenieControl = 1500
+
+        t.Calc_Zalojenie()
+
+        Assert.Equal(3, t.pz.Count)
+        Assert.Same(psm_Global.psm_Vars.BrhSignal, t.pz(0).abrush)
+        Assert.Same(psm_Global.psm_Vars.BrhZal, t.pz(2).abrush)
     End Sub
 End Class

@@ -500,6 +500,7 @@ Partial Public Class Trassa
         While rs.MoveNext
             Dim x(1) As Single
             Dim y(1) As Single
+            zal = False
 
             x(0) = rs.Current.x
             y(0) = rs.Current.H1.H
