@@ -6,7 +6,7 @@ Imports Xunit
 ''' The profile calculation of a route: ESKIZ_CALC puts the design levels on the segments between
 ''' the start and end levels of the route by chainage; each segment gives its slope and its cover
 ''' depth under the ground line (RelefLines) at both ends, and Calc_Zalojenie marks the stretches
-''' of ground with too little cover.
+''' of ground with too little cover. Missing ground heights are filled by functions.CorrectArrayH.
 ''' </summary>
 Public Class ProfileTests
 
@@ -45,6 +45,18 @@ Public Class ProfileTests
         Assert.Equal(121.0 - 118.0 - 0.15, s2.ZAL_R(), 6)
         Assert.Equal(s2.ZAL_R(), s2.MaxZaL(), 6)
         Assert.Equal(s1.ZAL_L(), s1.MinZal(), 6)
+    End Sub
+
+    <Fact>
+    Public Sub A_second_gap_in_the_ground_heights_is_filled_from_its_own_neighbours()
+        ' heights 10, ?, 12, ?, 14 at 0..4 m
+        Dim e As Double = psm_function_system.HErrVAl()
+        Dim a() As piket = {New piket(0, 0, New descrH(10.0, "не определен")), New piket(1, 0, New descrH(e, "не определен")),
+            New piket(2, 0, New descrH(12.0, "не определен")), New piket(3, 0, New descrH(e, "не определен")), New piket(4, 0, New descrH(14.0, "не определен"))}
+
+        psm_User.functions.CorrectArrayH(a)
+
+        Assert.Equal({10.0, 11.0, 12.0, 13.0, 14.0}, a.Select(Function(p) Math.Round(p.H1.H, 6)).ToArray())
     End Sub
 
     <Fact>

@@ -356,8 +356,8 @@ Namespace psm_User
                     End If
 
                     ' This runs on every i but does nothing until s lies past f. After a gap is
-                    ' filled, f is reset to -1, so a gap only qualifies once a fresh known point
-                    ' sets f again.
+                    ' filled, its closing known point s becomes f, so a gap right after it is
+                    ' filled from that point.
                     For t = f + 1 To s - 1
                         If a(t).H1.H = psm_function_system.HErrVAl Then
                             cnt_Is_Replace += 1
@@ -368,7 +368,7 @@ Namespace psm_User
                         If t = s - 1 Then
                             Is_replaceFromEnd_16 += 1
                             Is_Strt = False
-                            f = -1
+                            f = s
                             s = -1
                         End If
 
