@@ -5,7 +5,8 @@ Imports Xunit
 
 ''' <summary>
 ''' Plan helpers of psm_User.functions: the casing markers of a gas pipe, the list of
-''' horizontal scales offered by the settings and the diameter lists of a pipe catalogue.
+''' horizontal scales offered by the settings, the diameter lists of a pipe catalogue and the
+''' material lists of a network type.
 ''' </summary>
 Public Class PlanFunctionsTests
 
@@ -63,6 +64,26 @@ Public Class PlanFunctionsTests
             Assert.Equal({"57:3", "76:3.5"}, s.ToArray())
         Finally
             psm_Global.psm_Vars.GlobalDB_ = keep
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Materials_of_a_network_without_a_pipe_catalogue_group_leave_the_list_empty()
+        Dim keep As psm_db = psm_Global.psm_Vars.GlobalDB_
+        Dim keepType As String = psm_Global.psm_Vars.ActiveSelType
+        Try
+            psm_Global.psm_Vars.GlobalDB_ = New psm_db()
+            psm_Global.psm_Vars.GlobalDB_.UsedMaterials = New List(Of Used_Materials) From {
+                New Used_Materials(New List(Of GroupeMater) From {New GroupeMater(New List(Of String) From {"ППУ"}, "КАТАЛОГИ ТРУБ В ИЗОЛЯЦИИ")}, "Водопровод")}
+            psm_Global.psm_Vars.ActiveSelType = "Водопровод"
+            Dim s As New List(Of String)
+
+            functions.LOAD_MATERIAL(s)
+
+            Assert.Empty(s)
+        Finally
+            psm_Global.psm_Vars.GlobalDB_ = keep
+            psm_Global.psm_Vars.ActiveSelType = keepType
         End Try
     End Sub
 End Class

@@ -372,7 +372,7 @@ Namespace psm_User
                             Dim gr As GroupeMater = um.ListMaters.Find(Function(x As GroupeMater) x.RootDB = "КАТАЛОГИ ТРУБ")
                             ' str is replaced, not appended to; with no matching entry it keeps
                             ' its previous contents.
-                            str = gr.list
+                            If gr IsNot Nothing Then str = gr.list
                             Exit Sub
                         End If
                     Next
