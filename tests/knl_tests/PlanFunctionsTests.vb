@@ -74,11 +74,17 @@ Public Class PlanFunctionsTests
         Try
             psm_Global.psm_Vars.GlobalDB_ = New psm_db()
             psm_Global.psm_Vars.GlobalDB_.UsedMaterials = New List(Of Used_Materials) From {
-                New Used_Materials(New List(Of GroupeMater) From {New GroupeMater(New List(Of String) From {"ППУ"}, "КАТАЛОГИ ТРУБ В ИЗОЛЯЦИИ")}, "Водопровод")}
+                New Used_Materials(New List(Of GroupeMater) From {New GroupeMater(New List(Of String) From {"ППУ"}, "КАТАЛОГИ ТРУБ В ИЗОЛЯЦИИ")}, "Водопровод"),
+                New Used_Materials(New List(Of GroupeMater) From {New GroupeMater(New List(Of String) From {"Сталь"}, "КАТАЛОГИ ТРУБ")}, "Теплосеть")}
             psm_Global.psm_Vars.ActiveSelType = "Водопровод"
             Dim s As New List(Of String)
 
             functions.LOAD_MATERIAL(s)
+
+            Assert.Empty(s)
+
+            ' the insulated pipes of a heat network, for a section
+            functions.LOAD_MATERIAL(s, True)
 
             Assert.Empty(s)
         Finally

@@ -355,7 +355,7 @@ Namespace psm_User
                     For Each um As Used_Materials In psm_Vars.GlobalDB_.UsedMaterials
                         If um.CommNameType = "Теплосеть" Then
                             Dim gr As GroupeMater = um.ListMaters.Find(Function(x As GroupeMater) x.RootDB = "КАТАЛОГИ ТРУБ В ИЗОЛЯЦИИ")
-                            str = gr.list
+                            If gr IsNot Nothing Then str = gr.list
                             Exit Sub
                         End If
                     Next
