@@ -6,7 +6,8 @@ Imports Xunit
 ''' The profile calculation of a route: ESKIZ_CALC puts the design levels on the segments between
 ''' the start and end levels of the route by chainage; each segment gives its slope and its cover
 ''' depth under the ground line (RelefLines) at both ends, and Calc_Zalojenie marks the stretches
-''' of ground with too little cover. Missing ground heights are filled by functions.CorrectArrayH.
+''' of ground with too little cover. Missing ground heights are filled by functions.CorrectArrayH;
+''' the earthwork sections (psm_pos_function.CreatePOS_def_Ush) follow the cover depth.
 ''' </summary>
 Public Class ProfileTests
 
@@ -73,5 +74,20 @@ Public Class ProfileTests
         Assert.Equal(3, t.pz.Count)
         Assert.Same(psm_Global.psm_Vars.BrhSignal, t.pz(0).abrush)
         Assert.Same(psm_Global.psm_Vars.BrhZal, t.pz(2).abrush)
+    End Sub
+
+    <Fact>
+    Public Sub The_last_earthwork_section_stays_when_it_cannot_join_the_one_before()
+        ' a pipe d 300 at 120 over 10 m under 2 m of ground, 4 m from 8 m on: the last section,
+        ' 8.75 to 10 m, is too deep for the boards of the one before
+        Dim t As Trassa = NewRoute("Водопровод", 120, 120, 0, 0, 10, 0)
+        t.RelefLines.Add(Ground(0, 122.0, 8, 122.0, 8.01, 124.0, 10, 124.0))
+        t.ESKIZ_CALC(True, False)
+        t.Trubs(0).Dia_project = 300
+        Dim us As New List(Of psm_pos_classes.LocalPOS)
+
+        Assert.True(psm_pos_classes.psm_pos_function.CreatePOS_def_Ush(t, us))
+
+        Assert.Equal(10.0, us.Last().x2, 6)
     End Sub
 End Class

@@ -25,7 +25,7 @@ Public Class psm_pos_function
                 If i = res_addlen.Count - 1 Then
 
                     ' A short last section that fails the criteria is absorbed only if it is no
-                    ' deeper than cpos; otherwise it is left out of us.
+                    ' deeper than cpos; otherwise it is added after cpos as a section of its own.
                     If res_addlen(i).x2 - res_addlen(i).x1 < 2 Then
                         If res_addlen(i).Hsr <= cpos.Hsr Then
                             cpos = cpos.Union(res_addlen(i))
@@ -33,6 +33,7 @@ Public Class psm_pos_function
 
                     End If
                     us.Add(cpos)
+                    If cpos.x2 < res_addlen(i).x2 Then us.Add(res_addlen(i))
                 Else
                     us.Add(cpos)
                     cpos = res_addlen(i)
