@@ -76,10 +76,10 @@ public partial class psm_connamds_F
                         {
                             // Every point whose first field is 1 moves the colour index up by one.
                             // SumColor is never reset, so colours keep rising from record to
-                            // record.
+                            // record and go round from 255 back to 1.
                             if (pt.Z == 1)
                             {
-                                SumColor++;
+                                SumColor = SumColor % 255 + 1;
                             }
 
                             pl.AddVertexAt(k, new Point2d(pt.X, pt.Y), 0, 0, 0);

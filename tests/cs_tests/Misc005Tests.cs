@@ -211,6 +211,21 @@ namespace cs_tests
             }
         }
 
+        [Fact]
+        public void PSM_KADASTR_POLY_FROM_FILE_takes_the_parcel_colours_round_again_after_255()
+        {
+            Drawing();
+            int k = 0;
+            new psm_cfunc.psm_connamds_F().CreatePL_from_text(string.Concat(Enumerable.Repeat("1 2 3 4 5\n1 1000 2000\n2 1010 2000\nГосударственный регистратор ФГИС ЕГРН\n", 256)),
+                "1 2 3 4 5", "ТОЧКИ X Y", "ГОСУДАРСТВЕННЫЙ РЕГИСТРАТОР ФГИС ЕГРН", "ПЕРЕЧЕНЬ КООРДИНАТ ХАРАКТЕРНЫХ", "KAD", ref k);
+            using (var tr = db.TransactionManager.StartTransaction())
+            {
+                var bt = (BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead);
+                var pl = ((BlockTableRecord)tr.GetObject(bt["_PSM_KADASTR_KAD_0256"], OpenMode.ForRead)).Cast<ObjectId>().Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<Polyline>().Single();
+                Assert.Equal(2, pl.ColorIndex);
+            }
+        }
+
         // ------------------------------------------------------------------ surfaces
 
         static piket G(double x, double y, double h) { return new piket(x, y, new descrH(h, "сущ.")); }
