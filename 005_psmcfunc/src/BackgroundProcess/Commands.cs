@@ -537,7 +537,7 @@ namespace BackgroundProcess
                     Entity ent = (Entity)obj;
                     if (ent != null)
                     {
-                        obj.UpgradeOpen();
+                        if (!obj.IsWriteEnabled) obj.UpgradeOpen();
                         if (asRed )
                             ent.ColorIndex = 1;
                         else
