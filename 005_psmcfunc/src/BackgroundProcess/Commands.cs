@@ -129,9 +129,9 @@ namespace BackgroundProcess
             catch { return null; }
         }
         /// <summary>
-        /// Returns the entity opened read-only in a transaction that is already committed, so later
-        /// reads only use the object outside its transaction. Any failure shows a message box and
-        /// returns null.
+        /// Returns the entity opened read-only in a transaction that is already committed, so the
+        /// entity comes back closed and Set_Color_obj opens it again. Any failure shows a message
+        /// box and returns null.
         /// </summary>
         public Entity getObjByID(ObjectId id, Database db, Autodesk.AutoCAD.ApplicationServices.Document doc)
         {
@@ -139,8 +139,8 @@ namespace BackgroundProcess
             try
             {
 
-                // The document must be locked because this is called from a worker thread, outside
-                // command context.
+                // The document must be locked because this is called through the progress window's
+                // Invoke, outside command context.
                 using (doc.LockDocument())
                 {
 
@@ -182,7 +182,7 @@ namespace BackgroundProcess
             psm_Vars.WiteProces = true;
             foreach (ObjectId id in selarr)
             {
-                Entity ent = getObjByID(id, this.ActiveDB, this.Adoc);
+                Entity ent = (Entity)MyFrm.Invoke(new Func<Entity>(() => getObjByID(id, this.ActiveDB, this.Adoc)));
                 if (ent != null)
                 {
                     // The label and bar update only every 100 objects to keep cross-thread UI
@@ -211,7 +211,14 @@ namespace BackgroundProcess
 
     private void Set_Color_obj()
         {
-            functions.MyMethod(ref CurrObj, modeProc);
+            // The entity of getObjByID is closed, so it is opened again for the recolouring.
+            using (Adoc.LockDocument())
+            using (Transaction trans = ActiveDB.TransactionManager.StartTransaction())
+            {
+                CurrObj = trans.GetObject(((Entity)CurrObj).ObjectId, OpenMode.ForRead);
+                functions.MyMethod(ref CurrObj, modeProc);
+                trans.Commit();
+            }
         }
 
         private delegate void SetColorDelegate();
