@@ -1637,7 +1637,7 @@ namespace milevo
 						if (obj != null)
 						{
 							Entity ent =obj as Entity;
-							ent.UpgradeOpen();
+							if (!ent.IsWriteEnabled) ent.UpgradeOpen();
 							ent.ColorIndex = color;
 						}
 						tx.Commit();
