@@ -67,7 +67,8 @@ namespace psm_cfunc
                     itor.Reset();
                     while (itor.MoveNext())
                     {
-                        // Every entity is opened for read; only its extents are read.
+                        // Every entity is opened for read; only its extents are read, and a copy
+                        // is listed, since the entity closes with the transaction.
                         DBObject acEnt = acTrans.GetObject(itor.Current, OpenMode.ForRead) as DBObject;
                         {
                             if (acEnt is Entity)
@@ -76,7 +77,7 @@ namespace psm_cfunc
                                 if (entities == null) entities = new List<Entity>();
                                 // GeometricExtents can throw for entities that have no extents;
                                 // such entities do not change the extents.
-                                entities.Add(ent);
+                                entities.Add((Entity)ent.Clone());
                                 Extents3d r;
                                 try { r = ent.GeometricExtents; }
                                 catch { continue; }
