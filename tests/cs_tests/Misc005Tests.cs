@@ -337,6 +337,15 @@ namespace cs_tests
                 n[1].H2 = new descrH(102, "");
                 Assert.Equal(1.5, cartogramma_Earth_AutoCAD.Figura.MeanDH(n), 9);
             }
+
+            [Fact]
+            public void A_beam_above_a_route_deeper_than_2_m_is_chosen_by_the_band_of_the_route_and_of_the_access_height()
+            {
+                var b = psm_cfunc.psm_contructions_elements.CreateBeam(1.5, 2.5);
+                Assert.Equal(new[] { 9, 2500, 300 }, new[] { b.Num, b.Len, b.H });
+                b = psm_cfunc.psm_contructions_elements.CreateBeam(2.5, 3.5);
+                Assert.Equal(new[] { 6, 4000, 350 }, new[] { b.Num, b.Len, b.H });
+            }
         }
 
     }

@@ -256,10 +256,10 @@ namespace psm_cfunc
             {
                 // The conditions here are checked in order and the first match wins; a value that
                 // matches none of them returns null.
-                if (htr > 2.0 && ht <= 3.0 && ht >= 1.15 && ht >= 2.05)   return new Beam(9, 2500, 300, ht);
-                if (htr > 3.0 && ht <= 4.0 && ht > 2.05 && ht >= 3.10)   return new Beam(6, 4000, 350, ht);
-                if (htr > 4.0 && ht <= 5.0 && ht > 3.10 && ht >= 4.10)   return new Beam(6, 5500, 350, ht);
-                if (htr > 5.0 && ht <= 6.0 && ht >= 4.10 && ht >= 5.15)   return new Beam(6, 6500, 400, ht);
+                if (htr > 2.0 && htr <= 3.0 && ht >= 1.15 && ht <= 2.05)   return new Beam(9, 2500, 300, ht);
+                if (htr > 3.0 && htr <= 4.0 && ht > 2.05 && ht <= 3.10)   return new Beam(6, 4000, 350, ht);
+                if (htr > 4.0 && htr <= 5.0 && ht > 3.10 && ht <= 4.10)   return new Beam(6, 5500, 350, ht);
+                if (htr > 5.0 && htr <= 6.0 && ht >= 4.10 && ht <= 5.15)   return new Beam(6, 6500, 400, ht);
                return null;
             }
         }
