@@ -163,6 +163,7 @@ namespace psm_project
                                     if (trs == null)
                                     {
                                         psmNode n2 = GetNodeByPOS(p.GetBase(),ref asNew);
+                                        n2.Conns.cAdd(tsf);
                                         AddConn(ref n2, ref vds, vd.AXE.ID);
                                         if (asNew)
                                             nodes.Add(n2);
