@@ -91,6 +91,20 @@ namespace cs_tests
         }
 
         [Fact]
+        public void A_block_made_of_the_entities_of_a_drawing_has_their_centre_at_its_origin()
+        {
+            Drawing("LINE layer=0 handle=40 from=10,10 to=30,20");
+            var ext = new Extents2d();
+            psm_cfunc.dwgloader.Create_block_From_Ents(psm_cfunc.dwgloader.GetAllEnt(db, ref ext), ext, "B");
+            using (var tr = db.TransactionManager.StartTransaction())
+            {
+                var bt = (BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead);
+                var l = ((BlockTableRecord)tr.GetObject(bt["B"], OpenMode.ForRead)).Cast<ObjectId>().Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<Line>().Single();
+                Assert.Equal("(-10,-5,0) (10,5,0)", l.StartPoint + " " + l.EndPoint);
+            }
+        }
+
+        [Fact]
         public void Scaling_commands_scale_about_the_middle_of_the_entity()
         {
             Drawing("CIRCLE layer=0 handle=2C center=0,0 r=5", "CIRCLE layer=0 handle=2D center=10,10 r=5", "LINE layer=A handle=40 from=0,0 to=10,0",

@@ -198,7 +198,7 @@ namespace psm_cfunc
             catch { return null; }
         }
        /// <summary>
-       /// Clones are moved by the centre of the extents and added to the block, which is made
+       /// Clones are centred on the block's origin by the extents and added to the block, which is made
        /// in the active document; a block of that name already there is left as it is.
        /// </summary>
        public static  void Create_block_From_Ents(List<Entity> lst, Extents2d ext2d,string BlkName )
@@ -216,7 +216,7 @@ namespace psm_cfunc
                 foreach (Entity ent in lst)
                 {
                     Entity ent0 = (Entity)ent.Clone();
-                    acadnet_Primitive_move_3D_byEnt(ref ent0, new Point3d(cente.X, cente.Y, 0));
+                    acadnet_Primitive_move_3D_byEnt(ref ent0, new Point3d(-cente.X, -cente.Y, 0));
                     acBlkRec.AppendEntity(ent0);
                     acTrans.AddNewlyCreatedDBObject(ent0, true);
                 }
