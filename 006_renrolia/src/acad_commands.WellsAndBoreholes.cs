@@ -561,7 +561,7 @@ namespace renrolia
         {
             List<Structure> cols = get_vallevos();
             List<Autodesk.AutoCAD.DatabaseServices.Entity> names = comm_get_ents_ByLayer("Укажите текст");
-            if (cols == null) return;
+            if (cols == null || names == null) return;
             bool finded = false;
             foreach (Structure col in cols)
             {

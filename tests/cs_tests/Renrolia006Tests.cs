@@ -316,6 +316,14 @@ namespace cs_tests
             Assert.Equal(new[] { "К1@К1-2", "К1@ДК-1" }, db.All<Circle>().Where(c => c.Layer.Contains("@")).Select(c => c.Layer));
         }
 
+        [Fact]
+        public void PSM_CIVIL_COL_AUDIT_NUMS_stops_when_the_text_pick_is_cancelled()
+        {
+            Answers("*cancel*");
+            Call("COMM_CIVIL_COL_CONTROL_NAME");
+            Assert.DoesNotContain(db.All<Circle>(), c => c.Layer.Contains("@"));
+        }
+
         // ------------------------------------------------------------------ profiles
 
         [Fact]
