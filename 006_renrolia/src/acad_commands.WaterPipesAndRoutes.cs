@@ -572,8 +572,7 @@ namespace renrolia
                         {
                             int c = ents.Count;
                             // Every reference found is read into the same list. A reference that
-                            // points back to a drawing already read is read again, since nothing
-                            // records which drawings have been visited.
+                            // points back to a drawing still being read is skipped by read_db.
                             read_db(path, "*", "", ref ents);
 
                         }
@@ -587,8 +586,13 @@ namespace renrolia
 
 
         }
+        /// <summary>Drawings read_db is reading now: the one asked for and the references followed from it.</summary>
+        List<string> read_db_files = new List<string>();
         public void read_db(string fn, string SpecSloy, string TypeObj, ref List<Entity> ents)
         {
+            // A drawing that references itself, or one that references it back, is not read again.
+            if (read_db_files.Contains(fn)) return;
+            read_db_files.Add(fn);
             Database destDb = new Database(false, true);
             try
             {
@@ -664,6 +668,7 @@ namespace renrolia
               
             }
             catch { destDb.Dispose(); }
+            read_db_files.Remove(fn);
         }
 
 
