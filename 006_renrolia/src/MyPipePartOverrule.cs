@@ -12,8 +12,8 @@ using Autodesk.AutoCAD.Runtime;
 namespace renrolia
 {
     /// <summary>
-    /// Overrides drawing of profile view parts; marker circles are added to the drawing only on the
-    /// first draw call that yields any, after which fl_add blocks further additions.
+    /// Overrides drawing of profile view parts; marker circles are added to the drawing, once the host
+    /// is idle, only from the first draw call that yields any, after which fl_add blocks further additions.
     /// </summary>
     internal class MyPipePartOverrule : DrawableOverrule
     {
@@ -85,10 +85,20 @@ namespace renrolia
                 }
             }
             // The message shows only before the first addition; i counts views, j counts pipes.
+            // Message and addition wait until the host is idle: a draw callback may neither show a
+            // modal dialog nor change the database.
             if(!fl_add)
-            System.Windows.Forms.MessageBox.Show("Count v = " + i.ToString() + " count p = " + j.ToString());
+            {
+                EventHandler idle = null;
+                idle = (s, e) =>
+                {
+                    Autodesk.AutoCAD.ApplicationServices.Application.Idle -= idle;
+                    System.Windows.Forms.MessageBox.Show("Count v = " + i.ToString() + " count p = " + j.ToString());
+                    acad_Func.add_Ents(ents1, "");
+                };
+                Autodesk.AutoCAD.ApplicationServices.Application.Idle += idle;
+            }
             
-            acad_Func.add_Ents(ents1, "");
             if (ents1.Count > 0)
                 fl_add = true;
 

@@ -41,6 +41,8 @@ namespace Autodesk.AutoCAD.ApplicationServices
     public static class Application
     {
         public static DocumentCollection DocumentManager { get { return Core.Application.DocumentManager; } }
+        /// <summary>Raised when the host has nothing to do; the stand-in never raises it.</summary>
+        public static event EventHandler Idle { add { } remove { } }
     }
 
     public sealed class DocumentCollection
