@@ -328,6 +328,7 @@ namespace renrolia
             bool x;
             Autodesk.AutoCAD.DatabaseServices.Entity Base_Skva;
             ObjectId arPrim = get_ent("Укажите любой блок скважины", out x, out Base_Skva);
+            if (!x) return;
 
             // Takes every block reference on the picked block's layer.
             List<Autodesk.AutoCAD.DatabaseServices.Entity> BlockSkva = psm_select("INSERT", Base_Skva.Layer);

@@ -354,6 +354,14 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_CIVIL_SKVA_PLAN_stops_when_the_block_pick_is_cancelled()
+        {
+            Answers("*cancel*");
+            Call("GET_SKVA_PLAN");
+            Assert.Empty(Messages);
+        }
+
+        [Fact]
         public void PSM_CIVIL_TRS_draws_the_scheme_at_the_text_with_its_route_in_red()
         {
             Answers("#807", "*cancel*");
