@@ -133,6 +133,20 @@ namespace cs_tests
         }
 
         [Fact]
+        public void A_flow_entered_for_a_head_is_kept_and_carried_downstream()
+        {
+            Answers("#A1");
+            psm_Shema sh = new psm_Shema();
+            sh.Load();
+            Section(sh, 70, 60).QSource = 10;
+            sh.Calc();
+            // B keeps its 10 l/s, in the section and in its polyline's xdata; C takes 3 + 10
+            Assert.Equal(10, Section(sh, 70, 60).QSource);
+            Assert.Equal(10.0, Convert.ToDouble(db.All<Polyline>().Single(p => p.Handle.ToString() == "B1").XData.AsArray()[1].Value));
+            Assert.Equal(13, Section(sh, 70, 20).QSource);
+        }
+
+        [Fact]
         public void The_command_labels_every_node_and_draws_a_red_arrow_on_every_section()
         {
             psm_Shema sh = Calc();

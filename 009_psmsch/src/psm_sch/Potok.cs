@@ -183,8 +183,9 @@ namespace psm_sch
             Set_Start_Diam();
             SetStartPiket();
             // Design flow is the sum of the upstream sections' flows, so they must already be
-            // calculated.
-            QSource = getQzad();
+            // calculated; a head section keeps its own flow.
+            if (n1.Input.Count != 0)
+                QSource = getQzad();
 
             maxH = 0.6;
 
