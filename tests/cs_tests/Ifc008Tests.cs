@@ -130,6 +130,33 @@ namespace cs_tests
                 Assert.NotEqual(0, z[0] != 0 || z[1] != 0 ? z[0] * x[1] - z[1] * x[0] : Math.Abs(x[0]) + Math.Abs(x[1]));
             }
         }
+
+        [Fact]
+        public void A_make_up_beam_in_a_well_below_level_zero_rises_from_its_bottom_to_its_top()
+        {
+            // a level water pipe 3 m below zero; its first well's chamber top is -3 + 2.4 = -0.6 and the
+            // beam, 300 high, hangs from it
+            Database db = Ifc008Model.Drawing();
+            var trss = new Trasses(false);
+            Trassa water = Ifc008Model.Route("Водопровод", "В", 0, 0, 50, 0);
+            water.Trubs[0].AXE.H1.H = -3;
+            water.Trubs[0].AXE.@base.H1.H = -3;
+            trss.Add(water);
+            Ifc008Model.H1 = "200";
+            Ifc008Model.Box(db, "PSM_VD_DNO", 0, 0, 1.5);
+            Ifc008Model.H1 = "2400";
+            Ifc008Model.Box(db, "PSM_VD_WALL", 0, 0, 1.4);
+            Ifc008Model.H1 = "300";
+            Ifc008Model.Box(db, "PSM_VD_BL", 0, 0.9, 0.3);
+            Ifc008Model.H1 = null;
+            string ifc = Ifc008Model.Write(trss);
+            Func<string, string> line = id => Regex.Match(ifc, "^" + id + "=(.*)$", RegexOptions.Multiline).Groups[1].Value;
+            Func<string, string[]> refs = id => Regex.Matches(line(id), "#\\d+").Cast<Match>().Select(m => m.Value).ToArray();
+            string shape = Regex.Match(ifc, "^#\\d+=IFCBEAM\\(.*(#\\d+),\\$,\\$\\);$", RegexOptions.Multiline).Groups[1].Value;
+            string solid = refs(refs(shape)[0]).Last();
+            // IfcExtrudedAreaSolid(profile, position, direction, depth): up by the beam's height
+            Assert.Equal(new[] { 0, 0, 0.3 }, Regex.Matches(line(refs(solid)[2]), "-?\\d+\\.\\d*").Cast<Match>().Select(m => Math.Round(double.Parse(m.Value, System.Globalization.CultureInfo.InvariantCulture), 9)));
+        }
     }
 
     // 008 psm_ifc: the rules the export rests on.
@@ -326,8 +353,7 @@ namespace cs_tests
         /// <summary>
         /// Sewer (2 pipes, 3 wells), telephone duct (1 segment, 2 wells on their outlines) and water
         /// (2 pipes D250/220, the first level, its middle well drawn as bottom, wall, slab and cover)
-        /// exported by PSM_TEST_IFC to the kernel's IFC folder; returns the file's text with the \X2\
-        /// strings decoded.
+        /// exported by Write.
         /// </summary>
         public static string Export()
         {
@@ -352,7 +378,15 @@ namespace cs_tests
             H1 = "840";
             Box(db, "PSM_VD_LUCK", 50.5, 0.5, 0.42);
             H1 = null;
+            return Write(trss);
+        }
 
+        /// <summary>
+        /// Exports the routes, with the outlines already drawn, by PSM_TEST_IFC; returns the file's
+        /// text with the \X2\ strings decoded.
+        /// </summary>
+        public static string Write(Trasses trss)
+        {
             Trasses before = psm_Global.psm_Vars.PrTrasses;
             string dirBefore = psm_Global.psm_Vars.IfcPathName;
             string dir = Path.Combine(Path.GetTempPath(), "ifc008");

@@ -361,10 +361,9 @@ namespace psm_ifc
         }
         /// <summary>
         /// Extrudes a profile between two kernel points, with both heights lowered by z0. Depth is
-        /// the 3D distance between the points, where z0 cancels out. The direction is the second
-        /// point's raw coordinates, which IFC treats as a direction only. With both points at x = y
-        /// = 0, as the callers here use them, this comes to direction (0, 0, H2) and depth |H2 −
-        /// H1|.
+        /// the 3D distance between the points, where z0 cancels out. The direction is from the
+        /// first point to the second. With both points at x = y = 0, as the callers here use them,
+        /// this comes to direction (0, 0, H2 − H1) and depth |H2 − H1|.
         /// </summary>
         private IfcProductDefinitionShape LinearExtrudeAxis(IfcProfileDef @base, psm_Kernel.piket p3d1, psm_Kernel.piket p3d2, double z0, Color? color = null)
         {
@@ -372,7 +371,7 @@ namespace psm_ifc
             extrudedAreaSolid.Depth = Utils.Module(p3d1.x, p3d1.y, p3d1.H1.H - z0, p3d2.x, p3d2.y, p3d2.H1.H - z0);
             extrudedAreaSolid.SweptArea = @base;
             extrudedAreaSolid.ExtrudedDirection = Model.Instances.New<IfcDirection>();
-            extrudedAreaSolid.ExtrudedDirection.SetXYZ(p3d2.x, p3d2.y, p3d2.H1.H);
+            extrudedAreaSolid.ExtrudedDirection.SetXYZ(p3d2.x - p3d1.x, p3d2.y - p3d1.y, p3d2.H1.H - p3d1.H1.H);
             var l = Model.Instances.New<IfcCartesianPoint>();
             l.SetXYZ(p3d1.x, p3d1.y, p3d1.H1.H - z0);
             extrudedAreaSolid.Position = Model.Instances.New<IfcAxis2Placement3D>();
