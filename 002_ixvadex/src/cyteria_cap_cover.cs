@@ -112,8 +112,10 @@ namespace ixvadex
 						imgs.Add(create_cover_resh(Cnt));
 						break;
 				}
-				// Code 0 adds neither the cover base nor an ornament, so a cover without an
-				// ornament has no base body in the block.
+				// AddOrnament_image adds the cover base only with an ornament: code 0 gives a
+				// lettered cover its base here, while the grating is its own base.
+				if (CodeOrmanetImage == 0 && litera != "РЕШ")
+					Add_cover_base();
 				AddOrnament_image(CodeOrmanetImage);// Создаём орнамент для дальнейшего включения выбранного в модель
 				var name = SelectNameBlk(litera, Cnt, CodeOrmanetImage, pet);
 				BlockReference RefCover = acad_lib.CREATE_BLOCK_ELEMENTS(imgs.ToArray(), name, p0, ms);

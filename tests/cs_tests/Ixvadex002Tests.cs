@@ -106,6 +106,22 @@ namespace cs_tests
             Assert.Equal(30, axis.GetPointAtParameter(2).X, 6);
         }
 
+        [Fact]
+        public void A_lettered_cover_without_an_ornament_has_its_base_and_the_grating_none()
+        {
+            Database db = PsmAcCheck.NewDrawing("test.dwg");
+            System.Func<BlockReference, List<string>> parts = cover =>
+            {
+                using (var tr = db.TransactionManager.StartTransaction())
+                {
+                    var btr = (BlockTableRecord)tr.GetObject(cover.BlockTableRecord, OpenMode.ForRead);
+                    return btr.Cast<ObjectId>().Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<BlockReference>().Select(b => b.Name).ToList();
+                }
+            };
+            Assert.Contains("IXVADEX_COVER_BASE_ELEM_", parts(cyteria_cap_cover.cyteria_cover.sborka("Д", 2, 0, 0, 1)));
+            Assert.DoesNotContain("IXVADEX_COVER_BASE_ELEM_", parts(cyteria_cap_cover.cyteria_cover.sborka("РЕШ", 2, 0, 0, 1)));
+        }
+
         /// <summary>The rules the stacking of a well and the choice of its slabs rest on.</summary>
         [Collection("drawing")]
         public class Rules
