@@ -220,6 +220,21 @@ namespace cs_tests
         }
 
         [Fact]
+        public void A_lettered_cover_of_psm_cover_without_an_ornament_has_its_base_and_the_grating_none()
+        {
+            MethodInfo sborka = typeof(psm_cfunc.acad_lib).Assembly.GetType("psm_cfunc.psm_cover").GetMethod("sborka", Any);
+            Func<string, List<string>> parts = litera =>
+            {
+                var cover = (BlockReference)sborka.Invoke(null, new object[] { litera, 2, 0, 0 });
+                using (var tr = db.TransactionManager.StartTransaction())
+                    return ((BlockTableRecord)tr.GetObject(cover.BlockTableRecord, OpenMode.ForRead)).Cast<ObjectId>()
+                        .Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<BlockReference>().Select(b => b.Name).ToList();
+            };
+            Assert.Contains("IXVADEX_COVER_BASE_ELEM_", parts("Д"));
+            Assert.DoesNotContain("IXVADEX_COVER_BASE_ELEM_", parts("РЕШ"));
+        }
+
+        [Fact]
         public void The_text_style_reader_lists_the_styles_of_the_drawing()
         {
             var tss = new List<TextStyleTableRecord>();

@@ -112,6 +112,10 @@ namespace psm_cfunc
                     imgs.Add(create_cover_resh(Cnt));
                     break;
             }
+            // AddOrnament_image adds the cover base only with an ornament: code 0 gives a lettered
+            // cover its base here, while the grating is its own base.
+            if (CodeOrmanetImage == 0 && litera != "РЕШ")
+                Add_cover_base();
             AddOrnament_image(CodeOrmanetImage);
 
             // The block name is built from the letter, lug count, ornament code and loop flag, so
