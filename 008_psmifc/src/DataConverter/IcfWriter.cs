@@ -422,10 +422,10 @@ namespace DataConverter
           // ------------------------ ФУТЛЯРЫ --------------
           double oss_level_z_ut = (curr_grunt_level + curr_otmetka_level) / 2.0;
           var futType = CreateStringProperty("MGE_ElementType", "Тип элемента", "Футляр");
-          // outerR is treated as millimetres here (divided by 1000) while the pipe properties
-          // below treat it as metres; bottom and top are mid-level minus and plus half of outerR.
-          var futButt = CreateLengthProperty("MGE_ElementHeightBottom", "Нижняя отметка, м", Math.Round((oss_level_z_ut - outerR / 1000.0 / 2.0), 2));
-          var futTop = CreateLengthProperty("MGE_ElementHeightTop", "Верхняя отметка, м", Math.Round((oss_level_z_ut + outerR / 1000.0 / 2.0), 2));
+          // outerR is in metres, as in the pipe properties below; bottom and top are mid-level
+          // minus and plus outerR.
+          var futButt = CreateLengthProperty("MGE_ElementHeightBottom", "Нижняя отметка, м", Math.Round((oss_level_z_ut - outerR), 2));
+          var futTop = CreateLengthProperty("MGE_ElementHeightTop", "Верхняя отметка, м", Math.Round((oss_level_z_ut + outerR), 2));
           var futMater = CreateStringProperty("Material", "Материал", trb.prFut.futMater);
 
           var futDesign = CreateStringProperty("MGE_DesignFeatures", "Конструктивные особенности",   "установить со смещ. по верт. относит. оси трубы на "+trb.prFut.LY.ToString()+" мм");
