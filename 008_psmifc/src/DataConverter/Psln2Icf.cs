@@ -114,9 +114,7 @@ namespace DataConverter
                             tAx.x, tAx.y, z0,
                             tAx.@base.x, tAx.@base.y, z1,
                             dD_вн_fut, dFut, mat, Color.Gray, "Футляр");
-                        // The casing properties receive the carrier pipe's radii, not the
-                        // casing's, with the last flag set to true.
-                        icfW.CreatePipeProperties(trb, futPipe, mat, dD_вн, dD, trb.TrbTypeProkl, oTypeComm, true);
+                        icfW.CreatePipeProperties(trb, futPipe, mat, dD_вн_fut, dFut, trb.TrbTypeProkl, oTypeComm, true);
                     }
                 }
             }
