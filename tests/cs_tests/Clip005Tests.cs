@@ -48,18 +48,6 @@ namespace cs_tests
             finally { Application.Idle -= close; }
         }
 
-        static List<T> All<T>(string block = null) where T : Entity
-        {
-            var r = new List<T>();
-            using (var tr = db.TransactionManager.StartTransaction())
-            {
-                var bt = (BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead);
-                foreach (ObjectId id in (BlockTableRecord)tr.GetObject(block == null ? SymbolUtilityServices.GetBlockModelSpaceId(db) : bt[block], OpenMode.ForRead))
-                    if (tr.GetObject(id, OpenMode.ForRead) is T e) r.Add(e);
-            }
-            return r;
-        }
-
 
         [Fact]
         public void PSM_POLY_FROM_BUFFER_YX_12345_draws_the_copied_table_with_Y_as_x()
@@ -67,7 +55,7 @@ namespace cs_tests
             Open(null, "clip005_12345.txt");
             Run("PSM_POLY_FROM_BUFFER_YX_12345");
             // The header row adds no empty polyline; the table after it is drawn.
-            Assert.Equal(new[] { "300.2,500.1;340.2,500.1;340.2,530.1;300.2,500.1" }, All<Polyline>().Select(Pts));
+            Assert.Equal(new[] { "300.2,500.1;340.2,500.1;340.2,530.1;300.2,500.1" }, db.All<Polyline>().Select(Pts));
         }
 
         [Fact]
@@ -75,14 +63,14 @@ namespace cs_tests
         {
             Open(null, "clip005_kadastr.txt");
             Run("PSM_KADASTR_POLY_BUFFER");
-            Assert.Equal("300.2,500.1;340.2,500.1;340.2,530.1;300.2,530.1;300.2,500.1", Pts(All<Polyline>("_PSM_KADASTR__0001").Single()));
-            Assert.Equal("305,505;315,505;315,515;305,505", Pts(All<Polyline>("_PSM_KADASTR__0002").Single()));
-            Assert.Equal(4, All<DBText>("_PSM_KADASTR__0002").Count);
+            Assert.Equal("300.2,500.1;340.2,500.1;340.2,530.1;300.2,530.1;300.2,500.1", Pts(db.All<Polyline>("_PSM_KADASTR__0001").Single()));
+            Assert.Equal("305,505;315,505;315,515;305,505", Pts(db.All<Polyline>("_PSM_KADASTR__0002").Single()));
+            Assert.Equal(4, db.All<DBText>("_PSM_KADASTR__0002").Count);
             // The same extract with tabs for spaces is read by the second pass.
             Open(null, null);
             Clipboard.SetText(File.ReadAllText(Path.Combine(Examples, "clip005_kadastr.txt")).Replace(' ', '\t'));
             Run("PSM_KADASTR_POLY_BUFFER");
-            Assert.Equal("300.2,500.1;340.2,500.1;340.2,530.1;300.2,530.1;300.2,500.1", Pts(All<Polyline>("_PSM_KADASTR__0001").Single()));
+            Assert.Equal("300.2,500.1;340.2,500.1;340.2,530.1;300.2,530.1;300.2,500.1", Pts(db.All<Polyline>("_PSM_KADASTR__0001").Single()));
         }
 
         [Fact]
@@ -90,7 +78,7 @@ namespace cs_tests
         {
             Open(null, "clip005_kadastr.txt");
             Run("PSM_KADASTR_POLY_BUFFER_2");
-            var p = All<Polyline>();
+            var p = db.All<Polyline>();
             // The ring ends where point 1 comes again; the vertices are added in reverse order.
             Assert.Equal(new[] { "50_20_0010101_15", "50_20_0010101_15_1" }, p.Select(x => x.Layer));
             Assert.Equal("300.2,530.1;340.2,530.1;340.2,500.1;300.2,500.1", Pts(p[0]));
@@ -106,7 +94,7 @@ namespace cs_tests
             // The extract without the rows that repeat point 1 before each end marker.
             Clipboard.SetText(string.Join("\n", l.Where((x, i) => i + 1 == l.Length || !l[i + 1].StartsWith("Государственный"))));
             Run("PSM_KADASTR_POLY_BUFFER_2");
-            Assert.Equal(new[] { "300.2,530.1;340.2,530.1;340.2,500.1;300.2,500.1", "315,515;315,505;305,505" }, All<Polyline>().Select(Pts));
+            Assert.Equal(new[] { "300.2,530.1;340.2,530.1;340.2,500.1;300.2,500.1", "315,515;315,505;305,505" }, db.All<Polyline>().Select(Pts));
         }
 
         // ------------------------------------------------------------------ rules
@@ -116,7 +104,7 @@ namespace cs_tests
         {
             Open(null, "clip005_xy.txt");
             Run("PSM_POLY_FROM_BUFFER_XY");
-            Assert.Equal(new[] { "100.5,200.25;150,200.25;150,260", "300,400;320,410" }, All<Polyline>().Select(Pts));
+            Assert.Equal(new[] { "100.5,200.25;150,200.25;150,260", "300,400;320,410" }, db.All<Polyline>().Select(Pts));
         }
 
         [Theory]
@@ -143,7 +131,7 @@ namespace cs_tests
             {
                 Open("clip005_pik.dwg.txt", "clip005_pik.txt");
                 Run("PSM_GET_PIK_BUFFER");
-                Assert.Equal(new[] { "Колодец УПГ1\nПК0", "Угол УПГ2, выход\nПК2+10.0" }, All<MLeader>().Select(m => m.MText.Text.Replace(",0", ".0")));
+                Assert.Equal(new[] { "Колодец УПГ1\nПК0", "Угол УПГ2, выход\nПК2+10.0" }, db.All<MLeader>().Select(m => m.MText.Text.Replace(",0", ".0")));
                 Trassa trs = psm_Vars.PrTrasses.ToList().Single();
                 Assert.Equal("т1\tКолодец УПГ1", trs.Trubs[0].AXE.NameHar);
                 Assert.Equal("Т3\tУгол УПГ2, выход", trs.Trubs[1].AXE.GetBase().NameHar);

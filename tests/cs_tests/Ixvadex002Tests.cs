@@ -110,14 +110,7 @@ namespace cs_tests
         public void A_lettered_cover_without_an_ornament_has_its_base_and_the_grating_none()
         {
             Database db = PsmAcCheck.NewDrawing("test.dwg");
-            System.Func<BlockReference, List<string>> parts = cover =>
-            {
-                using (var tr = db.TransactionManager.StartTransaction())
-                {
-                    var btr = (BlockTableRecord)tr.GetObject(cover.BlockTableRecord, OpenMode.ForRead);
-                    return btr.Cast<ObjectId>().Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<BlockReference>().Select(b => b.Name).ToList();
-                }
-            };
+            System.Func<BlockReference, List<string>> parts = cover => db.All<BlockReference>(cover.Name).Select(b => b.Name).ToList();
             Assert.Contains("IXVADEX_COVER_BASE_ELEM_", parts(cyteria_cap_cover.cyteria_cover.sborka("Д", 2, 0, 0, 1)));
             Assert.DoesNotContain("IXVADEX_COVER_BASE_ELEM_", parts(cyteria_cap_cover.cyteria_cover.sborka("РЕШ", 2, 0, 0, 1)));
         }

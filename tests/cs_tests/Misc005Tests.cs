@@ -96,12 +96,8 @@ namespace cs_tests
             Drawing("LINE layer=0 handle=40 from=10,10 to=30,20");
             var ext = new Extents2d();
             psm_cfunc.dwgloader.Create_block_From_Ents(psm_cfunc.dwgloader.GetAllEnt(db, ref ext), ext, "B");
-            using (var tr = db.TransactionManager.StartTransaction())
-            {
-                var bt = (BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead);
-                var l = ((BlockTableRecord)tr.GetObject(bt["B"], OpenMode.ForRead)).Cast<ObjectId>().Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<Line>().Single();
-                Assert.Equal("(-10,-5,0) (10,5,0)", l.StartPoint + " " + l.EndPoint);
-            }
+            var l = db.All<Line>("B").Single();
+            Assert.Equal("(-10,-5,0) (10,5,0)", l.StartPoint + " " + l.EndPoint);
         }
 
         [Fact]
@@ -216,13 +212,9 @@ namespace cs_tests
             // What the command does with the text of the file KAD.TXT picked in its dialog.
             new psm_cfunc.psm_connamds_F().CreatePL_from_text("Кадастровый номер: 77:01:0004012:345\n1 2 3 4 5\n1 1000.50 2000.25\n2 1010.50 2000.25\n3 1010.50 2010.25\nГосударственный регистратор ФГИС ЕГРН\n",
                 "1 2 3 4 5", "ТОЧКИ X Y", "ГОСУДАРСТВЕННЫЙ РЕГИСТРАТОР ФГИС ЕГРН", "ПЕРЕЧЕНЬ КООРДИНАТ ХАРАКТЕРНЫХ", "KAD", ref k);
-            using (var tr = db.TransactionManager.StartTransaction())
-            {
-                var bt = (BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead);
-                var ents = ((BlockTableRecord)tr.GetObject(bt["_PSM_KADASTR_KAD_0001"], OpenMode.ForRead)).Cast<ObjectId>().Select(id => tr.GetObject(id, OpenMode.ForRead)).ToList();
-                Assert.Equal("2000.25,1000.5;2000.25,1010.5;2010.25,1010.5", Pts(ents.OfType<Polyline>().Single()));
-                Assert.Equal(3, ents.OfType<DBText>().Count());
-            }
+            var ents = db.All<Entity>("_PSM_KADASTR_KAD_0001");
+            Assert.Equal("2000.25,1000.5;2000.25,1010.5;2010.25,1010.5", Pts(ents.OfType<Polyline>().Single()));
+            Assert.Equal(3, ents.OfType<DBText>().Count());
         }
 
         [Fact]
@@ -232,12 +224,7 @@ namespace cs_tests
             int k = 0;
             new psm_cfunc.psm_connamds_F().CreatePL_from_text(string.Concat(Enumerable.Repeat("1 2 3 4 5\n1 1000 2000\n2 1010 2000\nГосударственный регистратор ФГИС ЕГРН\n", 256)),
                 "1 2 3 4 5", "ТОЧКИ X Y", "ГОСУДАРСТВЕННЫЙ РЕГИСТРАТОР ФГИС ЕГРН", "ПЕРЕЧЕНЬ КООРДИНАТ ХАРАКТЕРНЫХ", "KAD", ref k);
-            using (var tr = db.TransactionManager.StartTransaction())
-            {
-                var bt = (BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead);
-                var pl = ((BlockTableRecord)tr.GetObject(bt["_PSM_KADASTR_KAD_0256"], OpenMode.ForRead)).Cast<ObjectId>().Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<Polyline>().Single();
-                Assert.Equal(2, pl.ColorIndex);
-            }
+            Assert.Equal(2, db.All<Polyline>("_PSM_KADASTR_KAD_0256").Single().ColorIndex);
         }
 
         // ------------------------------------------------------------------ surfaces

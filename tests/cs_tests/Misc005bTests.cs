@@ -224,12 +224,7 @@ namespace cs_tests
         {
             MethodInfo sborka = typeof(psm_cfunc.acad_lib).Assembly.GetType("psm_cfunc.psm_cover").GetMethod("sborka", Any);
             Func<string, List<string>> parts = litera =>
-            {
-                var cover = (BlockReference)sborka.Invoke(null, new object[] { litera, 2, 0, 0 });
-                using (var tr = db.TransactionManager.StartTransaction())
-                    return ((BlockTableRecord)tr.GetObject(cover.BlockTableRecord, OpenMode.ForRead)).Cast<ObjectId>()
-                        .Select(id => tr.GetObject(id, OpenMode.ForRead)).OfType<BlockReference>().Select(b => b.Name).ToList();
-            };
+                db.All<BlockReference>(((BlockReference)sborka.Invoke(null, new object[] { litera, 2, 0, 0 })).Name).Select(b => b.Name).ToList();
             Assert.Contains("IXVADEX_COVER_BASE_ELEM_", parts("Д"));
             Assert.DoesNotContain("IXVADEX_COVER_BASE_ELEM_", parts("РЕШ"));
         }
