@@ -87,6 +87,11 @@ Public Class PlanFunctionsTests
             functions.LOAD_MATERIAL(s, True)
 
             Assert.Empty(s)
+
+            ' the same, by network type: the water network's insulated pipes are not the heat network's
+            functions.LOAD_MATERIAL(s, "Теплосеть")
+
+            Assert.Empty(s)
         Finally
             psm_Global.psm_Vars.GlobalDB_ = keep
             psm_Global.psm_Vars.ActiveSelType = keepType

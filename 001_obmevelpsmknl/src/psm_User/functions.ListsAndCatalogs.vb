@@ -386,6 +386,7 @@ Namespace psm_User
             If TypeComm = "Теплосеть" Then
                 For Each um As Used_Materials In psm_Vars.GlobalDB_.UsedMaterials
                     If um IsNot Nothing Then
+                        If um.CommNameType <> TypeComm Then Continue For
                         If um.ListMaters IsNot Nothing Then
                             Try
                                 Dim gr As GroupeMater = um.ListMaters.Find(Function(x As GroupeMater) x.RootDB = "КАТАЛОГИ ТРУБ В ИЗОЛЯЦИИ")
@@ -394,8 +395,7 @@ Namespace psm_User
                             End Try
                         End If
                     End If
-                    ' Only the first entry of UsedMaterials is ever examined in the "Теплосеть"
-                    ' branch: the loop exits after it whatever its CommNameType, and str is left
+                    ' The first "Теплосеть" entry (or a Nothing entry) ends the search; str is left
                     ' as it was if that entry or its list is Nothing.
                     Exit Sub
                 Next
