@@ -150,9 +150,9 @@ Partial Public Class Trassa
         Dim dtM As DateTime = File.GetLastWriteTime(PublicFile)
 
         ' Returns True when the file is newer than EditDateFile by either creation or write time,
-        ' and records the write time so an unchanged file is not reported again.
+        ' and records the later of the two so an unchanged file is not reported again.
         Dim res = DateTime.Compare(dt, Me.EditDateFile) > 0 Or DateTime.Compare(dtM, Me.EditDateFile) > 0
-        If res Then Me.EditDateFile = dtM
+        If res Then Me.EditDateFile = If(DateTime.Compare(dt, dtM) > 0, dt, dtM)
         Return res
     End Function
 
