@@ -90,4 +90,15 @@ Public Class ProfileTests
 
         Assert.Equal(10.0, us.Last().x2, 6)
     End Sub
+
+    <Fact>
+    Public Sub The_trench_line_of_a_single_pipe_runs_to_its_end()
+        Dim t As Trassa = NewRoute("Водопровод", 120, 119, 0, 0, 50, 0)
+        t.ESKIZ_CALC(True, False)
+
+        Dim tr As piket = t.MakeLine_Transhea()
+
+        Assert.Equal(1, tr.CountSegments())
+        Assert.Equal(50.0, tr.base.x, 6)
+    End Sub
 End Class

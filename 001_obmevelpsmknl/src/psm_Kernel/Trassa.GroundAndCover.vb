@@ -725,15 +725,15 @@ Partial Public Class Trassa
                     End If
 
                 End If
-
-                ' The last pipe also adds its end point.
-                If t.GetNextTrb(1) Is Nothing Then
-                    Dim transh2 = psm_User.functions.psm_GetNizTranshei(t, True, False, False)
-                    Dim NextTrbX As Double = t.AXE.base.x * ms
-                    res.Add(New piket(NextTrbX, transh2, Nothing, Nothing, Nothing, Nothing, "", False))
-                End If
             Else
                 res = New piket(NewTrbX, transh, Nothing, Nothing, Nothing, Nothing, "", False)
+            End If
+
+            ' The last pipe also adds its end point.
+            If t.GetNextTrb(1) Is Nothing Then
+                Dim transh2 = psm_User.functions.psm_GetNizTranshei(t, True, False, False)
+                Dim NextTrbX As Double = t.AXE.base.x * ms
+                res.Add(New piket(NextTrbX, transh2, Nothing, Nothing, Nothing, Nothing, "", False))
             End If
 
         Next
