@@ -12,7 +12,9 @@ Partial Public Class Trassa
     Public MyGrp As List(Of Trassa)
 
     Public Sub CreateGRP()
-        If MyGrp Is Nothing Then
+        If MyGrp Is Nothing Or Me.AXE.base.base Is Nothing Then
+            ' A route that joins another's group below starts from a list of its own, so the
+            ' list it had joined is not cleared.
             MyGrp = New List(Of Trassa)
         Else
             ' Clear keeps the same list instance, so routes that adopted this list through the
