@@ -64,8 +64,7 @@ namespace renrolia
                     // чтото не нашлось
                     if (filevk == "" || filekj == "")
                     {
-                        if (filevk != "") if (filevk.IndexOf("ВК") != -1) NameBlockColofNotFound += StandartName + ";  ";
-                        if (filekj != "") if (filekj.IndexOf("ВК") != -1) NameBlockColofNotFound += StandartName + ";  ";
+                        NameBlockColofNotFound += StandartName + ";  ";
                     }
                     // если все хорошо 2
                     if (filevk != "" && filekj != "")

@@ -177,6 +177,17 @@ namespace cs_tests
             Assert.Contains("Расставлены колодцы из файлов:  1 шт.", Messages[0]);
         }
 
+        [Fact]
+        public void PSM_CIVIL_COL_lists_the_wells_whose_drawings_are_not_both_found()
+        {
+            string kj = Path.Combine(Work, "RESOURCES", "Камеры", "КЖ", "КЖ ПЛАН К1-003.dwg");   // К1-3 has its structural drawing alone
+            Directory.CreateDirectory(Path.GetDirectoryName(kj));
+            File.Copy(Path.Combine(Data, "RESOURCES", "Камеры", "КЖ", "КЖ ПЛАН К1-002.dwg"), kj);
+            try { Call("COMM_MAKE_VALLEVO"); }
+            finally { File.Delete(kj); }
+            Assert.Contains("Не были расставлены колодцы: \n_ИКП_К1_001;  _ИКП_К1_003;", Messages.Last());   // К1-1 has none
+        }
+
         // ------------------------------------------------------------------ covers and blocks
 
         [Fact]
