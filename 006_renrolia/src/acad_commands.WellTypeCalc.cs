@@ -510,8 +510,8 @@ namespace renrolia
                         string pk_t = "ПК-20";
                         double poziiya_do_verha = min_level;
                         double help_double = 0.54;
-                        if (TYPE == TYPE_KL_20) poziiya_do_verha = min_level - help_double + (max_dn_index / 1000);
-                        if (TYPE == TYPE_KL_15) poziiya_do_verha = min_level - help_double + (max_dn_index / 1000);
+                        if (TYPE == TYPE_KL_20) poziiya_do_verha = min_level - help_double + (max_dn_index / 1000.0);
+                        if (TYPE == TYPE_KL_15) poziiya_do_verha = min_level - help_double + (max_dn_index / 1000.0);
                         if (TYPE == TYPE_KL_15) pk_t = "ПК-15";
                         if (TYPE == TYPE_VG_15) pk_t = "ПК-15";
                         if (TYPE == TYPE_VG_15) poziiya_do_verha = min_level - 0.4;

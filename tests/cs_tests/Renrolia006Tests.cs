@@ -96,7 +96,7 @@ namespace cs_tests
             Call("COMM_KAN_CALC_TYPE");   // a second run counts afresh
             string[] rows = Positions();
             Assert.Equal(4, rows.Length);
-            Assert.Equal("К1\tК1-1\tКЛ-15\tПК-15\t2,75\t00000\t00000\t98900\t90,0\t98360\t00000\t102000\t9999,0\tasfalt\t102000", rows[0]);
+            Assert.Equal("К1\tК1-1\tКЛ-15\tПК-15\t2,75\t00000\t00000\t98900\t90,0\t98460\t00000\t102000\t9999,0\tasfalt\t102000", rows[0]);   // top 0.54 below the pipe axis
             Assert.Equal(8, db.All<Circle>().Count(c => c.Layer == "К1_КЛ-15"));
             Assert.Contains("К1\t\nиндивид.\t2\n", System.Windows.Forms.Clipboard.GetText());   // К1-4 and ДК-1
         }
