@@ -426,13 +426,16 @@ public static bool clac_pnt_kromka_point(Pipe t, int num, double dist, ref Point
 
 public void add_std_otvod(string str, ref int[] k)
 {
-    // Matches by substring, so a combined code such as "10+45" adds one to both the 10 and the 45
-    // counters. The counters are then numbers of elbow pieces, not of bends.
-    if (str.IndexOf("10") != -1) k[0]++;
-    if (str.IndexOf("15") != -1) k[1]++;
-    if (str.IndexOf("30") != -1) k[2]++;
-    if (str.IndexOf("45") != -1) k[3]++;
-    if (str.IndexOf("90") != -1) k[4]++;
+    // Each part of a combined code counts, so "10+45" adds one to both the 10 and the 45 counters
+    // and "10+10" two to the 10 counter. The counters are then numbers of elbow pieces, not of bends.
+    foreach (string part in str.Split('+'))
+    {
+        if (part.IndexOf("10") != -1) k[0]++;
+        if (part.IndexOf("15") != -1) k[1]++;
+        if (part.IndexOf("30") != -1) k[2]++;
+        if (part.IndexOf("45") != -1) k[3]++;
+        if (part.IndexOf("90") != -1) k[4]++;
+    }
 }
 
         public string select_std_otvod(double ang, double anglow) {

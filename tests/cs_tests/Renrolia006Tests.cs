@@ -266,6 +266,17 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_CIVIL_VODA_OTVOD_counts_both_pieces_of_a_double_10_degree_elbow()
+        {
+            Get<Pipe>("В-1").StartPoint = new Autodesk.AutoCAD.Geometry.Point3d(100, 90, 98.1);   // Т-5 turns 20° into В-1: 10+10
+            Get<Pipe>("В-1").EndPoint = new Autodesk.AutoCAD.Geometry.Point3d(117.101, 136.9846, 98);
+            Answers("#701");
+            Call("COMM_CIVIL_VODA_OTV");
+            Assert.Single(db.All<BlockReference>(), b => b.Name == "_ИКП_отвод_10+10_Д_500_ВЧШГ");
+            Assert.StartsWith("Отвод 10 градусов 4 шт.", Messages.Single());   // with the two 10+45 elbows
+        }
+
+        [Fact]
         public void PSM_CIVIL_VDS_COL_counts_the_joints_a_standard_well_takes()
         {
             Call("COMM_CIVIL_VDS_COL");
