@@ -304,8 +304,9 @@ if (br1 != null)
                                             }
                                         }
                                     }
-                                    catch (System.Exception)
+                                    catch (System.Exception ex)
                                     {
+                                        MessageBox.Show(ex.Message);
                                     }
                                 }
                             }

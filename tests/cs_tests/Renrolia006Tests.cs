@@ -277,6 +277,16 @@ namespace cs_tests
         }
 
         [Fact]
+        public void PSM_CIVIL_VODA_OTVOD_tells_of_an_elbow_it_could_not_place()
+        {
+            Get<Pipe>("В-1").StartPoint = new Autodesk.AutoCAD.Geometry.Point3d(100, 90, 98.1);   // Т-5 turns 15° into В-1: no such elbow block
+            Get<Pipe>("В-1").EndPoint = new Autodesk.AutoCAD.Geometry.Point3d(112.941, 138.2963, 98);
+            Answers("#701");
+            Call("COMM_CIVIL_VODA_OTV");
+            Assert.Equal(3, Messages.Count);   // the failure at each of the joint's two visits, then the report
+        }
+
+        [Fact]
         public void PSM_CIVIL_VDS_COL_counts_the_joints_a_standard_well_takes()
         {
             Call("COMM_CIVIL_VDS_COL");
