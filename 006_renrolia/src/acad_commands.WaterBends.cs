@@ -127,7 +127,6 @@ namespace renrolia
                                             {
 
                                                 string stdOtvod = select_std_otvod(angGrad, 2);
-                                                add_std_otvod(stdOtvod, ref k_otvod);
 
 
                                                 ObjectId CodeID = new ObjectId();
@@ -280,6 +279,7 @@ if (br1 != null)
                                                     acad_Func.add_Ent(br1);
                                                     pntlist.Add(pt);
                                                     cnt_otvod++;
+                                                    add_std_otvod(stdOtvod, ref k_otvod);
                                                     try
                                                     {
                                                         // The thrust block takes the final position and

@@ -284,6 +284,7 @@ namespace cs_tests
             Answers("#701");
             Call("COMM_CIVIL_VODA_OTV");
             Assert.Equal(3, Messages.Count);   // the failure at each of the joint's two visits, then the report
+            Assert.StartsWith("Отвод 10 градусов 2 шт.\nОтвод 15 градусов 0 шт.", Messages.Last());   // the elbow is not counted
         }
 
         [Fact]
