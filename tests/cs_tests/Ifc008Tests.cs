@@ -114,6 +114,17 @@ namespace cs_tests
         }
 
         [Fact]
+        public void The_neck_of_a_well_under_a_KP_12_slab_stands_on_the_slab()
+        {
+            // the water well's КП-12 slab, 0.16 thick, lies on a make-up slab on the chamber top; the
+            // neck rings (IfcLocalPlacement($,#a), #a = IfcAxis2Placement3D(#location,...)) start on its top
+            Func<string, double[]> at = element => Numbers(Refs(Refs(PlacementAndBody(element)[0])[0])[0]);
+            double slab = at(Assert.Single(Lines("IFCSLAB"), l => l.Contains("'КП-12 #")))[2];
+            double neck = at(Assert.Single(Lines("IFCBUILDINGELEMENTPROXY"), l => l.Contains("'Кольца горловины") && at(l)[0] == 50.5))[2];
+            Assert.Equal(slab + 0.16, neck, 6);
+        }
+
+        [Fact]
         public void A_pipe_along_X_level_or_sloped_has_a_reference_direction_across_its_axis_in_plan()
         {
             // IfcLocalPlacement($,#a), #a = IfcAxis2Placement3D(#location,#axis,#refDirection); the water's

@@ -1115,8 +1115,8 @@ namespace psm_ifc
                                                             double hhh1 = hDno + d.cH / 1000.0;
                                                             // A slab named КП-12 is raised by one slab thickness
                                                             // (0.16 m) because a make-up slab goes under it; the
-                                                            // flag also lowers the neck start for the cover
-                                                            // below.
+                                                            // flag also raises the neck start for the cover
+                                                            // below to the slab's top.
                                                             if (cons1.Name.IndexOf("КП-12") != -1)
                                                             {
                                                                 hhh1 += 0.16;
@@ -1135,10 +1135,10 @@ namespace psm_ifc
                                                     {
                                                         if (approval_objVD_dno.InPolygon(cons1.x, cons1.y))
                                                         {
-                                                            // Neck rings start 32 mm above the chamber top after
-                                                            // a КП-12 slab, otherwise 160 mm, one slab
-                                                            // thickness.
-                                                            int lidohLuka = (headka) ? 32 : 160;
+                                                            // Neck rings start on the slab's top: 320 mm above the
+                                                            // chamber top after a КП-12 slab on its make-up slab,
+                                                            // otherwise 160 mm, one slab thickness.
+                                                            int lidohLuka = (headka) ? 320 : 160;
                                                             double h33 = hDno + (d.cH+ lidohLuka) / 1000.0;
                                                             double h3 = d.TopZem();
 
