@@ -143,6 +143,16 @@ namespace cs_tests
         }
 
         [Fact]
+        public void The_pipe_bodies_cut_from_a_well_wall_have_a_reference_direction_across_their_axis()
+        {
+            // IfcRightCircularCylinder(#position,...), #position = IfcAxis2Placement3D(#location,#axis,#refDirection)
+            List<string> cylinders = Lines("IFCRIGHTCIRCULARCYLINDER");
+            Assert.NotEmpty(cylinders);
+            foreach (double[][] a in cylinders.Select(c => Refs(Refs(Id(c))[0]).Skip(1).Select(Numbers).ToArray()))
+                Assert.NotEqual(0, a[0][0] * a[1][1] - a[0][1] * a[1][0]);
+        }
+
+        [Fact]
         public void A_make_up_beam_in_a_well_below_level_zero_rises_from_its_bottom_to_its_top()
         {
             // a level water pipe 3 m below zero; its first well's chamber top is -3 + 2.4 = -0.6 and the

@@ -193,7 +193,8 @@ namespace psm_ifc
             var ifcDirection = (IfcDirection)Model.Instances.New(typeof(IfcDirection));
             ifcDirection.SetXYZ((x1 - x0) / dlina, (y1 - y0) / dlina, (z1 - z0) / dlina);
             var ifcDirection1 = (IfcDirection)Model.Instances.New(typeof(IfcDirection));
-            ifcDirection1.SetXYZ(0, 0, 0);
+            // The reference direction is square to the axis in plan, or along X for an upright axis.
+            ifcDirection1.SetXYZ(x1 == x0 && y1 == y0 ? 1 : y0 - y1, x1 - x0, 0);
             var ifcAxis2Placement3D = (IfcAxis2Placement3D)Model.Instances.New(typeof(IfcAxis2Placement3D));
             ifcAxis2Placement3D.Axis = ifcDirection;
             ifcAxis2Placement3D.RefDirection = ifcDirection1;
