@@ -178,6 +178,24 @@ namespace cs_tests
             // IfcExtrudedAreaSolid(profile, position, direction, depth): up by the beam's height
             Assert.Equal(new[] { 0, 0, 0.3 }, Regex.Matches(line(refs(solid)[2]), "-?\\d+\\.\\d*").Cast<Match>().Select(m => Math.Round(double.Parse(m.Value, System.Globalization.CultureInfo.InvariantCulture), 9)));
         }
+
+        [Fact]
+        public void An_encasement_is_swept_from_an_outline_in_its_profile_s_plane()
+        {
+            // a sewer pipe in a concrete encasement 600 high and 800 wide: IfcArbitraryProfileDefWithVoids(.AREA.,$,
+            // #outline,(#hole)), the outline an IfcPolyline of 2D points as the hole's circle is
+            Ifc008Model.Drawing();
+            var trss = new Trasses(false);
+            Trassa sewer = Ifc008Model.Route("Бытовая канализация", "К", 0, 0, 40, 0);
+            sewer.Trubs[0].prOboyma.ObGabarit = "600:800";
+            trss.Add(sewer);
+            string ifc = Ifc008Model.Write(trss);
+            Func<string, string> line = id => Regex.Match(ifc, "^" + id + "=(.*)$", RegexOptions.Multiline).Groups[1].Value;
+            string outline = Regex.Match(ifc, "^#\\d+=IFCARBITRARYPROFILEDEFWITHVOIDS\\(\\.AREA\\.,\\$,(#\\d+),", RegexOptions.Multiline).Groups[1].Value;
+            MatchCollection points = Regex.Matches(line(outline), "#\\d+");
+            Assert.Equal(5, points.Count);
+            Assert.All(points.Cast<Match>(), p => Assert.Matches("^IFCCARTESIANPOINT\\(\\([^,]+,[^,]+\\)\\);$", line(p.Value)));
+        }
     }
 
     // 008 psm_ifc: the rules the export rests on.

@@ -143,10 +143,10 @@ namespace psm_ifc
             styledItem.Styles.Add(iEntityStyle);
             styledItem.Item = body;
         }
-        private IfcCartesianPoint CreatePoint(double x, double y, double z = 0)
+        private IfcCartesianPoint CreatePoint(double x, double y)
         {
             var p = Model.Instances.New<IfcCartesianPoint>();
-            p.SetXYZ(x, y, z);
+            p.SetXY(x, y);
             return p;
         }
         private IfcDirection CreateDirection(double xs, double ys, double zs)
