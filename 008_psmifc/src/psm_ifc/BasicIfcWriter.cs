@@ -222,6 +222,9 @@ namespace psm_ifc
         {
             var circleOut = Model.Instances.New<IfcCircle>();
             circleOut.Radius = rOut;
+            var centre = Model.Instances.New<IfcAxis2Placement2D>();
+            centre.Location = CreatePoint(0, 0);
+            circleOut.Position = centre;
             var circleIn = Model.Instances.New<IfcCircle>();
             circleIn.Radius = rIn;
             var shiftPoint = Model.Instances.New<IfcCartesianPoint>();
