@@ -257,6 +257,29 @@ namespace cs_tests
             finally { psm_Vars.Treangles.Clear(); }
         }
 
+        [Fact]
+        public void PSM_PIKET_REMONT_shows_its_progress_from_its_worker_through_the_window_s_own_thread()
+        {
+            // a mark with no leader lines gets its xdata all the same; the progress window's text is
+            // changed on the thread that made the window, as Windows requires
+            Drawing("TEXT layer=0 handle=2A pos=0,0 h=1 text=\"100.00\"");
+            psm_Vars.mggtPiketsAll.Clear();
+            psm_Vars.mggtPiketsAll.Add(new piket(0, 0, new descrH(100, "сущ.")) { ID = "2A" });
+            psm_Vars.Source_Piket_Vectors = new List<piket>();
+            new BackgroundProcess.Commands().Initialize();
+            var frm = (psm_cfunc.FrmProc)typeof(BackgroundProcess.Commands).GetField("MyFrm", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+            var threads = new List<int>();
+            frm.label1.TextChanged += (s, e) => threads.Add(System.Threading.Thread.CurrentThread.ManagedThreadId);
+            try
+            {
+                Run("PSM_PIKET_REMONT");
+                for (int i = 0; i < 500 && frm.Visible; i++) { System.Windows.Forms.Application.DoEvents(); System.Threading.Thread.Sleep(10); }
+            }
+            finally { psm_Vars.mggtPiketsAll.Clear(); }
+            Assert.Equal(System.Threading.Thread.CurrentThread.ManagedThreadId, Assert.Single(threads));
+            Assert.Equal("ОТМЕТКА v 3.0", db.All<DBText>()[0].XData.AsArray()[0].Value);
+        }
+
         // ------------------------------------------------------------------ areas
 
         [Fact]

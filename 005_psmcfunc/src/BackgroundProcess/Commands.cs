@@ -173,7 +173,7 @@ namespace BackgroundProcess
             //получаем отобранные
               ObjectId[] selarr = (psm_Vars.SelectionFace as SelectionSet).GetObjectIds();
             // растет прогресс в основном потоке 
-            MyFrm.ProgBar.Maximum = selarr.Count();
+            MyFrm.Invoke(new Action(() => MyFrm.ProgBar.Maximum = selarr.Count()));
             // The counter also advances for ids that fail to open, so the progress bar tracks
             // position in the selection.
             int cnt = 0;
@@ -187,11 +187,11 @@ namespace BackgroundProcess
                 {
                     // The label and bar update only every 100 objects to keep cross-thread UI
                     // calls few; e.g. at cnt 0, 100, 200.
-                    if ((cnt % 100) == 0)
+                    if ((cnt % 100) == 0) MyFrm.Invoke(new Action(() =>
                     {
                         MyFrm.label1.Text = "Обработано " + cnt.ToString() + " объектов"; ;
                         MyFrm.ProgBar.Value = cnt;
-                    }
+                    }));
                     
                     CurrObj = ent;
                     
@@ -246,7 +246,7 @@ namespace BackgroundProcess
         private void Piket_Remont_process()
         {
             int cnt = 0;
-            MyFrm.ProgBar.Maximum = psm_Vars.mggtPiketsAll.Count();
+            MyFrm.Invoke(new Action(() => MyFrm.ProgBar.Maximum = psm_Vars.mggtPiketsAll.Count()));
             foreach (piket pik_h in psm_Vars.mggtPiketsAll)
             {
                 CurrPik = pik_h;
@@ -256,11 +256,11 @@ namespace BackgroundProcess
                 {
                     break;
                 }
-                if ((cnt % 100) == 0)
+                if ((cnt % 100) == 0) MyFrm.Invoke(new Action(() =>
                 {
                     MyFrm.label1.Text = "Обработано " + cnt.ToString() + " отметок"; ;
                     MyFrm.ProgBar.Value = cnt;
-                }
+                }));
                 var pl = psm_Vars.Source_Piket_Vectors.Cast<piket>().Where(Ln => pik_h.PntEqual2D(Ln, 3, 0));
 
                 // Where never returns null, so this branch always runs and xdata is written for
@@ -308,11 +308,11 @@ namespace BackgroundProcess
 
             // Hides the progress window and brings back the main form, if it exists, once the job
             // ends or is cancelled.
-            MyFrm.Hide();
+            MyFrm.Invoke(new Action(MyFrm.Hide));
             if (psm_acad_Global.Fmain_ != null)
             {
 
-                ((Control)psm_acad_Global.Fmain_).Visible = true;
+                MyFrm.Invoke(new Action(() => ((Control)psm_acad_Global.Fmain_).Visible = true));
             }
         }
         private delegate void SetrefpiketDelegate();
@@ -374,7 +374,7 @@ namespace BackgroundProcess
             int cnt = 0;
             int countTreanglesSet = 0;
             int maxCount = psm_Vars.Treangles.Cast<piket>().Count();
-            MyFrm.ProgBar.Maximum = maxCount;
+            MyFrm.Invoke(new Action(() => MyFrm.ProgBar.Maximum = maxCount));
             foreach (piket trg in psm_Vars.Treangles)
             {
                 if (MyFrm.Ext)
@@ -383,11 +383,11 @@ namespace BackgroundProcess
                 }
                 CurrTrg = trg;
 
-                if ((cnt % 100) == 0)
+                if ((cnt % 100) == 0) MyFrm.Invoke(new Action(() =>
                 {
                     MyFrm.label1.Text = "Обработано " + cnt.ToString() + " треугольников"; ;
                     MyFrm.ProgBar.Value = cnt;
-                }
+                }));
 
                 // The triangle's vertices are stored as a chain of three piket objects linked
                 // through GetBase.
@@ -437,10 +437,10 @@ namespace BackgroundProcess
             }
             MyFrm.Ext = false;
 
-            MyFrm.Hide();
+            MyFrm.Invoke(new Action(MyFrm.Hide));
             if (psm_acad_Global.Fmain_ != null)
             {
-                ((Control)psm_acad_Global.Fmain_).Visible = true;
+                MyFrm.Invoke(new Action(() => ((Control)psm_acad_Global.Fmain_).Visible = true));
             }
         }
 
@@ -453,7 +453,7 @@ namespace BackgroundProcess
             int cnt = 0;
             int countTreanglesSet = 0;
             int maxCount = psm_Vars.RedTreangles.Count();
-            MyFrm.ProgBar.Maximum = maxCount;
+            MyFrm.Invoke(new Action(() => MyFrm.ProgBar.Maximum = maxCount));
             foreach (piket trg in psm_Vars.RedTreangles)
             {
                 if (MyFrm.Ext)
@@ -462,11 +462,11 @@ namespace BackgroundProcess
                 }
                 CurrTrg = trg;
 
-                if ((cnt % 100) == 0)
+                if ((cnt % 100) == 0) MyFrm.Invoke(new Action(() =>
                 {
                     MyFrm.label1.Text = "Обработано " + cnt.ToString() + " треугольников"; ;
                     MyFrm.ProgBar.Value = cnt;
-                }
+                }));
 
                 piket[] trgPiket = { trg, trg.GetBase(), trg.GetBase().GetBase() };
                 var count = 0;
@@ -505,10 +505,10 @@ namespace BackgroundProcess
             }
             MyFrm.Ext = false;
 
-            MyFrm.Hide();
+            MyFrm.Invoke(new Action(MyFrm.Hide));
             if (psm_acad_Global.Fmain_ != null)
             {
-                ((Control)psm_acad_Global.Fmain_).Visible = true;
+                MyFrm.Invoke(new Action(() => ((Control)psm_acad_Global.Fmain_).Visible = true));
             }
         }
         private delegate void FinishedProcessingDelegate();
