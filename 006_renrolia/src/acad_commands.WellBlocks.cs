@@ -547,7 +547,7 @@ namespace renrolia
                                 {
                                     try
                                     {
-                                        if ((item2 as BlockReference).Name == bname.Replace("_3D", "")) { 
+                                        if (item2 is BlockReference && (item2 as BlockReference).Name == bname.Replace("_3D", "")) { 
                                             ang = (item2 as BlockReference).Rotation;
                                             fisnull = true;
                                             break;
