@@ -237,7 +237,8 @@ namespace renrolia
             string c2 = "";
             foreach(var str in strs)
             {
-                // The structure name must contain a dash, otherwise Split(...)[1] throws.
+                // A structure whose name has no dash has no type number and is skipped.
+                if (str.Name.IndexOf('-') == -1) continue;
                 c1 = str.Name.Split('-')[0].ToUpper().Replace(" ", ""); ;
                 c2 = str.Name.Split('-')[1].ToUpper().Replace(" ", "");
                 // The second part is padded to three characters, so "7" becomes "007" and "12"

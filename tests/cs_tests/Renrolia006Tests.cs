@@ -229,6 +229,15 @@ namespace cs_tests
             Assert.Equal(db.All<BlockReference>().Count, ents.Count);
         }
 
+        [Fact]
+        public void VELSANIX_COL_TYPE_skips_a_well_whose_name_has_no_dash()
+        {
+            Get<Structure>("К1-1").Name = "К11";
+            Call("COMM_MAKE_VALLEVO_TYPE");
+            using (var tr = db.TransactionManager.StartTransaction())
+                Assert.True(((BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead)).Has("_ИКП_К1_005"));
+        }
+
         // ------------------------------------------------------------------ pipes
 
         [Fact]
