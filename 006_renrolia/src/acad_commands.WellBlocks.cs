@@ -406,7 +406,8 @@ namespace renrolia
         }
 
         /// <summary>
-        /// Only lines longer than 1200 units take part in the centre calculation.
+        /// Only lines longer than 1200 units take part in the centre calculation. Without such a
+        /// line the centre is the origin, so the model keeps its place.
         /// </summary>
         public Point2d acadnet_getcenter_collection(List<Entity> ents)
         {
@@ -428,6 +429,7 @@ namespace renrolia
                     }
                 }
             }
+            if (XMin == Double.MinValue) return new Point2d(0, 0);
             return new Point2d(XMax + (XMin - XMax) / 2, YMax + (YMin - YMax) / 2);
         }
 

@@ -238,6 +238,38 @@ namespace cs_tests
                 Assert.True(((BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead)).Has("_ИКП_К1_005"));
         }
 
+        /// <summary>
+        /// VELSANIX_COL_3D with the rotations drawing of the data and the given drawings (a path under BODY_3D, then
+        /// its text) in the work folder, whose centre drawings folder may be empty.
+        /// </summary>
+        void Col3D(params string[] files)
+        {
+            var made = new List<string>();
+            Directory.CreateDirectory(Path.Combine(Work, "RESOURCES", "BODY_3D", "КАМЕРЫ", "CENTER_2D"));
+            files = files.Concat(new[] { "ROTATE_2D.DWG", Body("ROTATE_2D.DWG") }).ToArray();
+            try
+            {
+                for (int i = 0; i < files.Length; i += 2)
+                {
+                    string to = Path.Combine(Work, "RESOURCES", "BODY_3D", files[i]);
+                    Directory.CreateDirectory(Path.GetDirectoryName(to));
+                    if (!File.Exists(to)) { File.WriteAllText(to, files[i + 1]); made.Add(to); }
+                }
+                Answers("Да");
+                Call("COMM_MAKE_VALLEVO_3D");
+            }
+            finally { foreach (string f in made) File.Delete(f); }
+        }
+        static string Body(string name) { return File.ReadAllText(Path.Combine(Data, "RESOURCES", "BODY_3D", name)); }
+
+        [Fact]
+        public void VELSANIX_COL_3D_leaves_a_well_model_without_long_lines_in_place()
+        {
+            Col3D("ТИПОВЫЕ/ТИП К1-002.dwg", "CIRCLE layer=0 center=0,0,0 r=600");
+            var c = db.All<Circle>("_ИКП_К1_002_3D").Single();
+            Assert.Equal(new[] { 0.0, 0.0 }, new[] { c.Center.X, c.Center.Y });
+        }
+
         // ------------------------------------------------------------------ pipes
 
         [Fact]
