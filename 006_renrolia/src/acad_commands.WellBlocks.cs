@@ -562,9 +562,8 @@ namespace renrolia
                                 {
                                      bool isNew = true;
                                     // dens holds the types already defined in this run. A later
-                                    // structure of the same type gets no new definition and no
-                                    // reference, so only the first structure of each type is
-                                    // placed.
+                                    // structure of the same type gets no new definition, only a
+                                    // reference to the first one's.
                                     if (dens.Count > 0)
                                     {
                                         if (dens.IndexOf(bname) != -1)
@@ -572,9 +571,9 @@ namespace renrolia
                                             isNew = false;
                                         }
                                     }
-                                    if (isNew)
+                                    if (acadnet_Blocks_AddByName_(bname, ref id, false))
                                     {
-                                        if (acadnet_Blocks_AddByName_(bname, ref id, false))
+                                        if (isNew)
                                         {
                                             dens.Add(bname);
                                             for (int iiii = 0; iiii < csl2.Count; iiii++)
@@ -590,17 +589,17 @@ namespace renrolia
                                             Document doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
                                             Database db = doc.Database;
                                             acadnet_add_entity_to_DataBase(doc, db, bname, csl2);
-                                            // The reference goes to the structure's own position,
-                                            // with the rotation taken from the reference drawing.
-                                            BlockReference bref = acadnet_Create_BlockReference(id, str.Position, 0.001);
-                                            bref.Rotation = ang;
-                                            t.Add(bref);
-                                            countok++;
                                         }
-                                        else
-                                        {
-                                            res2 = res2 + bname + ";  ";
-                                        }
+                                        // The reference goes to the structure's own position,
+                                        // with the rotation taken from the reference drawing.
+                                        BlockReference bref = acadnet_Create_BlockReference(id, str.Position, 0.001);
+                                        bref.Rotation = ang;
+                                        t.Add(bref);
+                                        countok++;
+                                    }
+                                    else
+                                    {
+                                        res2 = res2 + bname + ";  ";
                                     }
                                 }
                                 catch { }

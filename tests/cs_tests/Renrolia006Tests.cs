@@ -270,6 +270,15 @@ namespace cs_tests
             Assert.Equal(new[] { 0.0, 0.0 }, new[] { c.Center.X, c.Center.Y });
         }
 
+        [Fact]
+        public void VELSANIX_COL_3D_places_every_well_of_a_type()
+        {
+            Get<Structure>("ДК-1").Name = "К1-2";
+            Col3D("ТИПОВЫЕ/ТИП К1-002.dwg", Body("ТИПОВЫЕ/ТИП К1-002.dwg"));
+            Assert.Equal(new[] { 50.0, 200.0 }, db.All<BlockReference>().Where(b => b.Name == "_ИКП_К1_002_3D").Select(b => b.Position.X));
+            Assert.Equal(4, db.All<Line>("_ИКП_К1_002_3D").Count);
+        }
+
         // ------------------------------------------------------------------ pipes
 
         [Fact]
