@@ -108,11 +108,12 @@ namespace renrolia
                         if (fn.Replace("-", "").Length < fn.Length)
                         {
                             // Names with a dash are rebuilt from their first two dash parts, with
-                            // "ВК" removed from the second part, before they are matched.
+                            // "ВК" removed from the second part and its number padded to three
+                            // digits ("К1-2.DWG" becomes "К1-002.DWG"), before they are matched.
                             var sp = fn.Split('-');
                             sp[1] = sp[1].Replace("ВК", "");
-                            if (sp.Length == 1) sp[1] = "00" + sp[1];
-                            if (sp.Length == 2) sp[1] = "0" + sp[1];
+                            if (sp[1].Replace(".DWG", "").Length == 1) sp[1] = "00" + sp[1];
+                            if (sp[1].Replace(".DWG", "").Length == 2) sp[1] = "0" + sp[1];
                             fn = sp[0] + "-" + sp[1];
                         }
                         foreach (var item in crit)

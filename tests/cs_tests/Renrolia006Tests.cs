@@ -279,6 +279,13 @@ namespace cs_tests
             Assert.Equal(4, db.All<Line>("_ИКП_К1_002_3D").Count);
         }
 
+        [Fact]
+        public void VELSANIX_COL_3D_takes_a_well_drawing_numbered_with_one_digit()
+        {
+            Col3D("ТИПОВЫЕ/ТИП К1-2.dwg", Body("ТИПОВЫЕ/ТИП К1-002.dwg"));
+            Assert.Equal(50, db.All<BlockReference>().Single(b => b.Name == "_ИКП_К1_002_3D").Position.X);
+        }
+
         // ------------------------------------------------------------------ pipes
 
         [Fact]
