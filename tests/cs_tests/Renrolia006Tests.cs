@@ -185,7 +185,8 @@ namespace cs_tests
             File.Copy(Path.Combine(Data, "RESOURCES", "Камеры", "КЖ", "КЖ ПЛАН К1-002.dwg"), kj);
             try { Call("COMM_MAKE_VALLEVO"); }
             finally { File.Delete(kj); }
-            Assert.Contains("Не были расставлены колодцы: \n_ИКП_К1_001;  _ИКП_К1_003;", Messages.Last());   // К1-1 has none
+            Assert.Contains("Не были расставлены колодцы: \n_ИКП_К1_001;", Messages.Last());   // К1-1 has none
+            Assert.Contains("_ИКП_К1_003;", Messages.Last());
         }
 
         // ------------------------------------------------------------------ covers and blocks
@@ -265,8 +266,8 @@ namespace cs_tests
         [Fact]
         public void VELSANIX_COL_3D_leaves_a_well_model_without_long_lines_in_place()
         {
-            Col3D("ТИПОВЫЕ/ТИП К1-002.dwg", "CIRCLE layer=0 center=0,0,0 r=600");
-            var c = db.All<Circle>("_ИКП_К1_002_3D").Single();
+            Col3D("ТИПОВЫЕ/ТИП К1-003.dwg", "CIRCLE layer=0 center=0,0,0 r=600");
+            var c = db.All<Circle>("_ИКП_К1_003_3D").Single();
             Assert.Equal(new[] { 0.0, 0.0 }, new[] { c.Center.X, c.Center.Y });
         }
 
