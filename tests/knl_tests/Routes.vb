@@ -1,5 +1,9 @@
 Imports obmevel.psm_knl.psm_Kernel
 
+' The kernel keeps its routes, settings and catalogues in shared globals (psm_Vars), which several
+' tests replace for a while, so the tests run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Routes and ground lines the kernel tests start from.
 ''' </summary>
