@@ -25,8 +25,10 @@ namespace cs_tests
         static int Count(string entity) { return Regex.Matches(Ifc, "^#\\d+=" + entity + "\\(", RegexOptions.Multiline).Count; }
         static List<string> Lines(string entity) { return Regex.Matches(Ifc, "^#\\d+=" + entity + "\\(.*$", RegexOptions.Multiline).Cast<Match>().Select(m => m.Value).ToList(); }
         static string Id(string line) { return line.Substring(0, line.IndexOf('=')); }
-        static string Line(string id) { return Regex.Match(Ifc, "^" + id + "=(.*)$", RegexOptions.Multiline).Groups[1].Value; }
-        static List<string> Refs(string id) { return Regex.Matches(Line(id), "#\\d+").Cast<Match>().Select(m => m.Value).ToList(); }
+        static string Line(string id) { return Line(Ifc, id); }
+        static string Line(string ifc, string id) { return Regex.Match(ifc, "^" + id + "=(.*)$", RegexOptions.Multiline).Groups[1].Value; }
+        static List<string> Refs(string id) { return Refs(Ifc, id); }
+        static List<string> Refs(string ifc, string id) { return Regex.Matches(Line(ifc, id), "#\\d+").Cast<Match>().Select(m => m.Value).ToList(); }
         static double[] Numbers(string id) { return Regex.Matches(Line(id), "-?\\d+\\.?\\d*(E-?\\d+)?").Cast<Match>().Select(m => Math.Round(double.Parse(m.Value, System.Globalization.CultureInfo.InvariantCulture), 9)).ToArray(); }
         // an element's placement and body: ...,#placement,#shape,$,$); the shape's one representation
         // holds the solid, which is swept from the profile
@@ -171,12 +173,10 @@ namespace cs_tests
             Ifc008Model.Box(db, "PSM_VD_BL", 0, 0.9, 0.3);
             Ifc008Model.H1 = null;
             string ifc = Ifc008Model.Write(trss);
-            Func<string, string> line = id => Regex.Match(ifc, "^" + id + "=(.*)$", RegexOptions.Multiline).Groups[1].Value;
-            Func<string, string[]> refs = id => Regex.Matches(line(id), "#\\d+").Cast<Match>().Select(m => m.Value).ToArray();
             string shape = Regex.Match(ifc, "^#\\d+=IFCBEAM\\(.*(#\\d+),\\$,\\$\\);$", RegexOptions.Multiline).Groups[1].Value;
-            string solid = refs(refs(shape)[0]).Last();
+            string solid = Refs(ifc, Refs(ifc, shape)[0]).Last();
             // IfcExtrudedAreaSolid(profile, position, direction, depth): up by the beam's height
-            Assert.Equal(new[] { 0, 0, 0.3 }, Regex.Matches(line(refs(solid)[2]), "-?\\d+\\.\\d*").Cast<Match>().Select(m => Math.Round(double.Parse(m.Value, System.Globalization.CultureInfo.InvariantCulture), 9)));
+            Assert.Equal(new[] { 0, 0, 0.3 }, Regex.Matches(Line(ifc, Refs(ifc, solid)[2]), "-?\\d+\\.\\d*").Cast<Match>().Select(m => Math.Round(double.Parse(m.Value, System.Globalization.CultureInfo.InvariantCulture), 9)));
         }
 
         [Fact]
@@ -190,11 +190,10 @@ namespace cs_tests
             sewer.Trubs[0].prOboyma.ObGabarit = "600:800";
             trss.Add(sewer);
             string ifc = Ifc008Model.Write(trss);
-            Func<string, string> line = id => Regex.Match(ifc, "^" + id + "=(.*)$", RegexOptions.Multiline).Groups[1].Value;
             string outline = Regex.Match(ifc, "^#\\d+=IFCARBITRARYPROFILEDEFWITHVOIDS\\(\\.AREA\\.,\\$,(#\\d+),", RegexOptions.Multiline).Groups[1].Value;
-            MatchCollection points = Regex.Matches(line(outline), "#\\d+");
+            MatchCollection points = Regex.Matches(Line(ifc, outline), "#\\d+");
             Assert.Equal(5, points.Count);
-            Assert.All(points.Cast<Match>(), p => Assert.Matches("^IFCCARTESIANPOINT\\(\\([^,]+,[^,]+\\)\\);$", line(p.Value)));
+            Assert.All(points.Cast<Match>(), p => Assert.Matches("^IFCCARTESIANPOINT\\(\\([^,]+,[^,]+\\)\\);$", Line(ifc, p.Value)));
         }
     }
 
